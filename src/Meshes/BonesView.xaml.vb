@@ -1,0 +1,20 @@
+Imports System.Windows.Controls
+Imports UPK.Utils.TypeConverters
+
+Namespace Meshes
+    ''' <summary>
+    ''' Code-behind only loads the XAML; the view adds no behavior of its own.
+    ''' </summary>
+    Public Class BonesView
+        Inherits UserControl
+
+        Public Sub New()
+            ' This call is required by the designer.
+            InitializeComponent()
+
+            ' Add any initialization after the InitializeComponent() call.
+
+        End Sub
+
+    End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace MipMaps
+  Partial Public Class MainView
+
+  End Class
+End Namespace

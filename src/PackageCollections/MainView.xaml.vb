@@ -1,0 +1,5 @@
+Namespace PackageCollections
+  Partial Public Class MainView
+
+  End Class
+End Namespace

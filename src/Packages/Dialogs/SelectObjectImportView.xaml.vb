@@ -1,0 +1,17 @@
+Imports System.Windows
+
+Namespace Packages.Dialogs
+  Public Class SelectObjectImportView
+
+    ''' <summary>
+    ''' Scrolls to a selection set from the view model, such as the starting reference.
+    ''' </summary>
+    Private Sub _dataGrid_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
+      Dim grid = TryCast(sender, Controls.DataGrid)
+      If grid IsNot Nothing AndAlso
+         grid.SelectedItem IsNot Nothing Then
+        _dataGrid.ScrollIntoView(grid.SelectedItem)
+      End If
+    End Sub
+  End Class
+End Namespace

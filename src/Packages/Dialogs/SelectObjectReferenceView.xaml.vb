@@ -1,0 +1,8 @@
+Namespace Packages.Dialogs
+  ''' <summary>
+  ''' Adds no code-behind logic.
+  ''' </summary>
+  Public Class SelectObjectReferenceView
+
+  End Class
+End Namespace

@@ -1,0 +1,7 @@
+Imports System.Windows.Controls
+
+Namespace Packages.Objects
+  Partial Public Class UnsupportedPropertyView
+    Inherits UserControl
+  End Class
+End Namespace

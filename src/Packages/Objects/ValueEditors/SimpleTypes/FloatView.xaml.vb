@@ -1,0 +1,7 @@
+Namespace Packages.Objects.ValueEditors.SimpleTypes
+    ''' <summary>
+    ''' Code-behind with no members; layout and behaviour live in the XAML.
+    ''' </summary>
+    Public Class FloatView
+    End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Packages.Objects.ValueEditors.SimpleTypes
+    ''' <summary>
+    ''' Code-behind with no members; layout and behaviour live in the XAML.
+    ''' </summary>
+    Public Class ObjectReferenceView
+
+    End Class
+End Namespace

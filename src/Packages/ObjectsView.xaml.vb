@@ -1,0 +1,5 @@
+Namespace Packages
+  Partial Public Class ObjectsView
+
+  End Class
+End Namespace

@@ -1,0 +1,6 @@
+Imports System.Windows.Controls
+
+Public Class ProgressView
+    Inherits UserControl
+
+End Class
