@@ -49,7 +49,7 @@ Public Class DebugPackages
 
             ' When no game profile matches, game and packageFolder stay Nothing and the scan
             ' still goes on to read the header with them.
-            game = Utils.GameProfiles.GetGames(upkFile, upkFile.Directory, False, isDevelopment).FirstOrDefault()
+            game = UPK.Utils.GameProfiles.GetGames(upkFile, upkFile.Directory, False, isDevelopment).FirstOrDefault()
 
             If game IsNot Nothing Then
                 packageFolder = game.CreateDefaultPackageFolder()
@@ -108,7 +108,7 @@ Public Class DebugPackages
 
         Try
             package.ReadHeader(platform, CompressionFlag.LZO)
-            adapter = New PackageAdapter(package, Utils.GameProfiles.ObjectDescriptors, game)
+            adapter = New PackageAdapter(package, UPK.Utils.GameProfiles.ObjectDescriptors, game)
         Catch ex As NotSupportedException
             result = New PackageScanResult(
                 upkFile,
@@ -408,7 +408,7 @@ Public Class DebugPackages
             package.ReadHeader(platform, CompressionFlag.LZO)
             ' Unlike the other overload, this requires packageFolder to be non-Nothing,
             ' because the game is taken from it.
-            adapter = New PackageAdapter(package, Utils.GameProfiles.ObjectDescriptors, packageFolder.GameComponent.Game)
+            adapter = New PackageAdapter(package, UPK.Utils.GameProfiles.ObjectDescriptors, packageFolder.GameComponent.Game)
 
             If adapter.GetTextures().Any() AndAlso package.IsCompressed Then
 

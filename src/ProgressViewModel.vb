@@ -37,13 +37,13 @@ Public Class ProgressViewModel
         End Set
     End Property
 
-    Public ReadOnly Property IsBusy As Boolean
+    Public ReadOnly Property IsBusy As Boolean Implements IBusynessService.IsBusy
         Get
             Return _busyVM IsNot Nothing
         End Get
     End Property
 
-    Public ReadOnly Property IsCancelling As Boolean
+    Public ReadOnly Property IsCancelling As Boolean Implements IBusynessService.IsCancelling
         Get
             Return _token.IsCancelling
         End Get

@@ -1,0 +1,60 @@
+' Stands in for the maker's UPK.Utils library.
+Imports System.Collections.Generic
+Imports System.IO
+Imports UPK.Utils.Adapters.Objects
+Imports UPK.Utils.Adapters.Objects.Materials
+Imports UPK.Utils.Adapters.Objects.Meshes
+Imports UPK.Utils.Adapters.Objects.Textures
+Imports UPK.Utils.GameProfiles
+Imports UPK.Utils.PackageProfiles
+
+Namespace Adapters
+    ''' <summary>
+    ''' A package whose header is read: its tables, and its objects read on demand (and cached
+    ''' until ClearCache).
+    ''' </summary>
+    Public Interface IPackageAdapter
+        ReadOnly Property FileInfo As FileInfo
+        ReadOnly Property PackageNameWithoutExtension As String
+        ''' <summary>The file's path below the package folder, or its name when there is no folder or it lies outside.</summary>
+        ReadOnly Property RelativePathFileName As String
+        ReadOnly Property RelativePathFileNameLowerCase As String
+        ''' <summary>May be Nothing for a package outside any game.</summary>
+        ReadOnly Property PackageFolder As IPackageFolder
+        ReadOnly Property Profile As IPackageProfile
+        ReadOnly Property Names As NameTable
+        ReadOnly Property ObjectImports As IReadOnlyList(Of IObjectImportAdapter)
+        ReadOnly Property ObjectExports As IReadOnlyList(Of IObjectExportAdapter)
+
+        ''' <summary>
+        ''' The object of an export, read from the package. Throws NotSupportedException for a class
+        ''' the stand-in cannot read yet (materials, meshes).
+        ''' </summary>
+        Function GetObject(export As IObjectExportAdapter) As IObjectAdapter
+        Function GetTextures() As IEnumerable(Of ITexture2DAdapter)
+        ''' <summary>The textures whose Id is one of ids.</summary>
+        Function GetTextures(ids As String()) As IEnumerable(Of ITexture2DAdapter)
+        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
+        Function GetMaterials() As IEnumerable(Of IMaterialAdapter)
+        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
+        Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter)
+        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
+        Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter)
+        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
+        Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter)
+        ''' <summary>Forgets the objects read so far.</summary>
+        Sub ClearCache()
+    End Interface
+
+    ''' <summary>
+    ''' A package's name table.
+    ''' </summary>
+    Public NotInheritable Class NameTable
+
+        Friend Sub New(names As IReadOnlyList(Of String))
+            Me.Names = names
+        End Sub
+
+        Public ReadOnly Property Names As IReadOnlyList(Of String)
+    End Class
+End Namespace

@@ -1,0 +1,14 @@
+' Stands in for the maker's UPK.Utils library.
+Imports System.Collections.Generic
+
+Namespace Adapters.Objects.Materials
+    ''' <summary>
+    ''' A Material object. The stand-in reads no materials yet (PackageAdapter.GetMaterials throws).
+    ''' </summary>
+    Public Interface IMaterialAdapter
+        Inherits IObjectAdapter
+
+        Function GetObjectReferenceMap() As IEnumerable(Of IObjectReferenceAdapter)
+        Function GetTextureReferences() As IEnumerable(Of IObjectReferenceAdapter)
+    End Interface
+End Namespace

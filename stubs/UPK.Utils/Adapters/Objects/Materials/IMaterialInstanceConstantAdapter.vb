@@ -1,0 +1,15 @@
+' Stands in for the maker's UPK.Utils library.
+Imports System.Collections.Generic
+
+Namespace Adapters.Objects.Materials
+    ''' <summary>
+    ''' A MaterialInstanceConstant object. The stand-in reads none yet
+    ''' (PackageAdapter.GetMaterialInstanceConstants throws).
+    ''' </summary>
+    Public Interface IMaterialInstanceConstantAdapter
+        Inherits IObjectAdapter
+
+        Function GetTextureReferences() As IEnumerable(Of IObjectReferenceAdapter)
+        Function GetNameAdapters() As IEnumerable(Of INameAdapter)
+    End Interface
+End Namespace

@@ -1,0 +1,21 @@
+' Stands in for the maker's UPK.Utils library.
+Namespace Core
+    ''' <summary>
+    ''' Identifies an object of a package by its path name: its outers and its name joined by dots,
+    ''' for example "Group.Texture". ToString gives the path name.
+    ''' </summary>
+    Public NotInheritable Class ObjectId
+
+        Private ReadOnly _pathName As String
+
+        Friend Sub New(pathName As String)
+            If pathName Is Nothing Then Throw New ArgumentNullException(NameOf(pathName))
+            _pathName = pathName
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return _pathName
+        End Function
+
+    End Class
+End Namespace

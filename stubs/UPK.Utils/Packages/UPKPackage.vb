@@ -1,0 +1,196 @@
+' Stands in for the maker's UPK.Utils library.
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Linq
+Imports UPK.Utils.Adapters
+Imports UPK.Utils.Compressions
+Imports UPK.Utils.Core
+Imports UPK.Utils.GameProfiles
+Imports UPK.Utils.IO.Readers
+Imports UPK.Utils.PackageProfiles
+
+Namespace Packages
+    ''' <summary>
+    ''' A package file in the plain (uncompressed) layout: ReadHeader reads its summary, name,
+    ''' import and export tables; object data is read later through CreateDataReader.
+    ''' </summary>
+    Public Class UPKPackage
+
+        Private _names As String()
+        Private _imports As ObjectImport()
+        Private _exports As ObjectExport()
+
+        Private Sub New(file As FileInfo, packageFolder As IPackageFolder)
+            Me.File = file
+            Me.PackageFolder = packageFolder
+        End Sub
+
+        Public ReadOnly Property File As FileInfo
+        ''' <summary>May be Nothing for a package outside any game.</summary>
+        Public ReadOnly Property PackageFolder As IPackageFolder
+        ''' <summary>None until ReadHeader has read the summary.</summary>
+        Public ReadOnly Property CompressionFlag As CompressionFlag
+        ''' <summary>Nothing until ReadHeader has succeeded.</summary>
+        Public ReadOnly Property Profile As IPackageProfile
+
+        Public ReadOnly Property IsCompressed As Boolean
+            Get
+                Return CompressionFlag <> CompressionFlag.None
+            End Get
+        End Property
+
+        ''' <summary>Always False: the layout has no fully compressed form.</summary>
+        Public ReadOnly Property IsFullyCompressed As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Friend ReadOnly Property Names As IReadOnlyList(Of String)
+            Get
+                Return _names
+            End Get
+        End Property
+
+        Friend ReadOnly Property ObjectImports As IReadOnlyList(Of ObjectImport)
+            Get
+                Return _imports
+            End Get
+        End Property
+
+        Friend ReadOnly Property ObjectExports As IReadOnlyList(Of ObjectExport)
+            Get
+                Return _exports
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Reads only the tag and the two versions, so a file damaged further on is still identified.
+        ''' </summary>
+        Public Shared Function ReadPackageId(file As FileInfo) As PackageId
+            If file Is Nothing Then Throw New ArgumentNullException(NameOf(file))
+
+            Using reader As New PackageReader(file.OpenRead(), Nothing)
+                If reader.BaseStream.Length < 8 Then Throw New InvalidPackageSignatureException($"The file is too short for a package ({reader.BaseStream.Length} bytes).")
+                Dim tag = reader.ReadUInt32()
+                If tag <> PackageSummary.Tag Then Throw New InvalidPackageSignatureException($"Wrong tag 0x{tag:X8}.")
+                Return New PackageId(reader.ReadUInt16(), reader.ReadUInt16())
+            End Using
+        End Function
+
+        ''' <summary>Makes the package object; nothing is read until ReadHeader.</summary>
+        Public Shared Function GetPackage(file As FileInfo, packageFolder As IPackageFolder) As UPKPackage
+            If file Is Nothing Then Throw New ArgumentNullException(NameOf(file))
+            Return New UPKPackage(file, packageFolder)
+        End Function
+
+        ''' <summary>
+        ''' Reads the summary and the tables. CompressionFlag is set first: the summary's flags, or
+        ''' compressionFlag when the summary lists compressed chunks without naming a compression.
+        ''' A compressed package then throws NotSupportedException.
+        ''' </summary>
+        Public Sub ReadHeader(platform As Platforms, compressionFlag As CompressionFlag)
+            Dim summary As PackageSummary
+            Dim names As String()
+            Using reader = CreateReader(0, Nothing)
+                summary = PackageSummary.Read(reader)
+
+                If summary.CompressionFlags <> 0 Then
+                    _CompressionFlag = CType(summary.CompressionFlags, CompressionFlag)
+                ElseIf summary.CompressedChunkCount <> 0 Then
+                    _CompressionFlag = compressionFlag
+                End If
+                If summary.CompressionFlags <> 0 OrElse summary.CompressedChunkCount <> 0 Then
+                    Throw New NotSupportedException($"Compressed packages are not supported (compression {_CompressionFlag}, {summary.CompressedChunkCount} compressed chunks).")
+                End If
+                summary.CheckTables(reader)
+
+                reader.BaseStream.Position = summary.NameOffset
+                names = New String(summary.NameCount - 1) {}
+                For i = 0 To names.Length - 1
+                    names(i) = reader.ReadFString()
+                    reader.ReadUInt64() ' flags
+                Next
+            End Using
+
+            Using reader = CreateReader(0, names)
+                _imports = ReadImports(reader, summary)
+                _exports = ReadExports(reader, summary)
+            End Using
+            ResolveExports()
+            _names = names
+            _Profile = New PackageProfile(summary, platform)
+        End Sub
+
+        ''' <summary>A reader over the package file, at offset; the header must have been read.</summary>
+        Public Function CreateDataReader(offset As Long) As PackageReader
+            If _names Is Nothing Then Throw New InvalidOperationException("The package header is not read.")
+            Return CreateReader(offset, _names)
+        End Function
+
+        ''' <summary>The name of the object at an object index: &gt;0 export index - 1, &lt;0 import -index - 1.</summary>
+        Private Function GetObjectName(index As Integer) As String
+            If index > 0 AndAlso index <= _exports.Length Then Return _exports(index - 1).ObjectName
+            If index < 0 AndAlso -index <= _imports.Length Then Return _imports(-index - 1).Name
+            Throw New InvalidDataException($"Object index {index} is outside the import and export tables.")
+        End Function
+
+        Private Function CreateReader(offset As Long, names As IReadOnlyList(Of String)) As PackageReader
+            Dim stream As New FileStream(File.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            stream.Position = offset
+            Return New PackageReader(stream, names)
+        End Function
+
+        Private Shared Function ReadImports(reader As PackageReader, summary As PackageSummary) As ObjectImport()
+            reader.BaseStream.Position = summary.ImportOffset
+            Dim result = New ObjectImport(summary.ImportCount - 1) {}
+            For i = 0 To result.Length - 1
+                Dim classPackage = reader.ReadName()
+                Dim className = reader.ReadName()
+                Dim outer = reader.ReadInt32()
+                result(i) = New ObjectImport(classPackage, className, outer, reader.ReadName())
+            Next
+            Return result
+        End Function
+
+        Private Shared Function ReadExports(reader As PackageReader, summary As PackageSummary) As ObjectExport()
+            reader.BaseStream.Position = summary.ExportOffset
+            Dim result = New ObjectExport(summary.ExportCount - 1) {}
+            For i = 0 To result.Length - 1
+                Dim classIndex = reader.ReadInt32()
+                reader.ReadInt32() ' super
+                Dim outer = reader.ReadInt32()
+                Dim name = reader.ReadName()
+                reader.ReadInt32() ' archetype
+                reader.ReadUInt64() ' object flags
+                Dim size = reader.ReadInt32()
+                Dim offset = reader.ReadInt32()
+                reader.ReadInt32() ' export flags
+                Dim netObjectCount = reader.ReadInt32()
+                If netObjectCount < 0 Then Throw New InvalidDataException($"Export {i} has {netObjectCount} net objects.")
+                reader.Skip(netObjectCount * 4L + 16 + 4) ' net objects, GUID, package flags
+                If size < 0 OrElse offset < 0 OrElse offset > reader.BaseStream.Length - size Then
+                    Throw New InvalidDataException($"The data of export {i} ({name}: offset {offset}, size {size}) does not fit in the file.")
+                End If
+                result(i) = New ObjectExport(classIndex, outer, name, New SerializedData(offset, size))
+            Next
+            Return result
+        End Function
+
+        ''' <summary>Gives each export its class name and its path name (outers joined by dots).</summary>
+        Private Sub ResolveExports()
+            For Each export In _exports
+                export.ClassName = If(export.ClassIndex = 0, "Class", GetObjectName(export.ClassIndex))
+                Dim path As New List(Of String) From {export.ObjectName}
+                Dim outer = export.OuterIndex
+                While outer <> 0
+                    If path.Count > _exports.Length + _imports.Length Then Throw New InvalidDataException($"The outers of {export.ObjectName} form a loop.")
+                    path.Insert(0, GetObjectName(outer))
+                    outer = If(outer > 0, _exports(outer - 1).OuterIndex, _imports(-outer - 1).OuterIndex)
+                End While
+                export.ObjectId = New ObjectId(String.Join(".", path))
+            Next
+        End Sub
+
+    End Class
+End Namespace
