@@ -1,6 +1,7 @@
 Imports UPK.Explorer.Services
 Imports Xunit
 
+<Collection("Busyness")>
 Public Class ProgressViewModelTests
 
     <Fact>

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Linq
 Imports UPK.Explorer.Dialogs
 Imports UPK.Explorer.Reports
+Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.GameProfiles
 Imports Xunit
@@ -10,6 +11,7 @@ Imports Xunit
 ''' Job 12: DebugPackages.ScanPackage on packages written by PackageBuilder, and the game profile
 ''' read for the game component dialog.
 ''' </summary>
+<Collection("Busyness")>
 Public Class ScanPackageTests
     Implements IDisposable
 
@@ -36,6 +38,24 @@ Public Class ScanPackageTests
 
         Assert.Equal(ParsingStatus.OK, result.Status)
         Assert.Equal("1/2 supported textures", result.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ScanPackagesCommand_ScansEveryPackageUnderTheFolderUntilCancelled()
+        Call New PackageBuilder().AddTexture("Known", "PF_DXT1").Write(New FileInfo(Path.Combine(_root.CreateSubdirectory("Sub").FullName, "A.upk")))
+        System.IO.File.WriteAllText(Path.Combine(_root.FullName, "B.upk"), "This is a text file.")
+        Dim busyness = TestBusyness.Register()
+        Dim shell As New GameContentViewModel(New DialogDisplayer())
+
+        Dim results = shell.ScanPackages(_root, ScanPackageType.Textures, Platforms.PC)
+
+        Assert.Equal({"B.upk", Path.Combine("Sub", "A.upk")}, results.Select(Function(x) x.RelativePath))
+        Assert.Equal({ParsingStatus.Ignored, ParsingStatus.OK}, results.Select(Function(x) x.Status))
+        Assert.Equal(2, busyness.Progress)
+        Assert.False(busyness.IsBusy)
+
+        busyness.IsCancelling = True
+        Assert.Empty(shell.ScanPackages(_root, ScanPackageType.Textures, Platforms.PC))
     End Sub
 
     <Theory>
