@@ -46,8 +46,7 @@ Public Class GameContentViewModel
         Await _dialogDisplayer.ShowDialogAsync(platformDialog)
         If platformDialog.IsCancelled Then Return
 
-        Dim scanType = scanTypeDialog.GetValue()
-        Dim results = Await Task.Run(Function() ScanPackages(folder, scanType, platformDialog.SelectedPlatform))
+        Dim results = Await ScanPackagesAsync(folder, scanTypeDialog.GetValue(), platformDialog.SelectedPlatform)
 
         Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel(
             $"Scan of {folder.FullName}", "File", "Result",
@@ -55,9 +54,10 @@ Public Class GameContentViewModel
     End Function
 
     ''' <summary>
-    ''' Scans every .upk file under the folder, one after the other, until the user cancels.
+    ''' Scans every .upk file under the folder, one after the other off the UI thread, until the
+    ''' user cancels.
     ''' </summary>
-    Public Function ScanPackages(folder As DirectoryInfo, scanType As ScanPackageType, platform As Platforms) As IList(Of PackageScanResult)
+    Public Async Function ScanPackagesAsync(folder As DirectoryInfo, scanType As ScanPackageType, platform As Platforms) As Task(Of IList(Of PackageScanResult))
         Dim files = folder.GetFiles("*.upk", SearchOption.AllDirectories).OrderBy(Function(x) x.FullName).ToArray()
         Dim results As New List(Of PackageScanResult)
 
@@ -65,7 +65,7 @@ Public Class GameContentViewModel
         Try
             For Each file In files
                 If Busyness.IsCancelling Then Exit For
-                results.Add(DebugPackages.ScanPackage(folder, file, scanType, platform))
+                results.Add(Await Task.Run(Function() DebugPackages.ScanPackage(folder, file, scanType, platform)))
                 Busyness.SetProgress(results.Count)
             Next
         Finally

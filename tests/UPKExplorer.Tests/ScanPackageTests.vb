@@ -41,13 +41,13 @@ Public Class ScanPackageTests
     End Sub
 
     <Fact>
-    Public Sub ScanPackagesCommand_ScansEveryPackageUnderTheFolderUntilCancelled()
+    Public Async Function ScanPackagesCommand_ScansEveryPackageUnderTheFolderUntilCancelled() As Task
         Call New PackageBuilder().AddTexture("Known", "PF_DXT1").Write(New FileInfo(Path.Combine(_root.CreateSubdirectory("Sub").FullName, "A.upk")))
         System.IO.File.WriteAllText(Path.Combine(_root.FullName, "B.upk"), "This is a text file.")
         Dim busyness = TestBusyness.Register()
         Dim shell As New GameContentViewModel(New DialogDisplayer())
 
-        Dim results = shell.ScanPackages(_root, ScanPackageType.Textures, Platforms.PC)
+        Dim results = Await shell.ScanPackagesAsync(_root, ScanPackageType.Textures, Platforms.PC)
 
         Assert.Equal({"B.upk", Path.Combine("Sub", "A.upk")}, results.Select(Function(x) x.RelativePath))
         Assert.Equal({ParsingStatus.Ignored, ParsingStatus.OK}, results.Select(Function(x) x.Status))
@@ -55,8 +55,8 @@ Public Class ScanPackageTests
         Assert.False(busyness.IsBusy)
 
         busyness.IsCancelling = True
-        Assert.Empty(shell.ScanPackages(_root, ScanPackageType.Textures, Platforms.PC))
-    End Sub
+        Assert.Empty(Await shell.ScanPackagesAsync(_root, ScanPackageType.Textures, Platforms.PC))
+    End Function
 
     <Theory>
     <InlineData("no package", ParsingStatus.Ignored)>
