@@ -1,4 +1,5 @@
 ' Stands in for the maker's UPK.Utils library.
+Imports UPK.Utils.Core
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
@@ -8,6 +9,8 @@ Namespace Adapters.Objects
     ''' </summary>
     Public Interface IObjectAdapter
         ReadOnly Property ExportObject As IObjectExportAdapter
+        ''' <summary>The export's object id.</summary>
+        ReadOnly Property ObjectId As ObjectId
         ''' <summary>The export's path name.</summary>
         ReadOnly Property Id As String
         ''' <summary>The bytes of the object's data left after what Read understood; 0 before Read.</summary>

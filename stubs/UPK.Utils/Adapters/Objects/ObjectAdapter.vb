@@ -1,6 +1,7 @@
 ' Stands in for the maker's UPK.Utils library.
 Imports System.Collections.Generic
 Imports System.IO
+Imports UPK.Utils.Core
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
@@ -23,6 +24,12 @@ Namespace Adapters.Objects
         Public ReadOnly Property ExportObject As IObjectExportAdapter Implements IObjectAdapter.ExportObject
         Public ReadOnly Property ExtraDataSize As Long Implements IObjectAdapter.ExtraDataSize
         Protected ReadOnly Property IsRead As Boolean
+
+        Public ReadOnly Property ObjectId As ObjectId Implements IObjectAdapter.ObjectId
+            Get
+                Return ExportObject.ObjectId
+            End Get
+        End Property
 
         Public ReadOnly Property Id As String Implements IObjectAdapter.Id
             Get
