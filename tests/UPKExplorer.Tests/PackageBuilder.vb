@@ -3,13 +3,15 @@ Imports System.IO
 Imports System.Text
 
 ''' <summary>
-''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core and the
-''' Texture2D class, and Texture2D exports with a Format property and two mips stored in the package.
+''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
+''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips
+''' stored in the package or in a separate file.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
-    Private ReadOnly _textures As New List(Of (Name As String, Format As String))
+    Private ReadOnly _textures As New List(Of (Name As String, Format As String, SeparateOffset As Integer, TFCName As String))
+    Private ReadOnly _packages As New List(Of String)
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -17,18 +19,27 @@ Friend Class PackageBuilder
     ''' <summary>When above 0, the file is cut to this many bytes.</summary>
     Public Property TruncateAt As Integer
 
-    Public Function AddTexture(name As String, format As String) As PackageBuilder
-        _textures.Add((name, format))
+    ''' <param name="separateOffset">From 0 up, the mips lie at that offset in a separate file: the TFC tfcName, or without one another package.</param>
+    Public Function AddTexture(name As String, format As String, Optional separateOffset As Integer = -1, Optional tfcName As String = Nothing) As PackageBuilder
+        _textures.Add((name, format, separateOffset, tfcName))
+        Return Me
+    End Function
+
+    ''' <summary>Adds a top-level import of another package.</summary>
+    Public Function AddImport(packageName As String) As PackageBuilder
+        _packages.Add(packageName)
         Return Me
     End Function
 
     Public Sub Write(file As FileInfo)
-        For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat"}
+        For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat", "TextureFileCacheName", "NameProperty"}
             NameIndex(name)
         Next
+        _packages.ForEach(Sub(x) NameIndex(x))
         For Each texture In _textures
             NameIndex(texture.Name)
             NameIndex(texture.Format)
+            If texture.TFCName IsNot Nothing Then NameIndex(texture.TFCName)
         Next
 
         Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
@@ -61,11 +72,12 @@ Friend Class PackageBuilder
             Dim importOffset = CInt(stream.Position)
             WriteImport(writer, "Core", "Package", 0, "Core") ' -1
             WriteImport(writer, "Core", "Class", -1, "Texture2D") ' -2
+            _packages.ForEach(Sub(x) WriteImport(writer, "Core", "Package", 0, x))
 
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
                 Dim offset = CInt(stream.Position)
-                WriteTexture(writer, texture.Format)
+                WriteTexture(writer, texture.Format, texture.SeparateOffset, texture.TFCName)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
 
@@ -86,7 +98,7 @@ Friend Class PackageBuilder
             Next
 
             stream.Position = tablesAt
-            For Each value In {_names.Count, nameOffset, _textures.Count, exportOffset, 2, importOffset}
+            For Each value In {_names.Count, nameOffset, _textures.Count, exportOffset, 2 + _packages.Count, importOffset}
                 writer.Write(value)
             Next
 
@@ -97,7 +109,7 @@ Friend Class PackageBuilder
     End Sub
 
     ''' <summary>Net index, the Format property, None, then an 8x8 and a 4x4 mip with their bytes.</summary>
-    Private Sub WriteTexture(writer As BinaryWriter, format As String)
+    Private Sub WriteTexture(writer As BinaryWriter, format As String, separateOffset As Integer, tfcName As String)
         writer.Write(0) ' net index
         WriteName(writer, "Format")
         WriteName(writer, "ByteProperty")
@@ -105,16 +117,23 @@ Friend Class PackageBuilder
         writer.Write(0) ' array index
         WriteName(writer, "EPixelFormat")
         WriteName(writer, format)
+        If tfcName IsNot Nothing Then
+            WriteName(writer, "TextureFileCacheName")
+            WriteName(writer, "NameProperty")
+            writer.Write(8)
+            writer.Write(0)
+            WriteName(writer, tfcName)
+        End If
         WriteName(writer, "None")
 
         writer.Write(2)
         For Each size In {8, 4}
             Dim data = New Byte(size * size \ 2 - 1) {}
-            writer.Write(0UI) ' bulk flags: in the package
+            writer.Write(If(separateOffset >= 0, 1UI, 0UI)) ' bulk flags: in a separate file or in the package
             writer.Write(data.Length)
             writer.Write(data.Length)
-            writer.Write(CInt(writer.BaseStream.Position) + 4)
-            writer.Write(data)
+            writer.Write(If(separateOffset >= 0, separateOffset, CInt(writer.BaseStream.Position) + 4))
+            If separateOffset < 0 Then writer.Write(data)
             writer.Write(size)
             writer.Write(size)
         Next
