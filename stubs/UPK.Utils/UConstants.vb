@@ -14,6 +14,16 @@ Public NotInheritable Class UConstants
     Public Const StaticMesh As String = "StaticMesh"
     Public Shared ReadOnly Property SkeletalMeshClasses As IReadOnlyCollection(Of String) = {"SkeletalMesh"}
 
+    ' Where a texture's data lies, shown in place of a TFC name.
+    Public Const LocalStorageName As String = "Local"
+    Public Const LocalSeparateDataStorageName As String = "Local (separate data)"
+    Public Const LocalCompressedStorageName As String = "Local (compressed)"
+    Public Const LocalStorageAsExternalPackageName As String = "Local (external package)"
+    Public Const NoMipmapStorageName As String = "No mipmap"
+    Public Const EmptyMipmapStorageName As String = "Empty mipmaps"
+    Public Const MipmapErrorStorageName As String = "Mipmap error"
+    Public Const SubmipStorageName As String = "Submip"
+
     Private Sub New()
     End Sub
 

@@ -94,7 +94,7 @@ Namespace Adapters
             Dim adapter As ObjectAdapter
             Select Case _objectDescriptors.GetKind(export.ClassName)
                 Case ObjectKind.Texture2D
-                    adapter = New Texture2DAdapter(export)
+                    adapter = New Texture2DAdapter(export, _package.File)
                 Case ObjectKind.Other
                     adapter = New ObjectAdapter(export)
                 Case Else

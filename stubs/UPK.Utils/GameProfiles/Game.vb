@@ -26,7 +26,7 @@ Namespace GameProfiles
             Me.Platform = platform
             Me.EnableCustomTFCs = enableCustomTFCs
             _excludedFiles = excludedFiles.Select(Function(x) New Regex("^" & Regex.Escape(x).Replace("\*", ".*").Replace("\?", ".") & "$", RegexOptions.IgnoreCase)).ToArray()
-            _components.Add(New GameComponent(Me, Me.DisplayName, False))
+            _components.Add(New GameComponent(Me, Me.DisplayName, False, folder))
         End Sub
 
         ''' <summary>The folder holding the game profile (or the folder of an unknown game).</summary>
@@ -44,7 +44,7 @@ Namespace GameProfiles
 
         Public Sub AddDLC(folder As DirectoryInfo, displayName As String)
             If folder Is Nothing Then Throw New ArgumentNullException(NameOf(folder))
-            _components.Add(New GameComponent(Me, If(String.IsNullOrWhiteSpace(displayName), folder.Name, displayName), True))
+            _components.Add(New GameComponent(Me, If(String.IsNullOrWhiteSpace(displayName), folder.Name, displayName), True, folder))
         End Sub
 
         Public Function CreateDefaultPackageFolder() As IPackageFolder Implements IGame.CreateDefaultPackageFolder

@@ -29,10 +29,28 @@ Namespace Adapters.Objects.Textures
         }
 
         Private ReadOnly _mipmaps As New List(Of Mipmap)
+        Private ReadOnly _packageFile As FileInfo
 
-        Public Sub New(exportObject As IObjectExportAdapter)
+        ''' <param name="packageFile">The package, from which the mips stored in it are read.</param>
+        Public Sub New(exportObject As IObjectExportAdapter, packageFile As FileInfo)
             MyBase.New(exportObject)
+            If packageFile Is Nothing Then Throw New ArgumentNullException(NameOf(packageFile))
+            _packageFile = packageFile
         End Sub
+
+        Public ReadOnly Property EncodingProfile As ITextureEncodingProfile Implements ITexture2DAdapter.EncodingProfile
+
+        Public ReadOnly Property PixelFormatName As String Implements ITexture2DAdapter.PixelFormatName
+            Get
+                Return If(GetNameValue("Format"), "PF_Unknown")
+            End Get
+        End Property
+
+        Public ReadOnly Property TextureType As TextureType Implements ITexture2DAdapter.TextureType
+            Get
+                Return TextureType.Texture2D
+            End Get
+        End Property
 
         Public ReadOnly Property PixelFormat As UPixelFormat Implements ITexture2DAdapter.PixelFormat
             Get
@@ -91,6 +109,7 @@ Namespace Adapters.Objects.Textures
 
         Protected Overrides Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
             _mipmaps.Clear()
+            _EncodingProfile = New TextureEncodingProfile(profile.Platform)
             Dim count = reader.ReadInt32()
             If count < 0 OrElse count > 32 Then Throw New InvalidDataException($"{Id}: {count} mips.")
 
@@ -107,7 +126,7 @@ Namespace Adapters.Objects.Textures
                 Dim sizeX = reader.ReadInt32()
                 Dim sizeY = reader.ReadInt32()
                 If sizeX < 0 OrElse sizeY < 0 Then Throw New InvalidDataException($"{Id}: mip {i} is {sizeX}x{sizeY}.")
-                _mipmaps.Add(New Mipmap(flags, elementCount, sizeOnDisk, offset, dataPosition, CUInt(sizeX), CUInt(sizeY)))
+                _mipmaps.Add(New Mipmap(flags, elementCount, sizeOnDisk, offset, dataPosition, CUInt(sizeX), CUInt(sizeY), _packageFile, GetNameValue("TextureFileCacheName")))
             Next
         End Sub
 

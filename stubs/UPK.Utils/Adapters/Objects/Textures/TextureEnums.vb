@@ -20,6 +20,25 @@ Namespace Adapters.Objects.Textures
         HDR
     End Enum
 
+    ''' <summary>The kind of a texture; mega and virtual textures cannot be exported.</summary>
+    Public Enum TextureType
+        Texture2D
+        MegaTexture
+        VirtualTexture
+    End Enum
+
+    ''' <summary>What the program needs to know of a pixel format.</summary>
+    Public NotInheritable Class UPixelFormatUtils
+
+        Private Sub New()
+        End Sub
+
+        Public Shared Function GetHasAlphaChannel(pixelFormat As UPixelFormat) As Boolean
+            Return pixelFormat = UPixelFormat.DXT3 OrElse pixelFormat = UPixelFormat.DXT5 OrElse pixelFormat = UPixelFormat.A8R8G8B8
+        End Function
+
+    End Class
+
     ''' <summary>Where the data of a texture's mips lies, over all its mips that hold data.</summary>
     Public Enum StorageType
         ''' <summary>No mip holds data.</summary>
@@ -63,7 +82,7 @@ Namespace Adapters.Objects.Textures
 
     ''' <summary>
     ''' What the caller does with the mips: Default looks at them, Read goes on to read their image
-    ''' data. The stand-in reads no image data yet, so both give the same mips.
+    ''' data. The stand-in reads image data only on GetImageData, so both give the same mips.
     ''' </summary>
     Public Enum AccessMode
         [Default]
