@@ -4,12 +4,13 @@ Imports System.Text
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core and the
-''' Texture2D class, and Texture2D exports with a Format property and two mips stored in the package.
+''' Texture2D class, and Texture2D exports with a Format property and two mips, filled with one byte
+''' value, stored in the package or (with a TFC name) in that TFC at offset 0.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
-    Private ReadOnly _textures As New List(Of (Name As String, Format As String))
+    Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, Tfc As String))
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -17,18 +18,19 @@ Friend Class PackageBuilder
     ''' <summary>When above 0, the file is cut to this many bytes.</summary>
     Public Property TruncateAt As Integer
 
-    Public Function AddTexture(name As String, format As String) As PackageBuilder
-        _textures.Add((name, format))
+    Public Function AddTexture(name As String, format As String, Optional fill As Byte = 0, Optional tfc As String = Nothing) As PackageBuilder
+        _textures.Add((name, format, fill, tfc))
         Return Me
     End Function
 
     Public Sub Write(file As FileInfo)
-        For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat"}
+        For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat", "TextureFileCacheName", "NameProperty"}
             NameIndex(name)
         Next
         For Each texture In _textures
             NameIndex(texture.Name)
             NameIndex(texture.Format)
+            If texture.Tfc IsNot Nothing Then NameIndex(texture.Tfc)
         Next
 
         Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
@@ -65,7 +67,7 @@ Friend Class PackageBuilder
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
                 Dim offset = CInt(stream.Position)
-                WriteTexture(writer, texture.Format)
+                WriteTexture(writer, texture.Format, texture.Fill, texture.Tfc)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
 
@@ -96,8 +98,8 @@ Friend Class PackageBuilder
         End Using
     End Sub
 
-    ''' <summary>Net index, the Format property, None, then an 8x8 and a 4x4 mip with their bytes.</summary>
-    Private Sub WriteTexture(writer As BinaryWriter, format As String)
+    ''' <summary>Net index, the Format (and TextureFileCacheName) property, None, then an 8x8 and a 4x4 mip.</summary>
+    Private Sub WriteTexture(writer As BinaryWriter, format As String, fill As Byte, tfc As String)
         writer.Write(0) ' net index
         WriteName(writer, "Format")
         WriteName(writer, "ByteProperty")
@@ -105,16 +107,23 @@ Friend Class PackageBuilder
         writer.Write(0) ' array index
         WriteName(writer, "EPixelFormat")
         WriteName(writer, format)
+        If tfc IsNot Nothing Then
+            WriteName(writer, "TextureFileCacheName")
+            WriteName(writer, "NameProperty")
+            writer.Write(8)
+            writer.Write(0)
+            WriteName(writer, tfc)
+        End If
         WriteName(writer, "None")
 
         writer.Write(2)
         For Each size In {8, 4}
-            Dim data = New Byte(size * size \ 2 - 1) {}
-            writer.Write(0UI) ' bulk flags: in the package
+            Dim data = Enumerable.Repeat(fill, size * size \ 2).ToArray()
+            writer.Write(If(tfc Is Nothing, 0UI, 1UI)) ' bulk flags: in the package or the TFC
             writer.Write(data.Length)
             writer.Write(data.Length)
-            writer.Write(CInt(writer.BaseStream.Position) + 4)
-            writer.Write(data)
+            writer.Write(If(tfc Is Nothing, CInt(writer.BaseStream.Position) + 4, 0))
+            If tfc Is Nothing Then writer.Write(data)
             writer.Write(size)
             writer.Write(size)
         Next

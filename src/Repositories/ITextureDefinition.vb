@@ -1,0 +1,10 @@
+Namespace Repositories
+    ''' <summary>
+    ''' A definition with every instance of it, one per package.
+    ''' </summary>
+    Public Interface ITextureDefinition
+        Inherits IReadOnlyTextureDefinition
+
+        ReadOnly Property Instances As IEnumerable(Of IReadOnlyTextureInstance)
+    End Interface
+End Namespace
