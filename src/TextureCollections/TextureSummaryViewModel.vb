@@ -83,7 +83,7 @@ Namespace TextureCollections
             End Get
         End Property
 
-        Public ReadOnly Property TFC As String
+        Public ReadOnly Property TFC As String Implements IFilteredTexture.TFC
             Get
                 Return _tfc
             End Get

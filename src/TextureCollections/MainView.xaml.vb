@@ -1,0 +1,5 @@
+Namespace TextureCollections
+    Partial Public Class MainView
+
+    End Class
+End Namespace

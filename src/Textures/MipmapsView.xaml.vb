@@ -1,0 +1,5 @@
+Namespace Textures
+    Partial Public Class MipmapsView
+
+    End Class
+End Namespace

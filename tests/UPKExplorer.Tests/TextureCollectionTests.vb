@@ -1,0 +1,84 @@
+Imports System.IO
+Imports System.Text
+Imports UPK.Explorer.Repositories
+Imports UPK.Explorer.TextureCollections
+Imports UPK.Explorer.Utils
+Imports UPK.Presentation.Dialogs
+Imports UPK.Utils
+Imports UPK.Utils.ExternalStorages
+Imports UPK.Utils.GameProfiles
+Imports Xunit
+
+''' <summary>
+''' Job 4: the Extract textures tab on a package with a DXT1, a DXT5 and a texture whose TFC is missing.
+''' </summary>
+<Collection("Busyness")>
+Public Class TextureCollectionTests
+    Implements IDisposable
+
+    Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
+    Private ReadOnly _component As IGameComponent
+    Private ReadOnly _tab As MainViewModel
+
+    Public Sub New()
+        Call New PackageBuilder().AddTexture("Plain", "PF_DXT1", 5).AddTexture("Alpha", "PF_DXT5").AddTexture("Cached", "PF_DXT1", tfc:="Missing").
+            Write(New FileInfo(Path.Combine(_root.FullName, "P.upk")))
+        _component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components(0)
+        _tab = New MainViewModel(_component, TextureRepositoryTests.LoadRepository(_component, DuplicateIdCheckMode.None), New ExternalStorageResolver(_component), New DialogDisplayer())
+        _tab.Initialize()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _tab.Dispose()
+        _root.Delete(True)
+        Dim exports As New DirectoryInfo(Path.Combine(Workspace.Folder.FullName, _root.Name))
+        If exports.Exists Then exports.Delete(True)
+    End Sub
+
+    Private Function GetFilter(panel As FilterCollectionViewModel, name As String) As FilterViewModel
+        Return panel.Items.OfType(Of FilterViewModel)().Single(Function(x) x.Name = name)
+    End Function
+
+    Private Function ListedIds() As String()
+        Return _tab.Items.Select(Function(x) x.Id).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Items_AreTheTexturesThatTheFiltersAndTheSearchLetPass()
+        Dim missing = GetFilter(_tab.StorageFilter, "Missing")
+        Dim dxt1 = GetFilter(_tab.PixelFormatFilter, "DXT1")
+        Assert.Equal({"Alpha", "Plain"}, ListedIds())
+        Assert.Equal(FilterType.Errors, missing.FilterType)
+        Assert.True(_tab.Items.Single(Function(x) x.Id = "Plain").IsSupported)
+
+        missing.IsChecked = True
+        Assert.Equal({"Alpha", "Cached", "Plain"}, ListedIds())
+        Assert.True(_tab.Items.Single(Function(x) x.Id = "Cached").HasError)
+
+        dxt1.IsChecked = False
+        Assert.Equal({"Alpha"}, ListedIds())
+
+        dxt1.IsChecked = True
+        _tab.SearchFilter = "LA"
+        Assert.Equal({"Plain"}, ListedIds())
+        Assert.Equal({1, 2}, {dxt1.FilteredCount, dxt1.Count})
+    End Sub
+
+    <Fact>
+    Public Async Function ExportAllCommand_WritesTheFirstUsedMipOfEachExportableTextureAsDDS() As Task
+        GetFilter(_tab.StorageFilter, "Missing").IsChecked = True
+        Dim files = _tab.Items.ToDictionary(Function(x) x.Id, Function(x) Workspace.GetExportTextureFileInfo(_component, x.Definition.Reference.Texture.ExportObject.ObjectId, x.PixelFormat))
+
+        Await _tab.ExportAllCommand.ExecuteAsync()
+
+        Dim dds = File.ReadAllBytes(files("Plain").FullName)
+        Assert.Equal("DDS ", Encoding.ASCII.GetString(dds, 0, 4))
+        Assert.Equal({8, 8}, {BitConverter.ToInt32(dds, 12), BitConverter.ToInt32(dds, 16)})
+        Assert.Equal("DXT1", Encoding.ASCII.GetString(dds, 84, 4))
+        Assert.Equal(Enumerable.Repeat(CByte(5), 32), dds.Skip(128))
+        Assert.True(files("Alpha").Exists)
+        Assert.False(files("Cached").Exists)
+        Assert.Equal({False, False, False}, _tab.Items.Select(Function(x) x.CanExport))
+    End Function
+
+End Class
