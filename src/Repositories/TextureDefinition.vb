@@ -1,4 +1,7 @@
 Namespace Repositories
+    ''' <summary>
+    ''' One definition of a texture id: its instances, the first of which is the reference.
+    ''' </summary>
     Friend NotInheritable Class TextureDefinition
         Implements ITextureDefinition
 

@@ -2,6 +2,9 @@ Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 
 Namespace Repositories
+    ''' <summary>
+    ''' A texture as one package holds it, with what the repository found out about its data.
+    ''' </summary>
     Friend NotInheritable Class TextureInstance
         Implements IReadOnlyTextureInstance
 
