@@ -41,7 +41,7 @@ Public Class LoadOrderTests
         Dim parent = Open("Parent.upk", New PackageBuilder().AddTexture("Rock", "PF_DXT1"))
         Dim offset = FirstMip(parent.GetTextures().Single()).BulkDataOnDisk.Offset
         Dim child = Open("Child.upk", New PackageBuilder().AddImport("Parent").
-            AddTexture("Rock", "PF_DXT1", offset).AddTexture("Sky", "PF_DXT5", 0, "Skies").AddTexture("Own", "PF_DXT1"))
+            AddTexture("Rock", "PF_DXT1", separateOffset:=offset).AddTexture("Sky", "PF_DXT5", tfcName:="Skies").AddTexture("Own", "PF_DXT1"))
         Dim resolver As New ExternalStorageResolver(_root)
 
         Dim info As New PackageInfo With {.PK = child}

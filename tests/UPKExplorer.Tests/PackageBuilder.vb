@@ -4,13 +4,13 @@ Imports System.Text
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
-''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips
-''' stored in the package or in a separate file.
+''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips,
+''' filled with one byte value, stored in the package or in a separate file.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
-    Private ReadOnly _textures As New List(Of (Name As String, Format As String, SeparateOffset As Integer, TFCName As String))
+    Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, TFCName As String, SeparateOffset As Integer))
     Private ReadOnly _packages As New List(Of String)
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
@@ -19,9 +19,11 @@ Friend Class PackageBuilder
     ''' <summary>When above 0, the file is cut to this many bytes.</summary>
     Public Property TruncateAt As Integer
 
+    ''' <param name="tfcName">The mips lie in that TFC, at separateOffset or 0.</param>
     ''' <param name="separateOffset">From 0 up, the mips lie at that offset in a separate file: the TFC tfcName, or without one another package.</param>
-    Public Function AddTexture(name As String, format As String, Optional separateOffset As Integer = -1, Optional tfcName As String = Nothing) As PackageBuilder
-        _textures.Add((name, format, separateOffset, tfcName))
+    Public Function AddTexture(name As String, format As String, Optional fill As Byte = 0, Optional tfcName As String = Nothing, Optional separateOffset As Integer = -1) As PackageBuilder
+        If tfcName IsNot Nothing Then separateOffset = Math.Max(separateOffset, 0)
+        _textures.Add((name, format, fill, tfcName, separateOffset))
         Return Me
     End Function
 
@@ -77,7 +79,7 @@ Friend Class PackageBuilder
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
                 Dim offset = CInt(stream.Position)
-                WriteTexture(writer, texture.Format, texture.SeparateOffset, texture.TFCName)
+                WriteTexture(writer, texture.Format, texture.Fill, texture.SeparateOffset, texture.TFCName)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
 
@@ -108,8 +110,8 @@ Friend Class PackageBuilder
         End Using
     End Sub
 
-    ''' <summary>Net index, the Format property, None, then an 8x8 and a 4x4 mip with their bytes.</summary>
-    Private Sub WriteTexture(writer As BinaryWriter, format As String, separateOffset As Integer, tfcName As String)
+    ''' <summary>Net index, the Format (and TextureFileCacheName) property, None, then an 8x8 and a 4x4 mip.</summary>
+    Private Sub WriteTexture(writer As BinaryWriter, format As String, fill As Byte, separateOffset As Integer, tfcName As String)
         writer.Write(0) ' net index
         WriteName(writer, "Format")
         WriteName(writer, "ByteProperty")
@@ -128,7 +130,7 @@ Friend Class PackageBuilder
 
         writer.Write(2)
         For Each size In {8, 4}
-            Dim data = New Byte(size * size \ 2 - 1) {}
+            Dim data = Enumerable.Repeat(fill, size * size \ 2).ToArray()
             writer.Write(If(separateOffset >= 0, 1UI, 0UI)) ' bulk flags: in a separate file or in the package
             writer.Write(data.Length)
             writer.Write(data.Length)
