@@ -7,6 +7,7 @@ Namespace Adapters
     ''' </summary>
     Public Interface IObjectExportAdapter
         ReadOnly Property ObjectId As ObjectId
+        ReadOnly Property ObjectName As String
         ReadOnly Property ClassName As String
         ''' <summary>Where the object's data lies in the package.</summary>
         ReadOnly Property SerializedData As SerializedData
@@ -38,7 +39,7 @@ Namespace Adapters
 
         Public ReadOnly Property ClassIndex As Integer
         Public ReadOnly Property OuterIndex As Integer
-        Public ReadOnly Property ObjectName As String
+        Public ReadOnly Property ObjectName As String Implements IObjectExportAdapter.ObjectName
         Public ReadOnly Property SerializedData As SerializedData Implements IObjectExportAdapter.SerializedData
         ''' <summary>Set once the whole export table is read.</summary>
         Public Property ClassName As String Implements IObjectExportAdapter.ClassName

@@ -28,15 +28,13 @@ Namespace Adapters
 
         ''' <summary>
         ''' The object of an export, read from the package. Throws NotSupportedException for a class
-        ''' the stand-in cannot read yet (materials, meshes).
+        ''' the stand-in cannot read yet (meshes).
         ''' </summary>
         Function GetObject(export As IObjectExportAdapter) As IObjectAdapter
         Function GetTextures() As IEnumerable(Of ITexture2DAdapter)
         ''' <summary>The textures whose Id is one of ids.</summary>
         Function GetTextures(ids As String()) As IEnumerable(Of ITexture2DAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetMaterials() As IEnumerable(Of IMaterialAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter)
         ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter)
@@ -44,17 +42,45 @@ Namespace Adapters
         Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter)
         ''' <summary>Forgets the objects read so far.</summary>
         Sub ClearCache()
+        ''' <summary>
+        ''' The path name of the export or import at an object index, "None" for 0, Nothing for an
+        ''' index outside the tables.
+        ''' </summary>
+        Function GetObjectReferenceString(index As Integer) As String
     End Interface
 
     ''' <summary>
-    ''' A package's name table.
+    ''' Gives the text of name table entries.
+    ''' </summary>
+    Public Interface INameProvider
+        Function HasIndex(index As Integer) As Boolean
+        Function GetName(index As Integer) As String
+    End Interface
+
+    ''' <summary>
+    ''' A package's name table; it is its own name provider.
     ''' </summary>
     Public NotInheritable Class NameTable
+        Implements INameProvider
 
         Friend Sub New(names As IReadOnlyList(Of String))
             Me.Names = names
         End Sub
 
         Public ReadOnly Property Names As IReadOnlyList(Of String)
+
+        Public ReadOnly Property NameProvider As INameProvider
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public Function HasIndex(index As Integer) As Boolean Implements INameProvider.HasIndex
+            Return index >= 0 AndAlso index < Names.Count
+        End Function
+
+        Public Function GetName(index As Integer) As String Implements INameProvider.GetName
+            Return Names(index)
+        End Function
     End Class
 End Namespace

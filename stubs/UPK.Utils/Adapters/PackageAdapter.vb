@@ -95,11 +95,16 @@ Namespace Adapters
             Select Case _objectDescriptors.GetKind(export.ClassName)
                 Case ObjectKind.Texture2D
                     adapter = New Texture2DAdapter(export)
+                Case ObjectKind.Material
+                    adapter = New MaterialAdapter(export)
+                Case ObjectKind.MaterialInstanceConstant
+                    adapter = New MaterialInstanceConstantAdapter(export)
                 Case ObjectKind.Other
                     adapter = New ObjectAdapter(export)
                 Case Else
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
+            adapter.Package = Me
             Using reader = _package.CreateDataReader(export.SerializedData.Offset)
                 adapter.Read(reader, _package.Profile)
             End Using
@@ -119,11 +124,11 @@ Namespace Adapters
         End Function
 
         Public Function GetMaterials() As IEnumerable(Of IMaterialAdapter) Implements IPackageAdapter.GetMaterials
-            Return GetNotSupported(Of IMaterialAdapter)(ObjectKind.Material, "Materials")
+            Return GetExports(ObjectKind.Material).Select(Function(x) CType(GetObject(x), IMaterialAdapter)).ToList()
         End Function
 
         Public Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter) Implements IPackageAdapter.GetMaterialInstanceConstants
-            Return GetNotSupported(Of IMaterialInstanceConstantAdapter)(ObjectKind.MaterialInstanceConstant, "Material instance constants")
+            Return GetExports(ObjectKind.MaterialInstanceConstant).Select(Function(x) CType(GetObject(x), IMaterialInstanceConstantAdapter)).ToList()
         End Function
 
         Public Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter) Implements IPackageAdapter.GetStaticMeshes
@@ -137,6 +142,13 @@ Namespace Adapters
         Public Sub ClearCache() Implements IPackageAdapter.ClearCache
             _objects.Clear()
         End Sub
+
+        Public Function GetObjectReferenceString(index As Integer) As String Implements IPackageAdapter.GetObjectReferenceString
+            If index = 0 Then Return "None"
+            If index > 0 AndAlso index <= ObjectExports.Count Then Return ObjectExports(index - 1).ObjectId.ToString()
+            If index < 0 AndAlso -index <= ObjectImports.Count Then Return ObjectImports(-index - 1).Name
+            Return Nothing
+        End Function
 
         Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
             Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)

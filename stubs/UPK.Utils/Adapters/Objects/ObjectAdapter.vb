@@ -1,19 +1,21 @@
 ' Stands in for the maker's UPK.Utils library.
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Linq
+Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
 Namespace Adapters.Objects
     ''' <summary>
     ''' Reads an object's net index and property tags; a class with its own data reads the rest in
-    ''' ReadClassData. Of the property values it keeps the names (NameProperty and ByteProperty
-    ''' holding an enum value).
+    ''' ReadClassData. The bytes after the properties are kept, so Write can write the object again.
     ''' </summary>
     Friend Class ObjectAdapter
         Implements IObjectAdapter
 
-        Private ReadOnly _nameValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private _netIndex As Integer
+        Private _classData As Byte()
 
         Public Sub New(exportObject As IObjectExportAdapter)
             If exportObject Is Nothing Then Throw New ArgumentNullException(NameOf(exportObject))
@@ -22,6 +24,16 @@ Namespace Adapters.Objects
 
         Public ReadOnly Property ExportObject As IObjectExportAdapter Implements IObjectAdapter.ExportObject
         Public ReadOnly Property ExtraDataSize As Long Implements IObjectAdapter.ExtraDataSize
+        Public ReadOnly Property Properties As ObjectPropertyCollection Implements IObjectAdapter.Properties
+        ''' <summary>Set by the package adapter before Read; the properties' names and references need it.</summary>
+        Friend Property Package As IPackageAdapter
+
+        Public ReadOnly Property SerializedDataSize As Long Implements IObjectAdapter.SerializedDataSize
+            Get
+                Return If(_classData Is Nothing, 0, _classData.Length)
+            End Get
+        End Property
+
         Protected ReadOnly Property IsRead As Boolean
 
         Public ReadOnly Property Id As String Implements IObjectAdapter.Id
@@ -35,57 +47,53 @@ Namespace Adapters.Objects
             If profile Is Nothing Then Throw New ArgumentNullException(NameOf(profile))
 
             Dim dataEnd = reader.BaseStream.Position + ExportObject.SerializedData.Size
-            _nameValues.Clear()
-            reader.ReadInt32() ' net index
-            ReadProperties(reader, dataEnd)
+            _netIndex = reader.ReadInt32()
+            _Properties = ReadProperties(reader, dataEnd, Package, profile, Id)
+            Dim propertiesEnd = reader.BaseStream.Position
             ReadClassData(reader, profile)
 
             Dim position = reader.BaseStream.Position
             If position > dataEnd Then Throw New InvalidDataException($"{Id}: reading went {position - dataEnd} bytes past the end of the object's data.")
             _ExtraDataSize = dataEnd - position
+            reader.BaseStream.Position = propertiesEnd
+            _classData = reader.ReadBytes(CInt(dataEnd - propertiesEnd))
+            reader.BaseStream.Position = position
             _IsRead = True
         End Sub
+
+        Public Sub Write(writer As BinaryWriter) Implements IObjectAdapter.Write
+            If Not IsRead Then Throw New InvalidOperationException($"{Id} is not read.")
+            writer.Write(_netIndex)
+            Properties.Write(writer)
+            writer.Write(_classData)
+        End Sub
+
+        Public Function GetScannedExtraData() As IEnumerable(Of IScannedExtraData) Implements IObjectAdapter.GetScannedExtraData
+            If Not IsRead Then Throw New InvalidOperationException($"{Id} is not read.")
+            Dim start = _classData.Length - CInt(ExtraDataSize)
+            Dim result As New List(Of IScannedExtraData)
+            For offset = start To _classData.Length - 4 Step 4
+                result.Add(New ScannedExtraData(ExportObject.SerializedData.Size - _classData.Length + offset, _classData, offset, Package))
+            Next
+            Return result
+        End Function
 
         ''' <summary>Reads the data that the object's class adds after the properties.</summary>
         Protected Overridable Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
         End Sub
 
-        ''' <summary>The value of a NameProperty or enum ByteProperty; Nothing when the object has none.</summary>
+        ''' <summary>The value of a NameProperty or a ByteProperty holding a name; Nothing when the object has none.</summary>
         Protected Function GetNameValue(propertyName As String) As String
-            Dim value As String = Nothing
-            _nameValues.TryGetValue(propertyName, value)
-            Return value
+            Dim value = Properties?.Values.FirstOrDefault(Function(x) String.Equals(x.Name, propertyName, StringComparison.OrdinalIgnoreCase))
+            Return If(TypeOf value Is FObjectNamePropertyAdapter, value.ValueString, Nothing)
         End Function
 
-        Private Sub ReadProperties(reader As PackageReader, dataEnd As Long)
-            Do
-                If reader.BaseStream.Position >= dataEnd Then Throw New InvalidDataException($"{Id}: the properties do not end with None.")
-                Dim name = reader.ReadName()
-                If String.Equals(name, "None", StringComparison.OrdinalIgnoreCase) Then Exit Do
-
-                Dim type = reader.ReadName()
-                Dim size = reader.ReadInt32()
-                reader.ReadInt32() ' array index
-                If String.Equals(type, "StructProperty", StringComparison.OrdinalIgnoreCase) Then
-                    reader.ReadName() ' struct name
-                ElseIf String.Equals(type, "BoolProperty", StringComparison.OrdinalIgnoreCase) Then
-                    reader.ReadByte()
-                ElseIf String.Equals(type, "ByteProperty", StringComparison.OrdinalIgnoreCase) Then
-                    reader.ReadName() ' enum name
-                End If
-                If size < 0 OrElse reader.BaseStream.Position + size > dataEnd Then
-                    Throw New InvalidDataException($"{Id}: property {name} ({size} bytes) does not fit in the object's data.")
-                End If
-
-                Dim isName = size = 8 AndAlso (String.Equals(type, "NameProperty", StringComparison.OrdinalIgnoreCase) OrElse
-                                               String.Equals(type, "ByteProperty", StringComparison.OrdinalIgnoreCase))
-                If isName Then
-                    _nameValues(name) = reader.ReadName()
-                Else
-                    reader.Skip(size)
-                End If
-            Loop
-        End Sub
+        ''' <summary>The items of the array properties whose name ends with nameEnd and whose items are T.</summary>
+        Protected Function GetArrayItems(Of T As FileDataBase)(nameEnd As String) As IEnumerable(Of T)
+            Return Properties.Values.OfType(Of FObjectArrayPropertyAdapterBase(Of T)).
+                Where(Function(x) x.Name.EndsWith(nameEnd, StringComparison.OrdinalIgnoreCase)).
+                SelectMany(Function(x) x.Items).ToList()
+        End Function
 
     End Class
 End Namespace

@@ -2,6 +2,7 @@
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text
+Imports UPK.Utils.Core
 
 Namespace IO.Readers
     ''' <summary>
@@ -44,6 +45,11 @@ Namespace IO.Readers
             End If
             If number > 0 Then Return $"{_names(index)}_{number - 1}"
             Return _names(index)
+        End Function
+
+        ''' <summary>A NameRef as it is stored: the name index and the number (the suffix).</summary>
+        Public Function ReadNameIndex() As UNameIndex
+            Return New UNameIndex With {.NameIndex = ReadInt32(), .Suffix = ReadInt32()}
         End Function
 
         ''' <summary>Moves past count bytes, which must all be in the stream.</summary>

@@ -3,7 +3,7 @@ Imports System.Collections.Generic
 
 Namespace Adapters.Objects.Materials
     ''' <summary>
-    ''' A Material object. The stand-in reads no materials yet (PackageAdapter.GetMaterials throws).
+    ''' A Material object (see MaterialAdapter for what the stand-in reads).
     ''' </summary>
     Public Interface IMaterialAdapter
         Inherits IObjectAdapter

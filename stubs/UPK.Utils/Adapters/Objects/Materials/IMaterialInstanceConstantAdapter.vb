@@ -3,8 +3,8 @@ Imports System.Collections.Generic
 
 Namespace Adapters.Objects.Materials
     ''' <summary>
-    ''' A MaterialInstanceConstant object. The stand-in reads none yet
-    ''' (PackageAdapter.GetMaterialInstanceConstants throws).
+    ''' A MaterialInstanceConstant object (see MaterialInstanceConstantAdapter for what the
+    ''' stand-in reads).
     ''' </summary>
     Public Interface IMaterialInstanceConstantAdapter
         Inherits IObjectAdapter
