@@ -18,12 +18,12 @@ Public MustInherit Class PropertyViewModelBase
             ByVal parent As IPropertyInfo)
         _value = value
         ' PropInfo is built here and never cleared, so it stays usable after OnDispose.
-        _propInfo = New PropertyInfo(value.TagName, value.TagType, parent)
+        _propInfo = New PropertyInfo(value.Name, value.TagType, parent)
     End Sub
 
     Public Overridable ReadOnly Property TagName As String
         Get
-            Return _value.TagName
+            Return _value.Name
         End Get
     End Property
 

@@ -60,7 +60,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
         Public ReadOnly Property EditValueCommand As ICommand = New AsyncRelayCommand(AddressOf SelectValueNameCommandExecuteAsync)
 
         Private Async Function SelectTypeNameCommandExecuteAsync() As Task
-            Dim selectNames As MainViewModel = _dialogService.CreateSelectNameViewModel(_typeNameIndex, _typeSuffix)
+            Dim selectNames = _dialogService.CreateSelectNameViewModel(_typeNameIndex, _typeSuffix)
             Await _dialogService.ShowDialogAsync(selectNames)
             ' A cancelled dialog or one closed with nothing selected leaves the index, suffix,
             ' text and dirty flag as they were.
@@ -79,7 +79,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
         Public ReadOnly Property TypeString As String
 
         Private Async Function SelectValueNameCommandExecuteAsync() As Task
-            Dim selectNames As MainViewModel = _dialogService.CreateSelectNameViewModel(_valueNameIndex, _valueSuffix)
+            Dim selectNames = _dialogService.CreateSelectNameViewModel(_valueNameIndex, _valueSuffix)
             Await _dialogService.ShowDialogAsync(selectNames)
             If Not selectNames.IsCancelled AndAlso selectNames.SelectedItem IsNot Nothing Then
 

@@ -54,7 +54,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
 
         Public ReadOnly Property EditCommand As ICommand = New AsyncRelayCommand(AddressOf SelectNameCommandExecuteAsync)
         Private Async Function SelectNameCommandExecuteAsync() As Task
-            Dim selectNames As MainViewModel = _dialogService.CreateSelectNameViewModel(_nameIndex, _suffix)
+            Dim selectNames = _dialogService.CreateSelectNameViewModel(_nameIndex, _suffix)
             Await _dialogService.ShowDialogAsync(selectNames)
             ' Cancelling, or closing with no selected item, keeps the old index, suffix and text,
             ' and does not mark the editor dirty.

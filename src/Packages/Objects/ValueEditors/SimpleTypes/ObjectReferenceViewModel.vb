@@ -35,7 +35,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
             _package = package
             _dialogService = dialogService
             _reference = value.Value.Index
-            _IsNull = value.Index = 0
+            _IsNull = _reference = 0
             ValueString = value.ToString
         End Sub
 
@@ -47,7 +47,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
 
         Public ReadOnly Property EditCommand As ICommand = New AsyncRelayCommand(AddressOf SelectNameCommandExecuteAsync)
         Private Async Function SelectNameCommandExecuteAsync() As Task
-            Dim selectObjectReference As MainViewModel = _dialogService.CreateSelectObjectReferenceViewModel(_reference, _typeFilter)
+            Dim selectObjectReference = _dialogService.CreateSelectObjectReferenceViewModel(_reference, _typeFilter)
             Await _dialogService.ShowDialogAsync(selectObjectReference)
             ' Only cancellation is checked. Any value the dialog returns is accepted, including 0.
             If Not selectObjectReference.IsCancelled Then

@@ -15,7 +15,7 @@ Namespace Packages.Objects.ValueEditors.Structures
             Dim count As Integer = value.Values.Count
             For i = 0 To count - 1
                 Dim prop As FObjectPropertyAdapterBase = value.Values.ElementAtOrDefault(i)
-                Dim vm As Properties.PropertyViewModelBase = Properties.PropertyFactory.Create(prop, parent, dialogService, propertyDisplayer)
+                Dim vm As Properties.PropertyViewModelBase = UPK.Explorer.Packages.Objects.Properties.PropertyFactory.Create(prop, parent, dialogService, propertyDisplayer)
                 _properties.Add(New IndexedEditableValueViewModel(prop.Name, i, count, vm, vm.ShowName))
             Next
             _saveAction = saveAction

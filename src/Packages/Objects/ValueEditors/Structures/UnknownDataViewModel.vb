@@ -22,15 +22,15 @@ Namespace Packages.Objects.ValueEditors.Structures
             ' object reference; an empty result means it is not one. Other lengths besides 8 are
             ' shown only as hex.
             If ByteCount = 4 Then
-                _IntValue = BitConverter.ToInt32(value)
+                _IntValue = BitConverter.ToInt32(value, 0)
                 _ObjectReferenceName = package.GetObjectReferenceString(IntValue)
                 _IsObjectReference = Not String.IsNullOrEmpty(ObjectReferenceName)
             ElseIf ByteCount = 8 Then
                 ' Eight bytes: the first four are a name index, the last four a number. A number
                 ' above zero adds a suffix one lower, so a name "Rock" with number 3 shows
                 ' "Rock_2"; zero adds none.
-                _IntValue = BitConverter.ToInt32(value.Take(4).ToArray())
-                _IntValue2 = BitConverter.ToInt32(value.TakeLast(4).ToArray())
+                _IntValue = BitConverter.ToInt32(value.Take(4).ToArray(), 0)
+                _IntValue2 = BitConverter.ToInt32(value, 4)
 
                 If package.Names.NameProvider.HasIndex(IntValue) Then
                     _Name = package.Names.NameProvider.GetName(IntValue)
