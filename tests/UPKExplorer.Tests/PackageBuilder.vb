@@ -1,15 +1,20 @@
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Linq
 Imports System.Text
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core and the
-''' Texture2D class, and Texture2D exports with a Format property and two mips stored in the package.
+''' Texture2D class, and Texture2D exports with a Format property and two mips stored in the package;
+''' then objects of other classes (one class import each) with the data a test gives.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
     Private ReadOnly _textures As New List(Of (Name As String, Format As String))
+    Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte()))
+
+    Public Property FileVersion As UShort = 868
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -22,6 +27,27 @@ Friend Class PackageBuilder
         Return Me
     End Function
 
+    ''' <summary>An export after the textures (export index = textures + position + 1); its data is net index 0, then data.</summary>
+    Public Function AddObject(name As String, className As String, data As Byte()) As PackageBuilder
+        _objects.Add((name, className, data))
+        Return Me
+    End Function
+
+    ''' <summary>A property tag and its value; extra is the struct or enum name, or a bool's bytes.</summary>
+    Public Function Tag(name As String, type As String, value As Byte(), Optional extra As Object = Nothing) As Byte()
+        Dim header = NameRef(name).Concat(NameRef(type)).Concat(BitConverter.GetBytes(value.Length)).Concat(BitConverter.GetBytes(0))
+        Return header.Concat(If(TypeOf extra Is String, NameRef(CStr(extra)), If(CType(extra, Byte()), {}))).Concat(value).ToArray()
+    End Function
+
+    ''' <summary>The tags, then None.</summary>
+    Public Function Properties(ParamArray tags As Byte()()) As Byte()
+        Return tags.SelectMany(Function(x) x).Concat(NameRef("None")).ToArray()
+    End Function
+
+    Public Function NameRef(name As String, Optional number As Integer = 0) As Byte()
+        Return BitConverter.GetBytes(NameIndex(name)).Concat(BitConverter.GetBytes(number)).ToArray()
+    End Function
+
     Public Sub Write(file As FileInfo)
         For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat"}
             NameIndex(name)
@@ -30,11 +56,15 @@ Friend Class PackageBuilder
             NameIndex(texture.Name)
             NameIndex(texture.Format)
         Next
+        Dim classes = _objects.Select(Function(x) x.ClassName).Distinct().ToList()
+        For Each name In _objects.Select(Function(x) x.Name).Concat(classes)
+            NameIndex(name)
+        Next
 
         Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
             ' Summary; the offsets are written again once known.
             writer.Write(&H9E2A83C1UI)
-            writer.Write(CUShort(868))
+            writer.Write(FileVersion)
             writer.Write(CUShort(0))
             writer.Write(0) ' header size
             WriteFString(writer, "None")
@@ -44,7 +74,7 @@ Friend Class PackageBuilder
             writer.Write(0) ' depends offset
             writer.Write(New Byte(15) {}) ' GUID
             writer.Write(1) ' one generation
-            writer.Write(_textures.Count)
+            writer.Write(_textures.Count + _objects.Count)
             writer.Write(_names.Count)
             writer.Write(0)
             writer.Write(0) ' engine version
@@ -61,6 +91,9 @@ Friend Class PackageBuilder
             Dim importOffset = CInt(stream.Position)
             WriteImport(writer, "Core", "Package", 0, "Core") ' -1
             WriteImport(writer, "Core", "Class", -1, "Texture2D") ' -2
+            For Each className In classes
+                WriteImport(writer, "Core", "Class", -1, className) ' -3 ...
+            Next
 
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
@@ -68,13 +101,19 @@ Friend Class PackageBuilder
                 WriteTexture(writer, texture.Format)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
+            For Each item In _objects
+                serialData.Add((CInt(stream.Position), item.Data.Length + 4))
+                writer.Write(0) ' net index
+                writer.Write(item.Data)
+            Next
 
             Dim exportOffset = CInt(stream.Position)
-            For i = 0 To _textures.Count - 1
-                writer.Write(-2) ' class: the Texture2D import
+            Dim exports = _textures.Select(Function(x) (x.Name, -2)).Concat(_objects.Select(Function(x) (x.Name, -3 - classes.IndexOf(x.ClassName)))).ToList()
+            For i = 0 To exports.Count - 1
+                writer.Write(exports(i).Item2) ' class: its import
                 writer.Write(0) ' super
                 writer.Write(0) ' outer
-                WriteName(writer, _textures(i).Name)
+                WriteName(writer, exports(i).Name)
                 writer.Write(0) ' archetype
                 writer.Write(0UL) ' object flags
                 writer.Write(serialData(i).Size)
@@ -86,7 +125,7 @@ Friend Class PackageBuilder
             Next
 
             stream.Position = tablesAt
-            For Each value In {_names.Count, nameOffset, _textures.Count, exportOffset, 2, importOffset}
+            For Each value In {_names.Count, nameOffset, exports.Count, exportOffset, 2 + classes.Count, importOffset}
                 writer.Write(value)
             Next
 
