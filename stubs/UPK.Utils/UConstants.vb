@@ -24,6 +24,10 @@ Public NotInheritable Class UConstants
     Public Const MipmapErrorStorageName As String = "Mipmap error"
     Public Const SubmipStorageName As String = "Submip"
 
+    ' Texture packs: the TFC files and the mapping file.
+    Public Const TFCExtension As String = ".tfc"
+    Public Const TFCMappingExtension As String = ".tpf"
+
     Private Sub New()
     End Sub
 

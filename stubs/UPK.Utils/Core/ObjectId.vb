@@ -17,5 +17,12 @@ Namespace Core
             Return _pathName
         End Function
 
+        ''' <summary>The path name, as ToString gives it.</summary>
+        Public ReadOnly Property Id As String
+            Get
+                Return _pathName
+            End Get
+        End Property
+
     End Class
 End Namespace

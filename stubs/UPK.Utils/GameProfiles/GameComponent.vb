@@ -24,6 +24,12 @@ Namespace GameProfiles
         Public ReadOnly Property IsDLC As Boolean Implements IGameComponent.IsDLC
         Public ReadOnly Property PackageFolder As IPackageFolder Implements IGameComponent.PackageFolder
 
+        Public ReadOnly Property TFCMappingFileName As String Implements IGameComponent.TFCMappingFileName
+            Get
+                Return If(IsDLC, "TexturePack_" & PackageFolder.Directory.Name, "TexturePack")
+            End Get
+        End Property
+
         Public Function GetPackageFiles() As IEnumerable(Of FileInfo) Implements IGameComponent.GetPackageFiles
             Dim folder = PackageFolder.Directory
             If Not folder.Exists Then Return Enumerable.Empty(Of FileInfo)()

@@ -14,7 +14,7 @@ Namespace GameProfiles
     ''' </summary>
     Public Module GameProfileReader
 
-        Private Const ProfileFileName As String = "GameProfile.xml"
+        Friend Const ProfileFileName As String = "GameProfile.xml"
         Private ReadOnly _objectDescriptors As New ObjectDescriptorTable()
 
         Public ReadOnly Property ObjectDescriptors As ObjectDescriptorTable

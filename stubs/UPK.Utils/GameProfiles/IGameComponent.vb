@@ -13,6 +13,11 @@ Namespace GameProfiles
         ''' <summary>The base game's: the profile's folder (or the unknown game's); a DLC's: its Folder.</summary>
         ReadOnly Property PackageFolder As IPackageFolder
         ''' <summary>
+        ''' The name, without extension, of the component's texture pack mapping file and of the
+        ''' pack's own TFC: TexturePack for the base game, TexturePack_&lt;DLC folder name&gt; for a DLC.
+        ''' </summary>
+        ReadOnly Property TFCMappingFileName As String
+        ''' <summary>
         ''' The .upk files in the package folder and below, by path; files the profile excludes and
         ''' those in the folder of another component inside this one are left out.
         ''' </summary>

@@ -23,6 +23,8 @@ Namespace Packages
         Friend Property ImportOffset As Integer
         Friend Property CompressionFlags As UInteger
         Friend Property CompressedChunkCount As Integer
+        ''' <summary>Always False: the plain layout has no bulk data table.</summary>
+        Public ReadOnly Property HasBulkDataTable As Boolean
 
         ''' <summary>Reads the summary from the start of the reader's stream.</summary>
         Friend Shared Function Read(reader As PackageReader) As PackageSummary

@@ -110,6 +110,7 @@ Namespace Adapters.Objects.Textures
 
         Protected Overrides Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
             _mipmaps.Clear()
+            _MipsStart = reader.BaseStream.Position
             _EncodingProfile = New TextureEncodingProfile(profile.Platform)
             Dim count = reader.ReadInt32()
             If count < 0 OrElse count > 32 Then Throw New InvalidDataException($"{Id}: {count} mips.")
@@ -129,6 +130,7 @@ Namespace Adapters.Objects.Textures
                 If sizeX < 0 OrElse sizeY < 0 Then Throw New InvalidDataException($"{Id}: mip {i} is {sizeX}x{sizeY}.")
                 _mipmaps.Add(New Mipmap(flags, elementCount, sizeOnDisk, offset, dataPosition, CUInt(sizeX), CUInt(sizeY), _packageFile, GetNameValue("TextureFileCacheName")))
             Next
+            _MipsEnd = reader.BaseStream.Position
         End Sub
 
     End Class
