@@ -1,5 +1,6 @@
 Imports System.Configuration
 Imports System.IO
+Imports UPK.Explorer.Repositories
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Core
 Imports UPK.Utils.GameProfiles
@@ -8,6 +9,8 @@ Namespace Utils
 ''' <summary>
 ''' The workspace folder and mode, read once from the appSettings of App.config ("WorkspaceFolder",
 ''' "Mode"). Without a folder setting the workspace is "Workspace" under the user's documents.
+''' Each game component has its folder in it, with Import\Textures for the DDS files that replace
+''' textures and Export for what the program writes.
 ''' </summary>
 Public NotInheritable Class Workspace
 
@@ -26,6 +29,9 @@ Public NotInheritable Class Workspace
             End If
             Return New DirectoryInfo(Environment.ExpandEnvironmentVariables(path))
         End Function)
+
+    ''' <summary>The DDS files of each import folder listed so far, by file name without extension.</summary>
+    Private Shared ReadOnly _importFiles As New Concurrent.ConcurrentDictionary(Of String, IDictionary(Of String, FileInfo))(StringComparer.OrdinalIgnoreCase)
 
     Private Sub New()
     End Sub
@@ -49,6 +55,47 @@ Public NotInheritable Class Workspace
     Public Shared Function GetExportTextureFileInfo(gameComponent As IGameComponent, objectId As ObjectId, pixelFormat As UPixelFormat) As FileInfo
         If objectId Is Nothing Then Throw New ArgumentNullException(NameOf(objectId))
         Return New FileInfo(Path.Combine(GetComponentFolderPath(gameComponent), "Export", "Textures", pixelFormat.ToString(), ToFileName(objectId.ToString()) & ".dds"))
+    End Function
+
+    ''' <summary>
+    ''' The DDS files in the component's Import\Textures folder and below that replace textures of
+    ''' the repository, by texture id: a file's name is the id as GetExportTextureFileInfo writes it;
+    ''' of two files for one id, the first by path counts. A folder is listed once, until Clear.
+    ''' </summary>
+    Public Shared Function GetImportTextures(gameComponent As IGameComponent, textureRepository As ITextureRepository) As IDictionary(Of String, FileInfo)
+        If textureRepository Is Nothing Then Throw New ArgumentNullException(NameOf(textureRepository))
+        Dim files = _importFiles.GetOrAdd(Path.Combine(GetComponentFolderPath(gameComponent), "Import", "Textures"), AddressOf GetDDSFiles)
+        Dim result As New Dictionary(Of String, FileInfo)(StringComparer.OrdinalIgnoreCase)
+        For Each texture In textureRepository.IdentifiedTextures
+            Dim file As FileInfo = Nothing
+            If files.TryGetValue(ToFileName(texture.Id), file) Then result(texture.Id) = file
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Forgets the import folders listed so far, so that files added or removed since are seen.</summary>
+    Public Shared Sub Clear()
+        _importFiles.Clear()
+    End Sub
+
+    ''' <summary>Export\Packages in the component's folder.</summary>
+    Public Shared Function GetExportPackageFolderPath(gameComponent As IGameComponent) As String
+        Return Path.Combine(GetComponentFolderPath(gameComponent), "Export", "Packages")
+    End Function
+
+    ''' <summary>Export\TexturePack in the component's folder: the texture pack's files.</summary>
+    Public Shared Function GetExportTexturePackFolderPath(gameComponent As IGameComponent) As String
+        Return Path.Combine(GetComponentFolderPath(gameComponent), "Export", "TexturePack")
+    End Function
+
+    Private Shared Function GetDDSFiles(folderPath As String) As IDictionary(Of String, FileInfo)
+        Dim result As New Dictionary(Of String, FileInfo)(StringComparer.OrdinalIgnoreCase)
+        If Not Directory.Exists(folderPath) Then Return result
+        For Each file In New DirectoryInfo(folderPath).GetFiles("*.dds", SearchOption.AllDirectories).OrderBy(Function(x) x.FullName, StringComparer.OrdinalIgnoreCase)
+            Dim name = Path.GetFileNameWithoutExtension(file.Name)
+            If Not result.ContainsKey(name) Then result.Add(name, file)
+        Next
+        Return result
     End Function
 
     ''' <summary>
