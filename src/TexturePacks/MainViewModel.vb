@@ -33,8 +33,8 @@ Public Class MainViewModel
 	Private ReadOnly _closeAction As Action
 	Private _packageNames As IEnumerable(Of String)
 	Private _canExport As Boolean
-	Private _packageExportDirectory As IO.DirectoryInfo
-	Private _texturePackExportDirectory As IO.DirectoryInfo
+	Private _packageExportDirectory As System.IO.DirectoryInfo
+	Private _texturePackExportDirectory As System.IO.DirectoryInfo
 	Private _textureExports As New Dictionary(Of String, TextureExport)
 #End Region
 
@@ -121,7 +121,7 @@ Public Class MainViewModel
 	''' </summary>
 	Private Class TextureExport
 		Property Key As String
-		Property DDSFileInfo As IO.FileInfo
+		Property DDSFileInfo As System.IO.FileInfo
 		Property Texture As ITexture2DAdapter
 		Property PackageFolder As IPackageFolder
 	End Class
@@ -168,12 +168,12 @@ Public Class MainViewModel
 				End If
 				Busyness.SetBusyness("Refreshing...")
 			End If
-			Dim textureFiles As IDictionary(Of String, IO.FileInfo) = Workspace.GetImportTextures(_gameComponent, _repoProvider.TextureRepository)
+			Dim textureFiles As IDictionary(Of String, System.IO.FileInfo) = Workspace.GetImportTextures(_gameComponent, _repoProvider.TextureRepository)
 			Dim importInfos As New Dictionary(Of String, TextureImportInfo)
 			Dim packageImportInfos As New Dictionary(Of String, String)
 			' Progress is counted in packages, not textures.
 			Busyness.SetBusyness("Analyzing packages...", _allPackages.Count)
-			Dim textureExports As New Dictionary(Of String, IO.FileInfo)
+			Dim textureExports As New Dictionary(Of String, System.IO.FileInfo)
 			For i = 0 To _allPackages.Count - 1
 				Dim package = _allPackages(i)
 				Dim added = False
@@ -227,8 +227,8 @@ Public Class MainViewModel
 			End If
 			_packageNames = _packages.Select(Function(x) x.FileInfo.Name).ToArray
 			_canExport = _packages.Any
-			_packageExportDirectory = New IO.DirectoryInfo(Workspace.GetExportPackageFolderPath(_gameComponent))
-			_texturePackExportDirectory = New IO.DirectoryInfo(Workspace.GetExportTexturePackFolderPath(_gameComponent))
+			_packageExportDirectory = New System.IO.DirectoryInfo(Workspace.GetExportPackageFolderPath(_gameComponent))
+			_texturePackExportDirectory = New System.IO.DirectoryInfo(Workspace.GetExportTexturePackFolderPath(_gameComponent))
 			' OrderBy on Not HasError puts False first, so textures with errors are listed at the
 			' top, then sorted by key.
 			LoadItems(importInfos.Select(Function(x) New DDSSummaryViewModel(x.Key, x.Value)).OrderBy(Function(x) Not x.HasError).ThenBy(Function(x) x.Key).ToArray)
@@ -286,7 +286,7 @@ Public Class MainViewModel
 			' packed.
 			If (Not Busyness.IsCancelling AndAlso textureEntries.Any) Then
 				Busyness.SetBusyness("Writing mapping file...")
-				Dim mapPath As String = IO.Path.Combine(_texturePackExportDirectory.FullName, $"{_gameComponent.TFCMappingFileName}{UConstants.TFCMappingExtension}")
+				Dim mapPath As String = System.IO.Path.Combine(_texturePackExportDirectory.FullName, $"{_gameComponent.TFCMappingFileName}{UConstants.TFCMappingExtension}")
 				Dim wFile As New MappingFile(mapPath, textureEntries, MappingFile.CurrentVersion)
 				wFile.Write()
 			End If
@@ -346,11 +346,11 @@ Public Class MainViewModel
 			Next
 			Busyness.SetBusyness("Updating package")
 			Dim fInfo = package.FileInfo
-			Dim fName = IO.Path.GetFileNameWithoutExtension(fInfo.FullName)
+			Dim fName = System.IO.Path.GetFileNameWithoutExtension(fInfo.FullName)
 			' For a package Foo.upk, the copy is Foo_copy.upk in the same folder. An existing copy
 			' is deleted and replaced.
 			copyPath = $"{fInfo.DirectoryName}\{fName}_copy{fInfo.Extension}"
-			Dim nInfo As New IO.FileInfo(copyPath)
+			Dim nInfo As New System.IO.FileInfo(copyPath)
 			If (nInfo.Exists) Then nInfo.Delete()
 			' The changes are written only to the copy path, not to the package's own file.
 			package.Updater.UpdateTextures(textureFileUpdates)

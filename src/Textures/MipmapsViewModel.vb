@@ -1,4 +1,3 @@
-Imports UPK.Presentation
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.ExternalStorages
 
@@ -7,13 +6,11 @@ Namespace Textures
     ''' The mips of a texture, each with its image data; the selected mip shows its image.
     ''' </summary>
     Public Class MipmapsViewModel
-        Inherits ViewModelBase
+        Inherits MipmapListViewModel
 
         Private ReadOnly _texture As ITexture2DAdapter
         Private ReadOnly _externalStorageResolver As IExternalStorageResolver
         Private ReadOnly _showMD5 As Boolean
-        Private ReadOnly _items As New List(Of MipMaps.MainViewModel)
-        Private _selectedItem As MipMaps.MainViewModel
 
         ''' <param name="showMD5">Shows each mip's checksum (in Development mode).</param>
         Public Sub New(texture As ITexture2DAdapter, externalStorageResolver As IExternalStorageResolver, showMD5 As Boolean)
@@ -24,26 +21,6 @@ Namespace Textures
             _externalStorageResolver = externalStorageResolver
             _showMD5 = showMD5
         End Sub
-
-        Public ReadOnly Property Items As IEnumerable(Of MipMaps.MainViewModel)
-            Get
-                Return _items
-            End Get
-        End Property
-
-        ''' <summary>The selected mip loads its image.</summary>
-        Public Property SelectedItem As MipMaps.MainViewModel
-            Get
-                Return _selectedItem
-            End Get
-            Set(value As MipMaps.MainViewModel)
-                If Not ReferenceEquals(value, _selectedItem) Then
-                    _selectedItem = value
-                    _selectedItem?.Load()
-                    OnPropertyChanged(NameOf(SelectedItem))
-                End If
-            End Set
-        End Property
 
         ''' <summary>
         ''' Reads the mips with their image data, up to the first of an unsupported size, and
@@ -59,13 +36,6 @@ Namespace Textures
             Next
             OnPropertyChanged(NameOf(Items))
             SelectedItem = _items.FirstOrDefault(Function(x) Not x.IsEmpty)
-        End Sub
-
-        Protected Overrides Sub OnDispose()
-            _items.ForEach(Sub(x) x.Dispose())
-            _items.Clear()
-            _selectedItem = Nothing
-            MyBase.OnDispose()
         End Sub
 
     End Class

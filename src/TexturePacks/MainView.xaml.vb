@@ -1,0 +1,5 @@
+Namespace TexturePacks
+    Partial Public Class MainView
+
+    End Class
+End Namespace
