@@ -85,7 +85,7 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         ' change together.
         If isSinglePackage Then createTexturePackTabHeader = "Inject textures"
         _tabItems.Add(New TabItemViewModel(createTexturePackTabHeader, Function()
-                                                                           Dim vm As New UPK.Explorer.TexturePacks.MainViewModel(isSinglePackage, packages, gameComponent, textureRepo, dialogDisplayer)
+                                                                           Dim vm As New UPK.Explorer.TexturePacks.MainViewModel(isSinglePackage, packages, gameComponent, New Services.TextureRepositoryProvider(textureRepo), dialogDisplayer, AddressOf Close)
                                                                            vm.Initialize()
                                                                            Return vm
                                                                        End Function))

@@ -27,6 +27,16 @@ Public Class TextureRepositoryProvider
         _checkMode = checkMode
     End Sub
 
+    ''' <summary>
+    ''' The provider of a repository that is already loaded.
+    ''' </summary>
+    Public Sub New(textureRepository As ITextureRepository)
+        If textureRepository Is Nothing Then Throw New ArgumentNullException(NameOf(textureRepository))
+
+        _TextureRepository = textureRepository
+        _IsLoaded = True
+    End Sub
+
     Public ReadOnly Property IsLoaded As Boolean Implements ITextureRepositoryProvider.IsLoaded
     Public ReadOnly Property TextureRepository As ITextureRepository Implements ITextureRepositoryProvider.TextureRepository
 
