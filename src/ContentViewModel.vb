@@ -91,11 +91,17 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
                                                                        End Function))
         ' This compares enum values, so the edit tab appears in Managing mode and in any mode
         ' ordered after it.
-        If Workspace.Mode >= Workspace.WorkspaceMode.Managing Then
+        If Workspace.Mode >= Mode.Managing Then
             Dim editPackagesTabHeader As String = "Edit packages"
             If isSinglePackage Then editPackagesTabHeader = "Edit package"
             _tabItems.Add(New TabItemViewModel(editPackagesTabHeader, Function() New UPK.Explorer.PackageCollections.MainViewModel(packages)))
         End If
+        _tabItems.Add(New TabItemViewModel("Meshes", Function()
+                                                         Dim vm As New UPK.Explorer.MeshCollections.MainViewModel(packages, gameComponent, isSinglePackage, externalStorageResolver)
+                                                         vm.Initialize()
+                                                         Return vm
+                                                     End Function))
+        _tabItems.Add(New TabItemViewModel("Load order", Function() New UPK.Explorer.PackageLoadOrder.MainViewModel(packages, externalStorageResolver)))
 
         ' The extract tab is always added first, so a tab is always selected after construction.
         SelectedTabItem = _tabItems.FirstOrDefault

@@ -2,10 +2,16 @@ Imports System.IO
 Imports System.Threading.Tasks
 Imports UPK.Explorer.Dialogs
 Imports UPK.Explorer.Reports
+Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
+Imports UPK.Explorer.Utils
 Imports UPK.Presentation
 Imports UPK.Presentation.Dialogs
+Imports UPK.Utils.Adapters
+Imports UPK.Utils.Compressions
+Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
+Imports UPK.Utils.Packages
 
 ''' <summary>
 ''' The main window's commands: each asks for its input in dialogs, then opens its result in a
@@ -20,9 +26,13 @@ Public Class GameContentViewModel
         If dialogDisplayer Is Nothing Then Throw New ArgumentNullException(NameOf(dialogDisplayer))
 
         _dialogDisplayer = dialogDisplayer
+        OpenGameFolderCommand = New AsyncRelayCommand(AddressOf OpenGameFolderCommandExecuteAsync, Function() Not Busyness.IsBusy)
+        OpenPackageCommand = New AsyncRelayCommand(AddressOf OpenPackageCommandExecuteAsync, Function() Not Busyness.IsBusy)
         ScanPackagesCommand = New AsyncRelayCommand(AddressOf ScanPackagesCommandExecuteAsync, Function() Not Busyness.IsBusy)
     End Sub
 
+    Public ReadOnly Property OpenGameFolderCommand As AsyncRelayCommand
+    Public ReadOnly Property OpenPackageCommand As AsyncRelayCommand
     Public ReadOnly Property ScanPackagesCommand As AsyncRelayCommand
 
     Private ReadOnly Property Busyness As IBusynessService
@@ -30,6 +40,126 @@ Public Class GameContentViewModel
             Return ServiceLocator.Instance.GetService(Of IBusynessService)
         End Get
     End Property
+
+    ''' <summary>
+    ''' Folder, game, game component and duplicate-id check are asked in turn; cancelling any of
+    ''' them ends the command.
+    ''' </summary>
+    Private Async Function OpenGameFolderCommandExecuteAsync() As Task
+        Dim folder = PickFolder("Folder of the game")
+        If folder Is Nothing Then Return
+
+        Dim games = UPK.Utils.GameProfiles.GetGames(Nothing, folder, True, Workspace.Mode = Mode.Development)
+        Dim gameDialog As New SelectGameComponentViewModel(games.Select(Function(x) x.Components(0)), True)
+        Await _dialogDisplayer.ShowDialogAsync(gameDialog)
+        If gameDialog.IsCancelled Then Return
+
+        Dim componentDialog As New SelectGameComponentViewModel(gameDialog.SelectedComponent.Value.Game.Components, False)
+        Await _dialogDisplayer.ShowDialogAsync(componentDialog)
+        If componentDialog.IsCancelled Then Return
+
+        Dim checkDialog As New SelectDuplicateIdCheckViewModel()
+        Await _dialogDisplayer.ShowDialogAsync(checkDialog)
+        If checkDialog.IsCancelled Then Return
+
+        Using content = Await OpenGameComponentAsync(componentDialog.SelectedComponent.Value, checkDialog.GetValue())
+            Await _dialogDisplayer.ShowDialogAsync(content)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Opens the component's packages and loads their texture repository off the UI thread; the
+    ''' packages that cannot be read are left out and listed in an error report.
+    ''' </summary>
+    Public Async Function OpenGameComponentAsync(gameComponent As IGameComponent, checkMode As DuplicateIdCheckMode) As Task(Of ContentViewModel)
+        Dim resolver As New ExternalStorageResolver(gameComponent)
+        Dim errors As New Dictionary(Of String, String)
+        Dim packages As New List(Of IPackageAdapter)
+        Dim provider As New TextureRepositoryProvider(packages, gameComponent, resolver, checkMode)
+
+        Busyness.SetBusyness("Opening packages...")
+        Try
+            Await Task.Run(
+                Sub()
+                    For Each file In gameComponent.GetPackageFiles()
+                        Try
+                            packages.Add(OpenPackage(file, gameComponent, gameComponent.Game.Platform))
+                        Catch ex As Exception
+                            errors(file.FullName) = ex.Message
+                        End Try
+                    Next
+                    For Each item In provider.Load()
+                        errors(item.Key) = item.Value
+                    Next
+                End Sub)
+        Finally
+            Busyness.SetIdleness()
+        End Try
+
+        If errors.Any() Then Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel($"{errors.Count} package(s) not read", "Package", "Error", errors))
+        Return New ContentViewModel(packages, resolver, gameComponent, provider.TextureRepository, _dialogDisplayer)
+    End Function
+
+    ''' <summary>
+    ''' The package's game is the one its profile gives; with none, the platform is asked.
+    ''' </summary>
+    Private Async Function OpenPackageCommandExecuteAsync() As Task
+        Dim fileDialog As New Microsoft.Win32.OpenFileDialog With {.Filter = "Unreal packages (*.upk)|*.upk|All files (*.*)|*.*"}
+        If fileDialog.ShowDialog() <> True Then Return
+        Dim file As New FileInfo(fileDialog.FileName)
+
+        Dim game = UPK.Utils.GameProfiles.GetGames(file, file.Directory, True, Workspace.Mode = Mode.Development).First()
+        Dim platform = game.Platform
+        If game.IsUnknownGame Then
+            Dim platformDialog As New SelectPlatformViewModel()
+            Await _dialogDisplayer.ShowDialogAsync(platformDialog)
+            If platformDialog.IsCancelled Then Return
+            platform = platformDialog.SelectedPlatform
+        End If
+
+        Dim content As ContentViewModel
+        Try
+            content = Await OpenSinglePackageAsync(file, game, platform)
+        Catch ex As Exception
+            Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel("Package not read", "Package", "Error", {New KeyValuePair(Of String, String)(file.FullName, ex.Message)}))
+            Return
+        End Try
+        Using content
+            Await _dialogDisplayer.ShowDialogAsync(content)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Opens the package in the game component whose packages hold it (else the base game) and
+    ''' loads its textures off the UI thread.
+    ''' </summary>
+    Public Async Function OpenSinglePackageAsync(file As FileInfo, game As IGame, platform As Platforms) As Task(Of ContentViewModel)
+        Dim gameComponent = If(game.Components.FirstOrDefault(Function(x) x.GetPackageFiles().Any(Function(f) f.FullName = file.FullName)), game.Components(0))
+        Dim resolver As New ExternalStorageResolver(gameComponent)
+        Dim package As IPackageAdapter = Nothing
+        Dim provider As TextureRepositoryProvider = Nothing
+
+        Busyness.SetBusyness("Opening the package...")
+        Try
+            Await Task.Run(
+                Sub()
+                    package = OpenPackage(file, gameComponent, platform)
+                    provider = New TextureRepositoryProvider({package}, gameComponent, resolver, DuplicateIdCheckMode.None)
+                    Dim item = provider.Load().FirstOrDefault()
+                    If item.Key IsNot Nothing Then Throw New IO.InvalidDataException(item.Value)
+                End Sub)
+        Finally
+            Busyness.SetIdleness()
+        End Try
+
+        Return New ContentViewModel(package, resolver, gameComponent, provider.TextureRepository, _dialogDisplayer)
+    End Function
+
+    Private Shared Function OpenPackage(file As FileInfo, gameComponent As IGameComponent, platform As Platforms) As IPackageAdapter
+        Dim package = UPKPackage.GetPackage(file, gameComponent.PackageFolder)
+        package.ReadHeader(platform, CompressionFlag.LZO)
+        Return New PackageAdapter(package, UPK.Utils.GameProfiles.ObjectDescriptors, gameComponent.Game)
+    End Function
 
     ''' <summary>
     ''' Folder, scan type and platform are asked in turn; cancelling any of them ends the command.

@@ -14,7 +14,7 @@ Namespace Utils
 ''' </summary>
 Public NotInheritable Class Workspace
 
-    Private Shared ReadOnly _mode As New Lazy(Of Mode)(
+    Private Shared _mode As New Lazy(Of Mode)(
         Function()
             Dim value As Mode
             If [Enum].TryParse(ConfigurationManager.AppSettings("Mode"), True, value) Then Return value
@@ -36,10 +36,14 @@ Public NotInheritable Class Workspace
     Private Sub New()
     End Sub
 
-    Public Shared ReadOnly Property Mode As Mode
+    ''' <summary>Set only by the tests, which run in each mode.</summary>
+    Public Shared Property Mode As Mode
         Get
             Return _mode.Value
         End Get
+        Friend Set(value As Mode)
+            _mode = New Lazy(Of Mode)(Function() value)
+        End Set
     End Property
 
     Public Shared ReadOnly Property Folder As DirectoryInfo
