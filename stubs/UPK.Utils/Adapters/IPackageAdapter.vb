@@ -28,7 +28,7 @@ Namespace Adapters
 
         ''' <summary>
         ''' The object of an export, read from the package. Throws NotSupportedException for a class
-        ''' the stand-in cannot read yet (materials, meshes).
+        ''' the stand-in cannot read yet (materials).
         ''' </summary>
         Function GetObject(export As IObjectExportAdapter) As IObjectAdapter
         Function GetTextures() As IEnumerable(Of ITexture2DAdapter)
@@ -38,10 +38,12 @@ Namespace Adapters
         Function GetMaterials() As IEnumerable(Of IMaterialAdapter)
         ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter)
+        ''' <summary>The exports of the StaticMesh class, without reading them.</summary>
+        Function GetStaticMeshObjectExports() As IEnumerable(Of IObjectExportAdapter)
+        ''' <summary>The exports of the skeletal mesh classes, without reading them.</summary>
+        Function GetSkeletalMeshObjectExports() As IEnumerable(Of IObjectExportAdapter)
         ''' <summary>Forgets the objects read so far.</summary>
         Sub ClearCache()
     End Interface

@@ -97,6 +97,10 @@ Namespace Adapters
                     adapter = New Texture2DAdapter(export)
                 Case ObjectKind.Other
                     adapter = New ObjectAdapter(export)
+                Case ObjectKind.StaticMesh
+                    adapter = New StaticMeshAdapter(export, Me)
+                Case ObjectKind.SkeletalMesh
+                    adapter = New SkeletalMeshAdapter(export, Me)
                 Case Else
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
@@ -127,11 +131,19 @@ Namespace Adapters
         End Function
 
         Public Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter) Implements IPackageAdapter.GetStaticMeshes
-            Return GetNotSupported(Of IStaticMeshAdapter)(ObjectKind.StaticMesh, "Static meshes")
+            Return GetStaticMeshObjectExports().Select(Function(x) CType(GetObject(x), IStaticMeshAdapter)).ToList()
         End Function
 
         Public Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter) Implements IPackageAdapter.GetSkeletalMeshes
-            Return GetNotSupported(Of ISkeletalMeshAdapter)(ObjectKind.SkeletalMesh, "Skeletal meshes")
+            Return GetSkeletalMeshObjectExports().Select(Function(x) CType(GetObject(x), ISkeletalMeshAdapter)).ToList()
+        End Function
+
+        Public Function GetStaticMeshObjectExports() As IEnumerable(Of IObjectExportAdapter) Implements IPackageAdapter.GetStaticMeshObjectExports
+            Return GetExports(ObjectKind.StaticMesh)
+        End Function
+
+        Public Function GetSkeletalMeshObjectExports() As IEnumerable(Of IObjectExportAdapter) Implements IPackageAdapter.GetSkeletalMeshObjectExports
+            Return GetExports(ObjectKind.SkeletalMesh)
         End Function
 
         Public Sub ClearCache() Implements IPackageAdapter.ClearCache

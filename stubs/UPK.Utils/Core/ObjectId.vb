@@ -17,5 +17,14 @@ Namespace Core
             Return _pathName
         End Function
 
+        ''' <summary>
+        ''' A file name for the object: its path name, with the characters a file name cannot hold
+        ''' replaced by "_", then extension (with its dot).
+        ''' </summary>
+        Public Function GetFileName(extension As String) As String
+            Dim invalid = System.IO.Path.GetInvalidFileNameChars()
+            Return New String(_pathName.Select(Function(c) If(invalid.Contains(c), "_"c, c)).ToArray()) & extension
+        End Function
+
     End Class
 End Namespace

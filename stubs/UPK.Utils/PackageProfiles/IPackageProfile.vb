@@ -10,6 +10,7 @@ Namespace PackageProfiles
     Public Interface IPackageProfile
         ReadOnly Property Summary As PackageSummary
         ReadOnly Property Platform As Platforms
+        ReadOnly Property Mesh As MeshProfile
     End Interface
 
     Friend NotInheritable Class PackageProfile
@@ -23,5 +24,6 @@ Namespace PackageProfiles
 
         Public ReadOnly Property Summary As PackageSummary Implements IPackageProfile.Summary
         Public ReadOnly Property Platform As Platforms Implements IPackageProfile.Platform
+        Public ReadOnly Property Mesh As New MeshProfile(New ObjectProfile(True), New ObjectProfile(True)) Implements IPackageProfile.Mesh
     End Class
 End Namespace

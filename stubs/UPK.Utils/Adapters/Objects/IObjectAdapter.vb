@@ -1,4 +1,5 @@
 ' Stands in for the maker's UPK.Utils library.
+Imports UPK.Utils.Core
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
@@ -10,6 +11,7 @@ Namespace Adapters.Objects
         ReadOnly Property ExportObject As IObjectExportAdapter
         ''' <summary>The export's path name.</summary>
         ReadOnly Property Id As String
+        ReadOnly Property ObjectId As ObjectId
         ''' <summary>The bytes of the object's data left after what Read understood; 0 before Read.</summary>
         ReadOnly Property ExtraDataSize As Long
         ''' <summary>Reads the object from a reader at the start of its serialized data.</summary>

@@ -1,6 +1,7 @@
 ' Stands in for the maker's UPK.Utils library.
 Imports System.Collections.Generic
 Imports System.IO
+Imports UPK.Utils.Core
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
@@ -27,6 +28,12 @@ Namespace Adapters.Objects
         Public ReadOnly Property Id As String Implements IObjectAdapter.Id
             Get
                 Return ExportObject.ObjectId.ToString()
+            End Get
+        End Property
+
+        Public ReadOnly Property ObjectId As ObjectId Implements IObjectAdapter.ObjectId
+            Get
+                Return ExportObject.ObjectId
             End Get
         End Property
 
