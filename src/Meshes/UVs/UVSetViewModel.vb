@@ -135,6 +135,18 @@ Namespace Meshes.UVs
       Public Property TileCount As Integer
     End Class
     Private Class RenderSegment
+      ''' <summary>
+      ''' Each point is keyed by its whole-unit coordinates (16 bits each, the canvas being 2048
+      ''' wide); the edge key puts the smaller point key first, so both directions of an edge, as
+      ''' two neighbouring triangles draw it, give the same key.
+      ''' </summary>
+      Public Sub New(p1 As Windows.Point, p2 As Windows.Point)
+        _P1 = p1
+        _P2 = p2
+        Dim key1 = (CULng(p1.X) << 16) Or CULng(p1.Y)
+        Dim key2 = (CULng(p2.X) << 16) Or CULng(p2.Y)
+        _Key = (Math.Min(key1, key2) << 32) Or Math.Max(key1, key2)
+      End Sub
       Public ReadOnly Property Key As ULong
       Public ReadOnly Property P1 As Windows.Point
       Public ReadOnly Property P2 As Windows.Point
