@@ -9,6 +9,8 @@ Namespace Adapters.Objects
     ''' </summary>
     Public Interface IObjectAdapter
         ReadOnly Property ExportObject As IObjectExportAdapter
+        ''' <summary>The export's object id.</summary>
+        ReadOnly Property ObjectId As ObjectId
         ''' <summary>The export's path name.</summary>
         ReadOnly Property Id As String
         ReadOnly Property ObjectId As ObjectId

@@ -25,6 +25,12 @@ Namespace Adapters.Objects
         Public ReadOnly Property ExtraDataSize As Long Implements IObjectAdapter.ExtraDataSize
         Protected ReadOnly Property IsRead As Boolean
 
+        Public ReadOnly Property ObjectId As ObjectId Implements IObjectAdapter.ObjectId
+            Get
+                Return ExportObject.ObjectId
+            End Get
+        End Property
+
         Public ReadOnly Property Id As String Implements IObjectAdapter.Id
             Get
                 Return ExportObject.ObjectId.ToString()
