@@ -13,7 +13,6 @@ Namespace Adapters.Objects
         ReadOnly Property ObjectId As ObjectId
         ''' <summary>The export's path name.</summary>
         ReadOnly Property Id As String
-        ReadOnly Property ObjectId As ObjectId
         ''' <summary>The bytes of the object's data left after what Read understood; 0 before Read.</summary>
         ReadOnly Property ExtraDataSize As Long
         ''' <summary>Reads the object from a reader at the start of its serialized data.</summary>

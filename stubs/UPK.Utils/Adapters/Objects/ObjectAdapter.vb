@@ -37,12 +37,6 @@ Namespace Adapters.Objects
             End Get
         End Property
 
-        Public ReadOnly Property ObjectId As ObjectId Implements IObjectAdapter.ObjectId
-            Get
-                Return ExportObject.ObjectId
-            End Get
-        End Property
-
         Public Sub Read(reader As PackageReader, profile As IPackageProfile) Implements IObjectAdapter.Read
             If reader Is Nothing Then Throw New ArgumentNullException(NameOf(reader))
             If profile Is Nothing Then Throw New ArgumentNullException(NameOf(profile))
