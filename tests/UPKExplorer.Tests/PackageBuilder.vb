@@ -4,14 +4,15 @@ Imports System.Text
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
-''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips
-''' stored in the package or in a separate file.
+''' Texture2D class and other packages, Texture2D exports with a Format property and two mips
+''' stored in the package or in a separate file, and mesh exports.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
     Private ReadOnly _textures As New List(Of (Name As String, Format As String, SeparateOffset As Integer, TFCName As String))
     Private ReadOnly _packages As New List(Of String)
+    Private ReadOnly _meshes As New List(Of (Name As String, IsSkeletal As Boolean, Triangles As Integer))
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -31,6 +32,12 @@ Friend Class PackageBuilder
         Return Me
     End Function
 
+    ''' <summary>Adds a StaticMesh or SkeletalMesh export (see WriteMesh); its section claims triangles.</summary>
+    Public Function AddMesh(name As String, isSkeletal As Boolean, Optional triangles As Integer = 2) As PackageBuilder
+        _meshes.Add((name, isSkeletal, triangles))
+        Return Me
+    End Function
+
     Public Sub Write(file As FileInfo)
         For Each name In {"None", "Core", "Package", "Class", "Texture2D", "Format", "ByteProperty", "EPixelFormat", "TextureFileCacheName", "NameProperty"}
             NameIndex(name)
@@ -40,6 +47,10 @@ Friend Class PackageBuilder
             NameIndex(texture.Name)
             NameIndex(texture.Format)
             If texture.TFCName IsNot Nothing Then NameIndex(texture.TFCName)
+        Next
+
+        For Each name In New String() {"StaticMesh", "SkeletalMesh", "Root", "Spine"}.Concat(_meshes.Select(Function(x) x.Name))
+            NameIndex(name)
         Next
 
         Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
@@ -55,7 +66,7 @@ Friend Class PackageBuilder
             writer.Write(0) ' depends offset
             writer.Write(New Byte(15) {}) ' GUID
             writer.Write(1) ' one generation
-            writer.Write(_textures.Count)
+            writer.Write(_textures.Count + _meshes.Count)
             writer.Write(_names.Count)
             writer.Write(0)
             writer.Write(0) ' engine version
@@ -73,6 +84,8 @@ Friend Class PackageBuilder
             WriteImport(writer, "Core", "Package", 0, "Core") ' -1
             WriteImport(writer, "Core", "Class", -1, "Texture2D") ' -2
             _packages.ForEach(Sub(x) WriteImport(writer, "Core", "Package", 0, x))
+            WriteImport(writer, "Core", "Class", -1, "StaticMesh") ' -3 - package count
+            WriteImport(writer, "Core", "Class", -1, "SkeletalMesh") ' -4 - package count
 
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
@@ -80,13 +93,19 @@ Friend Class PackageBuilder
                 WriteTexture(writer, texture.Format, texture.SeparateOffset, texture.TFCName)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
+            For Each mesh In _meshes
+                Dim offset = CInt(stream.Position)
+                WriteMesh(writer, mesh.IsSkeletal, mesh.Triangles)
+                serialData.Add((offset, CInt(stream.Position) - offset))
+            Next
 
             Dim exportOffset = CInt(stream.Position)
-            For i = 0 To _textures.Count - 1
-                writer.Write(-2) ' class: the Texture2D import
+            For i = 0 To serialData.Count - 1
+                Dim mesh = If(i < _textures.Count, Nothing, _meshes(i - _textures.Count))
+                writer.Write(If(i < _textures.Count, -2, If(mesh.IsSkeletal, -4, -3) - _packages.Count)) ' class import
                 writer.Write(0) ' super
                 writer.Write(0) ' outer
-                WriteName(writer, _textures(i).Name)
+                WriteName(writer, If(i < _textures.Count, _textures(i).Name, mesh.Name))
                 writer.Write(0) ' archetype
                 writer.Write(0UL) ' object flags
                 writer.Write(serialData(i).Size)
@@ -98,7 +117,7 @@ Friend Class PackageBuilder
             Next
 
             stream.Position = tablesAt
-            For Each value In {_names.Count, nameOffset, _textures.Count, exportOffset, 2 + _packages.Count, importOffset}
+            For Each value In {_names.Count, nameOffset, serialData.Count, exportOffset, 4 + _packages.Count, importOffset}
                 writer.Write(value)
             Next
 
@@ -136,6 +155,34 @@ Friend Class PackageBuilder
             If separateOffset < 0 Then writer.Write(data)
             writer.Write(size)
             writer.Write(size)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Net index, None, one LOD: a unit quad (two triangles, one UV set) in one section without
+    ''' material; a skeletal mesh then has the bones Root and Spine (its child).
+    ''' </summary>
+    Private Sub WriteMesh(writer As BinaryWriter, isSkeletal As Boolean, triangles As Integer)
+        writer.Write(0) ' net index
+        WriteName(writer, "None")
+        For Each value In {1, 1, 0, 0, triangles, 1, 4} ' LODs, sections, material, first index, triangles, UV sets, vertices
+            writer.Write(value)
+        Next
+        For Each corner In {(0F, 0F), (1F, 0F), (1F, 1F), (0F, 1F)}
+            For Each value In {corner.Item1, corner.Item2, 0F, 0F, 0F, 1F, corner.Item1, corner.Item2} ' position, normal, UV
+                writer.Write(value)
+            Next
+        Next
+        writer.Write(6)
+        For Each index In {0UI, 1UI, 2UI, 0UI, 2UI, 3UI}
+            writer.Write(index)
+        Next
+        If Not isSkeletal Then Return
+        writer.Write(2)
+        For Each bone In {("Root", -1), ("Spine", 0)}
+            WriteName(writer, bone.Item1)
+            writer.Write(New Byte(27) {}) ' orientation, position
+            writer.Write(bone.Item2)
         Next
     End Sub
 

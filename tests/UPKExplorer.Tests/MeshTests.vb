@@ -1,0 +1,61 @@
+Imports System.IO
+Imports System.Linq
+Imports UPK.Explorer.Meshes
+Imports UPK.Explorer.Reports
+Imports UPK.Utils
+Imports UPK.Utils.Adapters
+Imports UPK.Utils.Compressions
+Imports UPK.Utils.GameProfiles
+Imports UPK.Utils.Packages
+Imports Xunit
+
+''' <summary>
+''' Job 10 (meshes) and job 12's mesh scans on packages written by PackageBuilder. The 3D preview
+''' and the UV maps build WPF geometry, which cannot run here.
+''' </summary>
+<Collection("Busyness")>
+Public Class MeshTests
+    Implements IDisposable
+
+    Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _root.Delete(True)
+    End Sub
+
+    Private Function Write(name As String, builder As PackageBuilder) As FileInfo
+        Dim file As New FileInfo(Path.Combine(_root.FullName, name))
+        builder.Write(file)
+        Return file
+    End Function
+
+    Private Function Open(name As String, builder As PackageBuilder) As IPackageAdapter
+        Dim package = UPKPackage.GetPackage(Write(name, builder), Nothing)
+        package.ReadHeader(Platforms.PC, CompressionFlag.None)
+        Return New PackageAdapter(package, GameProfiles.ObjectDescriptors, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub BonesViewModel_ShowsTheRootBoneAndTheBonesBelowIt()
+        Dim package = Open("Bones.upk", New PackageBuilder().AddMesh("Body", True))
+
+        Dim bones As New BonesViewModel(package.GetSkeletalMeshes().Single())
+
+        Assert.Equal("Root", bones.BoneName)
+        Assert.Equal({"Spine"}, bones.SkeletonBoneNames)
+    End Sub
+
+    <Theory>
+    <InlineData(ScanPackageType.StaticMeshes, 2, ParsingStatus.OK, "2/2 supported static meshes")>
+    <InlineData(ScanPackageType.SkeletalMeshes, 2, ParsingStatus.OK, "1/1 supported skeletal meshes")>
+    <InlineData(ScanPackageType.StaticMeshes, 3, ParsingStatus.StaticMeshParsingError, "Rock: a section of 3 triangles from index 0 of 6.")>
+    Public Sub ScanPackage_ReadsTheMeshesOfAKind(scanType As ScanPackageType, triangles As Integer, status As ParsingStatus, message As String)
+        Dim file = Write("Meshes.upk", New PackageBuilder().AddTexture("Known", "PF_DXT1").
+            AddMesh("Rock", False, triangles).AddMesh("Tree", False).AddMesh("Body", True))
+
+        Dim result = DebugPackages.ScanPackage(_root, file, scanType, Platforms.PC)
+
+        Assert.Equal({status.ToString(), message}, {result.Status.ToString(), result.Message})
+    End Sub
+
+End Class
