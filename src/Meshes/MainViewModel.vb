@@ -83,7 +83,7 @@ Namespace Meshes
         Protected Overrides Sub OnDispose()
             For Each part As ViewModelBase In {_lods, _uvMaps, _bones}
                 If part IsNot Nothing Then
-                    RemoveHandler part.PropertyChanged, AddressOf OnPartPropertyChanged
+                    RemoveHandler part.PropertyChanged, AddressOf Part_PropertyChanged
                     part.Dispose()
                 End If
             Next
@@ -96,11 +96,11 @@ Namespace Meshes
         ''' background), so HasError is raised now and on each change of the part's error.
         ''' </summary>
         Private Sub Watch(part As ViewModelBase)
-            AddHandler part.PropertyChanged, AddressOf OnPartPropertyChanged
+            AddHandler part.PropertyChanged, AddressOf Part_PropertyChanged
             OnPropertyChanged(NameOf(HasError))
         End Sub
 
-        Private Sub OnPartPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        Private Sub Part_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
             If e.PropertyName = NameOf(HasError) OrElse e.PropertyName = "ErrorMessage" Then
                 OnPropertyChanged(NameOf(HasError))
             End If

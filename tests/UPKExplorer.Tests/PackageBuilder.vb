@@ -1,18 +1,22 @@
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Linq
 Imports System.Text
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
-''' Texture2D class and other packages, Texture2D exports with a Format property and two mips
-''' stored in the package or in a separate file, and mesh exports.
+''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips,
+''' filled with one byte value, stored in the package or in a separate file; then objects of other
+''' classes (one class import each) with the data a test gives.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
-    Private ReadOnly _textures As New List(Of (Name As String, Format As String, SeparateOffset As Integer, TFCName As String))
+    Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, TFCName As String, SeparateOffset As Integer))
     Private ReadOnly _packages As New List(Of String)
-    Private ReadOnly _meshes As New List(Of (Name As String, IsSkeletal As Boolean, Triangles As Integer))
+    Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte()))
+
+    Public Property FileVersion As UShort = 868
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -20,9 +24,11 @@ Friend Class PackageBuilder
     ''' <summary>When above 0, the file is cut to this many bytes.</summary>
     Public Property TruncateAt As Integer
 
+    ''' <param name="tfcName">The mips lie in that TFC, at separateOffset or 0.</param>
     ''' <param name="separateOffset">From 0 up, the mips lie at that offset in a separate file: the TFC tfcName, or without one another package.</param>
-    Public Function AddTexture(name As String, format As String, Optional separateOffset As Integer = -1, Optional tfcName As String = Nothing) As PackageBuilder
-        _textures.Add((name, format, separateOffset, tfcName))
+    Public Function AddTexture(name As String, format As String, Optional fill As Byte = 0, Optional tfcName As String = Nothing, Optional separateOffset As Integer = -1) As PackageBuilder
+        If tfcName IsNot Nothing Then separateOffset = Math.Max(separateOffset, 0)
+        _textures.Add((name, format, fill, tfcName, separateOffset))
         Return Me
     End Function
 
@@ -32,10 +38,46 @@ Friend Class PackageBuilder
         Return Me
     End Function
 
-    ''' <summary>Adds a StaticMesh or SkeletalMesh export (see WriteMesh); its section claims triangles.</summary>
-    Public Function AddMesh(name As String, isSkeletal As Boolean, Optional triangles As Integer = 2) As PackageBuilder
-        _meshes.Add((name, isSkeletal, triangles))
+    ''' <summary>An export after the textures (export index = textures + position + 1); its data is net index 0, then data.</summary>
+    Public Function AddObject(name As String, className As String, data As Byte()) As PackageBuilder
+        _objects.Add((name, className, data))
         Return Me
+    End Function
+
+    ''' <summary>
+    ''' A StaticMesh or SkeletalMesh object: no properties, one LOD, a unit quad (two triangles, one
+    ''' UV set) in one section without material that claims triangles; a skeletal mesh then has the
+    ''' bones Root and Spine (its child).
+    ''' </summary>
+    Public Function AddMesh(name As String, isSkeletal As Boolean, Optional triangles As Integer = 2) As PackageBuilder
+        Dim values As New List(Of Byte())
+        values.AddRange(New Integer() {1, 1, 0, 0, triangles, 1, 4}.Select(Function(x) BitConverter.GetBytes(x))) ' LODs, sections, material, first index, triangles, UV sets, vertices
+        For Each corner In {(0F, 0F), (1F, 0F), (1F, 1F), (0F, 1F)}
+            values.AddRange(New Single() {corner.Item1, corner.Item2, 0F, 0F, 0F, 1F, corner.Item1, corner.Item2}.Select(Function(x) BitConverter.GetBytes(x))) ' position, normal, UV
+        Next
+        values.AddRange(New Integer() {6, 0, 1, 2, 0, 2, 3}.Select(Function(x) BitConverter.GetBytes(x))) ' indices
+        If isSkeletal Then
+            values.Add(BitConverter.GetBytes(2))
+            For Each bone In {("Root", -1), ("Spine", 0)}
+                values.AddRange({NameRef(bone.Item1), New Byte(27) {}, BitConverter.GetBytes(bone.Item2)}) ' name, orientation, position, parent
+            Next
+        End If
+        Return AddObject(name, If(isSkeletal, "SkeletalMesh", "StaticMesh"), Properties().Concat(values.SelectMany(Function(x) x)).ToArray())
+    End Function
+
+    ''' <summary>A property tag and its value; extra is the struct or enum name, or a bool's bytes.</summary>
+    Public Function Tag(name As String, type As String, value As Byte(), Optional extra As Object = Nothing) As Byte()
+        Dim header = NameRef(name).Concat(NameRef(type)).Concat(BitConverter.GetBytes(value.Length)).Concat(BitConverter.GetBytes(0))
+        Return header.Concat(If(TypeOf extra Is String, NameRef(CStr(extra)), If(CType(extra, Byte()), {}))).Concat(value).ToArray()
+    End Function
+
+    ''' <summary>The tags, then None.</summary>
+    Public Function Properties(ParamArray tags As Byte()()) As Byte()
+        Return tags.SelectMany(Function(x) x).Concat(NameRef("None")).ToArray()
+    End Function
+
+    Public Function NameRef(name As String, Optional number As Integer = 0) As Byte()
+        Return BitConverter.GetBytes(NameIndex(name)).Concat(BitConverter.GetBytes(number)).ToArray()
     End Function
 
     Public Sub Write(file As FileInfo)
@@ -48,15 +90,15 @@ Friend Class PackageBuilder
             NameIndex(texture.Format)
             If texture.TFCName IsNot Nothing Then NameIndex(texture.TFCName)
         Next
-
-        For Each name In New String() {"StaticMesh", "SkeletalMesh", "Root", "Spine"}.Concat(_meshes.Select(Function(x) x.Name))
+        Dim classes = _objects.Select(Function(x) x.ClassName).Distinct().ToList()
+        For Each name In _objects.Select(Function(x) x.Name).Concat(classes)
             NameIndex(name)
         Next
 
         Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
             ' Summary; the offsets are written again once known.
             writer.Write(&H9E2A83C1UI)
-            writer.Write(CUShort(868))
+            writer.Write(FileVersion)
             writer.Write(CUShort(0))
             writer.Write(0) ' header size
             WriteFString(writer, "None")
@@ -66,7 +108,7 @@ Friend Class PackageBuilder
             writer.Write(0) ' depends offset
             writer.Write(New Byte(15) {}) ' GUID
             writer.Write(1) ' one generation
-            writer.Write(_textures.Count + _meshes.Count)
+            writer.Write(_textures.Count + _objects.Count)
             writer.Write(_names.Count)
             writer.Write(0)
             writer.Write(0) ' engine version
@@ -83,29 +125,30 @@ Friend Class PackageBuilder
             Dim importOffset = CInt(stream.Position)
             WriteImport(writer, "Core", "Package", 0, "Core") ' -1
             WriteImport(writer, "Core", "Class", -1, "Texture2D") ' -2
+            For Each className In classes
+                WriteImport(writer, "Core", "Class", -1, className) ' -3 ...
+            Next
             _packages.ForEach(Sub(x) WriteImport(writer, "Core", "Package", 0, x))
-            WriteImport(writer, "Core", "Class", -1, "StaticMesh") ' -3 - package count
-            WriteImport(writer, "Core", "Class", -1, "SkeletalMesh") ' -4 - package count
 
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
                 Dim offset = CInt(stream.Position)
-                WriteTexture(writer, texture.Format, texture.SeparateOffset, texture.TFCName)
+                WriteTexture(writer, texture.Format, texture.Fill, texture.SeparateOffset, texture.TFCName)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
-            For Each mesh In _meshes
-                Dim offset = CInt(stream.Position)
-                WriteMesh(writer, mesh.IsSkeletal, mesh.Triangles)
-                serialData.Add((offset, CInt(stream.Position) - offset))
+            For Each item In _objects
+                serialData.Add((CInt(stream.Position), item.Data.Length + 4))
+                writer.Write(0) ' net index
+                writer.Write(item.Data)
             Next
 
             Dim exportOffset = CInt(stream.Position)
-            For i = 0 To serialData.Count - 1
-                Dim mesh = If(i < _textures.Count, Nothing, _meshes(i - _textures.Count))
-                writer.Write(If(i < _textures.Count, -2, If(mesh.IsSkeletal, -4, -3) - _packages.Count)) ' class import
+            Dim exports = _textures.Select(Function(x) (x.Name, -2)).Concat(_objects.Select(Function(x) (x.Name, -3 - classes.IndexOf(x.ClassName)))).ToList()
+            For i = 0 To exports.Count - 1
+                writer.Write(exports(i).Item2) ' class: its import
                 writer.Write(0) ' super
                 writer.Write(0) ' outer
-                WriteName(writer, If(i < _textures.Count, _textures(i).Name, mesh.Name))
+                WriteName(writer, exports(i).Name)
                 writer.Write(0) ' archetype
                 writer.Write(0UL) ' object flags
                 writer.Write(serialData(i).Size)
@@ -117,7 +160,7 @@ Friend Class PackageBuilder
             Next
 
             stream.Position = tablesAt
-            For Each value In {_names.Count, nameOffset, serialData.Count, exportOffset, 4 + _packages.Count, importOffset}
+            For Each value In {_names.Count, nameOffset, exports.Count, exportOffset, 2 + classes.Count + _packages.Count, importOffset}
                 writer.Write(value)
             Next
 
@@ -127,8 +170,8 @@ Friend Class PackageBuilder
         End Using
     End Sub
 
-    ''' <summary>Net index, the Format property, None, then an 8x8 and a 4x4 mip with their bytes.</summary>
-    Private Sub WriteTexture(writer As BinaryWriter, format As String, separateOffset As Integer, tfcName As String)
+    ''' <summary>Net index, the Format (and TextureFileCacheName) property, None, then an 8x8 and a 4x4 mip.</summary>
+    Private Sub WriteTexture(writer As BinaryWriter, format As String, fill As Byte, separateOffset As Integer, tfcName As String)
         writer.Write(0) ' net index
         WriteName(writer, "Format")
         WriteName(writer, "ByteProperty")
@@ -147,7 +190,7 @@ Friend Class PackageBuilder
 
         writer.Write(2)
         For Each size In {8, 4}
-            Dim data = New Byte(size * size \ 2 - 1) {}
+            Dim data = Enumerable.Repeat(fill, size * size \ 2).ToArray()
             writer.Write(If(separateOffset >= 0, 1UI, 0UI)) ' bulk flags: in a separate file or in the package
             writer.Write(data.Length)
             writer.Write(data.Length)
@@ -155,34 +198,6 @@ Friend Class PackageBuilder
             If separateOffset < 0 Then writer.Write(data)
             writer.Write(size)
             writer.Write(size)
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Net index, None, one LOD: a unit quad (two triangles, one UV set) in one section without
-    ''' material; a skeletal mesh then has the bones Root and Spine (its child).
-    ''' </summary>
-    Private Sub WriteMesh(writer As BinaryWriter, isSkeletal As Boolean, triangles As Integer)
-        writer.Write(0) ' net index
-        WriteName(writer, "None")
-        For Each value In {1, 1, 0, 0, triangles, 1, 4} ' LODs, sections, material, first index, triangles, UV sets, vertices
-            writer.Write(value)
-        Next
-        For Each corner In {(0F, 0F), (1F, 0F), (1F, 1F), (0F, 1F)}
-            For Each value In {corner.Item1, corner.Item2, 0F, 0F, 0F, 1F, corner.Item1, corner.Item2} ' position, normal, UV
-                writer.Write(value)
-            Next
-        Next
-        writer.Write(6)
-        For Each index In {0UI, 1UI, 2UI, 0UI, 2UI, 3UI}
-            writer.Write(index)
-        Next
-        If Not isSkeletal Then Return
-        writer.Write(2)
-        For Each bone In {("Root", -1), ("Spine", 0)}
-            WriteName(writer, bone.Item1)
-            writer.Write(New Byte(27) {}) ' orientation, position
-            writer.Write(bone.Item2)
         Next
     End Sub
 

@@ -76,7 +76,7 @@ Namespace Meshes.UVs
             Try
                 Dim lod = Await Task.Run(Function() _mesh.GetLODs().FirstOrDefault())
                 Dim sections = If(lod Is Nothing, Array.Empty(Of IMeshSectionAdapter)(),
-                                  lod.GetMeshSections().Where(Function(x) x.MaterialReference.Index = _materialReference.Index).ToArray())
+                                  lod.GetMeshSections().Where(Function(x) x.MaterialReference.Value.Index = _materialReference.Value.Index).ToArray())
                 _UVSets = Enumerable.Range(0, If(lod?.UVSetCount, 0)).Select(Function(x) New UVSetViewModel(x, sections)).ToArray()
                 _selectedUVSet = _UVSets.FirstOrDefault()
             Catch ex As Exception

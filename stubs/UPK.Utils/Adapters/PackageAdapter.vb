@@ -94,16 +94,21 @@ Namespace Adapters
             Dim adapter As ObjectAdapter
             Select Case _objectDescriptors.GetKind(export.ClassName)
                 Case ObjectKind.Texture2D
-                    adapter = New Texture2DAdapter(export)
+                    adapter = New Texture2DAdapter(export, _package.File)
+                Case ObjectKind.Material
+                    adapter = New MaterialAdapter(export)
+                Case ObjectKind.MaterialInstanceConstant
+                    adapter = New MaterialInstanceConstantAdapter(export)
                 Case ObjectKind.Other
                     adapter = New ObjectAdapter(export)
                 Case ObjectKind.StaticMesh
-                    adapter = New StaticMeshAdapter(export, Me)
+                    adapter = New StaticMeshAdapter(export)
                 Case ObjectKind.SkeletalMesh
-                    adapter = New SkeletalMeshAdapter(export, Me)
+                    adapter = New SkeletalMeshAdapter(export)
                 Case Else
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
+            adapter.Package = Me
             Using reader = _package.CreateDataReader(export.SerializedData.Offset)
                 adapter.Read(reader, _package.Profile)
             End Using
@@ -123,11 +128,11 @@ Namespace Adapters
         End Function
 
         Public Function GetMaterials() As IEnumerable(Of IMaterialAdapter) Implements IPackageAdapter.GetMaterials
-            Return GetNotSupported(Of IMaterialAdapter)(ObjectKind.Material, "Materials")
+            Return GetExports(ObjectKind.Material).Select(Function(x) CType(GetObject(x), IMaterialAdapter)).ToList()
         End Function
 
         Public Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter) Implements IPackageAdapter.GetMaterialInstanceConstants
-            Return GetNotSupported(Of IMaterialInstanceConstantAdapter)(ObjectKind.MaterialInstanceConstant, "Material instance constants")
+            Return GetExports(ObjectKind.MaterialInstanceConstant).Select(Function(x) CType(GetObject(x), IMaterialInstanceConstantAdapter)).ToList()
         End Function
 
         Public Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter) Implements IPackageAdapter.GetStaticMeshes
@@ -150,14 +155,15 @@ Namespace Adapters
             _objects.Clear()
         End Sub
 
-        Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
-            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)
+        Public Function GetObjectReferenceString(index As Integer) As String Implements IPackageAdapter.GetObjectReferenceString
+            If index = 0 Then Return "None"
+            If index > 0 AndAlso index <= ObjectExports.Count Then Return ObjectExports(index - 1).ObjectId.ToString()
+            If index < 0 AndAlso -index <= ObjectImports.Count Then Return ObjectImports(-index - 1).Name
+            Return Nothing
         End Function
 
-        ''' <summary>Empty for a package without objects of that kind; else NotSupportedException until the stand-in reads them.</summary>
-        Private Function GetNotSupported(Of T)(kind As ObjectKind, description As String) As IEnumerable(Of T)
-            If GetExports(kind).Any() Then Throw New NotSupportedException($"{description} are not supported yet.")
-            Return Enumerable.Empty(Of T)()
+        Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
+            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)
         End Function
 
     End Class

@@ -22,13 +22,13 @@ Namespace ExternalStorages
     Partial Public Class ExternalStorageResolver
 
         ''' <summary>
-        ''' Looks through the .upk files under the folder, in path order. Compressed packages,
+        ''' Looks through the .upk files under the folders, in path order. Compressed packages,
         ''' which the stand-in cannot read, are passed over.
         ''' </summary>
         Public Function GetTextureSourcePackage(objectId As ObjectId, offset As Integer) As IExternalPackage Implements IExternalStorageResolver.GetTextureSourcePackage
             If objectId Is Nothing Then Throw New ArgumentNullException(NameOf(objectId))
 
-            For Each file In _directory.GetFiles("*.upk", SearchOption.AllDirectories).OrderBy(Function(x) x.FullName)
+            For Each file In _directories.SelectMany(Function(x) x.GetFiles("*.upk", SearchOption.AllDirectories)).GroupBy(Function(x) x.FullName).Select(Function(x) x.First()).OrderBy(Function(x) x.FullName)
                 Dim package = UPKPackage.GetPackage(file, Nothing)
                 Try
                     package.ReadHeader(Platforms.Unknown, CompressionFlag.None)

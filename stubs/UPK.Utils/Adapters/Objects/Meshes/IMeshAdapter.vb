@@ -70,6 +70,11 @@ Namespace Adapters.Objects.Meshes
 
     Public Interface ISkeletalMeshAdapter
         Inherits IMeshAdapter
+
+        ''' <summary>The value of the mesh's Origin property (a Vector); Nothing when it has none.</summary>
+        ReadOnly Property MeshOrigin As FVector
+        ''' <summary>The value of the mesh's RotOrigin property (a Rotator); Nothing when it has none.</summary>
+        ReadOnly Property MeshRotation As FRotator
     End Interface
 
     ''' <summary>Where the diffuse texture of a material lies.</summary>

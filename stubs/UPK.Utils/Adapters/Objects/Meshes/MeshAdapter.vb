@@ -3,6 +3,7 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
 Imports UPK.Utils.Adapters.Objects.Meshes.DiffuseMaterialResolvers
+Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Core
 Imports UPK.Utils.Core.Meshes
@@ -14,21 +15,21 @@ Namespace Adapters.Objects.Meshes
     ''' Reads a mesh: after the properties, Int32 LOD count; per LOD Int32 section count, per
     ''' section Int32 material (an object index), first index, triangle count; Int32 UV set count;
     ''' Int32 vertex count, per vertex position and normal (3 Single each) and 2 Single per UV set;
-    ''' Int32 index count and the UInt32 indices.
+    ''' Int32 index count and the UInt32 indices. Write writes the sections' material references as
+    ''' they are now.
     ''' </summary>
     Friend MustInherit Class MeshAdapter
         Inherits ObjectAdapter
         Implements IMeshAdapter
 
-        Private ReadOnly _package As IPackageAdapter
         Private ReadOnly _lods As New List(Of MeshLOD)
-        Private ReadOnly _materials As New List(Of ObjectReference)
+        Private ReadOnly _materials As New List(Of IObjectReferenceAdapter)
         Private _diffuseMaterials As ResolvingResult()
+        Private ReadOnly _materialOffsets As New List(Of (Offset As Integer, Material As IObjectReferenceAdapter))
+        Private _classDataStart As Long
 
-        Protected Sub New(exportObject As IObjectExportAdapter, package As IPackageAdapter)
+        Protected Sub New(exportObject As IObjectExportAdapter)
             MyBase.New(exportObject)
-            If package Is Nothing Then Throw New ArgumentNullException(NameOf(package))
-            _package = package
         End Sub
 
         Public Function GetLODs() As IEnumerable(Of IMeshLODAdapter) Implements IMeshAdapter.GetLODs
@@ -43,7 +44,7 @@ Namespace Adapters.Objects.Meshes
         ''' <summary>Resolved at the first call, then kept.</summary>
         Public Function GetDiffuseMaterials() As IEnumerable(Of ResolvingResult) Implements IMeshAdapter.GetDiffuseMaterials
             If _diffuseMaterials Is Nothing Then
-                _diffuseMaterials = _materials.Select(Function(x) ResolvingResult.Resolve(_package, x)).ToArray()
+                _diffuseMaterials = _materials.Select(Function(x) ResolvingResult.Resolve(Package, x)).ToArray()
             End If
             Return _diffuseMaterials
         End Function
@@ -63,10 +64,20 @@ Namespace Adapters.Objects.Meshes
         Protected Overrides Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
             _lods.Clear()
             _materials.Clear()
+            _materialOffsets.Clear()
             _diffuseMaterials = Nothing
+            _classDataStart = reader.BaseStream.Position
             For i = 1 To ReadCount(reader, 4, "LODs")
                 _lods.Add(ReadLOD(reader))
             Next
+        End Sub
+
+        Protected Overrides Sub WriteClassData(writer As BinaryWriter, classData As Byte())
+            Dim data = CType(classData.Clone(), Byte())
+            For Each material In _materialOffsets
+                BitConverter.GetBytes(material.Material.Value.Index).CopyTo(data, material.Offset)
+            Next
+            writer.Write(data)
         End Sub
 
         ''' <summary>An Int32 count of elements of elementSize bytes that must fit in what is left of the stream.</summary>
@@ -83,9 +94,9 @@ Namespace Adapters.Objects.Meshes
         End Function
 
         Private Function ReadLOD(reader As PackageReader) As MeshLOD
-            Dim sections(ReadCount(reader, 12, "sections") - 1) As (Material As Integer, FirstIndex As Integer, TriangleCount As Integer)
+            Dim sections(ReadCount(reader, 12, "sections") - 1) As (Offset As Integer, Material As Integer, FirstIndex As Integer, TriangleCount As Integer)
             For i = 0 To sections.Length - 1
-                sections(i) = (reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32())
+                sections(i) = (CInt(reader.BaseStream.Position - _classDataStart), reader.ReadInt32(), reader.ReadInt32(), reader.ReadInt32())
             Next
 
             Dim uvSetCount = ReadCount(reader, 8, "UV sets")
@@ -110,16 +121,19 @@ Namespace Adapters.Objects.Meshes
                 If section.FirstIndex < 0 OrElse section.TriangleCount < 0 OrElse section.FirstIndex + 3L * section.TriangleCount > lod.Indices.Length Then
                     Throw New InvalidDataException($"{Id}: a section of {section.TriangleCount} triangles from index {section.FirstIndex} of {lod.Indices.Length}.")
                 End If
-                lod.Sections.Add(New MeshSection(Me, lod, GetMaterial(section.Material), section.FirstIndex, section.TriangleCount))
+                Dim material = GetMaterial(section.Material)
+                _materialOffsets.Add((section.Offset, material))
+                lod.Sections.Add(New MeshSection(Me, lod, material, section.FirstIndex, section.TriangleCount))
             Next
             Return lod
         End Function
 
         ''' <summary>One reference per material index, shared by the sections that use it.</summary>
-        Private Function GetMaterial(index As Integer) As ObjectReference
-            Dim material = _materials.FirstOrDefault(Function(x) x.Index = index)
+        Private Function GetMaterial(index As Integer) As IObjectReferenceAdapter
+            Dim material = _materials.FirstOrDefault(Function(x) x.Value.Index = index)
             If material Is Nothing Then
-                material = New ObjectReference(_package, index)
+                If Package.GetObjectReferenceString(index) Is Nothing Then Throw New InvalidDataException($"{Id}: material {index} is outside the import and export tables.")
+                material = New ObjectReferenceAdapter(Package, index)
                 _materials.Add(material)
             End If
             Return material
@@ -131,8 +145,8 @@ Namespace Adapters.Objects.Meshes
         Inherits MeshAdapter
         Implements IStaticMeshAdapter
 
-        Public Sub New(exportObject As IObjectExportAdapter, package As IPackageAdapter)
-            MyBase.New(exportObject, package)
+        Public Sub New(exportObject As IObjectExportAdapter)
+            MyBase.New(exportObject)
         End Sub
     End Class
 
@@ -146,9 +160,21 @@ Namespace Adapters.Objects.Meshes
 
         Private ReadOnly _bones As New List(Of FMeshBone)
 
-        Public Sub New(exportObject As IObjectExportAdapter, package As IPackageAdapter)
-            MyBase.New(exportObject, package)
+        Public Sub New(exportObject As IObjectExportAdapter)
+            MyBase.New(exportObject)
         End Sub
+
+        Public ReadOnly Property MeshOrigin As FVector Implements ISkeletalMeshAdapter.MeshOrigin
+            Get
+                Return GetStructValue(Of FVector)("Origin")
+            End Get
+        End Property
+
+        Public ReadOnly Property MeshRotation As FRotator Implements ISkeletalMeshAdapter.MeshRotation
+            Get
+                Return GetStructValue(Of FRotator)("RotOrigin")
+            End Get
+        End Property
 
         Public Overrides Function GetBoneName() As String
             Return _bones.FirstOrDefault(Function(x) x.ParentIndex < 0)?.Name
@@ -172,6 +198,11 @@ Namespace Adapters.Objects.Meshes
                 _bones.Add(New FMeshBone(name, position, parent))
             Next
         End Sub
+
+        Private Function GetStructValue(Of T As Class)(propertyName As String) As T
+            Return Properties.Values.OfType(Of FObjectPropertyAdapter(Of T)).
+                FirstOrDefault(Function(x) String.Equals(x.Name, propertyName, StringComparison.OrdinalIgnoreCase))?.Value
+        End Function
     End Class
 
     ''' <summary>The buffers of one LOD, filled by MeshAdapter.</summary>

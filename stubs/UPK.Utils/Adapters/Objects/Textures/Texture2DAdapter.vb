@@ -29,10 +29,28 @@ Namespace Adapters.Objects.Textures
         }
 
         Private ReadOnly _mipmaps As New List(Of Mipmap)
+        Private ReadOnly _packageFile As FileInfo
 
-        Public Sub New(exportObject As IObjectExportAdapter)
+        ''' <param name="packageFile">The package, from which the mips stored in it are read.</param>
+        Public Sub New(exportObject As IObjectExportAdapter, packageFile As FileInfo)
             MyBase.New(exportObject)
+            If packageFile Is Nothing Then Throw New ArgumentNullException(NameOf(packageFile))
+            _packageFile = packageFile
         End Sub
+
+        Public ReadOnly Property EncodingProfile As ITextureEncodingProfile Implements ITexture2DAdapter.EncodingProfile
+
+        Public ReadOnly Property PixelFormatName As String Implements ITexture2DAdapter.PixelFormatName
+            Get
+                Return If(GetNameValue("Format"), "PF_Unknown")
+            End Get
+        End Property
+
+        Public ReadOnly Property TextureType As TextureType Implements ITexture2DAdapter.TextureType
+            Get
+                Return TextureType.Texture2D
+            End Get
+        End Property
 
         Public ReadOnly Property PixelFormat As UPixelFormat Implements ITexture2DAdapter.PixelFormat
             Get
@@ -75,12 +93,20 @@ Namespace Adapters.Objects.Textures
                     If mip.StorageType = BulkDataStorageType.Local AndAlso mip.OffsetInFile <> mip.DataPosition Then
                         Throw New InvalidDataException($"{Id}: a {mip.SizeX}x{mip.SizeY} mip gives offset {mip.OffsetInFile} but its bytes are at {mip.DataPosition}.")
                     End If
-                    If mip.StorageType = BulkDataStorageType.TextureFileCache AndAlso (GetNameValue("TextureFileCacheName") Is Nothing OrElse mip.OffsetInFile < 0) Then
-                        Throw New InvalidDataException($"{Id}: a {mip.SizeX}x{mip.SizeY} mip lies in a TFC, but the texture names no TFC or the offset is negative.")
+                    ' A mip in a separate file lies in the TFC the texture names or, with none, in its source package.
+                    If mip.StorageType = BulkDataStorageType.TextureFileCache AndAlso mip.OffsetInFile < 0 Then
+                        Throw New InvalidDataException($"{Id}: a {mip.SizeX}x{mip.SizeY} mip lies in a separate file at a negative offset.")
                     End If
                 Next
             End If
             Return result
+        End Function
+
+        Public Function GetFirstResolvedMip(resolver As IExternalStorageResolver) As IMipmapAdapter Implements ITexture2DAdapter.GetFirstResolvedMip
+            Dim tfcName = GetNameValue("TextureFileCacheName")
+            Return GetMipmaps(MipLoadMode.FromHighestQuality, AccessMode.Read, False).FirstOrDefault(
+                Function(x) x.StorageType = BulkDataStorageType.Local OrElse
+                            (Not String.IsNullOrEmpty(tfcName) AndAlso resolver.GetTFCFile(tfcName).Exists))
         End Function
 
         Public Function GetTFCName(resolver As IExternalStorageResolver, mipIndex As Integer) As String Implements ITexture2DAdapter.GetTFCName
@@ -91,6 +117,7 @@ Namespace Adapters.Objects.Textures
 
         Protected Overrides Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
             _mipmaps.Clear()
+            _EncodingProfile = New TextureEncodingProfile(profile.Platform)
             Dim count = reader.ReadInt32()
             If count < 0 OrElse count > 32 Then Throw New InvalidDataException($"{Id}: {count} mips.")
 
@@ -107,7 +134,7 @@ Namespace Adapters.Objects.Textures
                 Dim sizeX = reader.ReadInt32()
                 Dim sizeY = reader.ReadInt32()
                 If sizeX < 0 OrElse sizeY < 0 Then Throw New InvalidDataException($"{Id}: mip {i} is {sizeX}x{sizeY}.")
-                _mipmaps.Add(New Mipmap(flags, elementCount, sizeOnDisk, offset, dataPosition, CUInt(sizeX), CUInt(sizeY)))
+                _mipmaps.Add(New Mipmap(flags, elementCount, sizeOnDisk, offset, dataPosition, CUInt(sizeX), CUInt(sizeY), _packageFile, GetNameValue("TextureFileCacheName")))
             Next
         End Sub
 

@@ -26,15 +26,15 @@ Namespace Adapters.Objects.Meshes.DiffuseMaterialResolvers
         ''' </summary>
         Friend Shared Function Resolve(package As IPackageAdapter, materialReference As IObjectReferenceAdapter) As ResolvingResult
             If materialReference.IsNull Then Return New ResolvingResult(materialReference, ReferenceType.NotDefine, Nothing)
-            If materialReference.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
+            If materialReference.Value.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
 
-            Dim material = package.GetObject(package.ObjectExports(materialReference.Index - 1))
+            Dim material = package.GetObject(package.ObjectExports(materialReference.Value.Index - 1))
             Dim textures = If(TryCast(material, IMaterialAdapter)?.GetTextureReferences(),
                               TryCast(material, IMaterialInstanceConstantAdapter)?.GetTextureReferences())
             Dim texture = textures?.FirstOrDefault(Function(x) Not x.IsNull)
             If texture Is Nothing Then Return New ResolvingResult(materialReference, ReferenceType.NotDefine, Nothing)
-            If texture.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
-            Dim diffuse = TryCast(package.GetObject(package.ObjectExports(texture.Index - 1)), ITexture2DAdapter)
+            If texture.Value.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
+            Dim diffuse = TryCast(package.GetObject(package.ObjectExports(texture.Value.Index - 1)), ITexture2DAdapter)
             Return New ResolvingResult(materialReference, If(diffuse Is Nothing, ReferenceType.NotDefine, ReferenceType.Local), diffuse)
         End Function
 
