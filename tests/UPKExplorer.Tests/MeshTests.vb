@@ -35,6 +35,40 @@ Public Class MeshTests
         Return New PackageAdapter(package, GameProfiles.ObjectDescriptors, Nothing)
     End Function
 
+    ''' <summary>Waits for the list's reload, which selects its first item at the end.</summary>
+    Private Shared Async Function Reloaded(tab As MeshCollections.MainViewModel) As Task
+        For i = 1 To 500
+            If tab.SelectedItem IsNot Nothing Then Return
+            Await Task.Delay(10)
+        Next
+    End Function
+
+    <Fact>
+    Public Async Function MeshCollections_ListsGroupsAndFiltersTheMeshesOfThePackages() As Task
+        TestBusyness.Register()
+        Dim packages = {Open("A.upk", New PackageBuilder().AddMesh("Rock", False).AddMesh("Body", True)),
+                        Open("B.upk", New PackageBuilder().AddMesh("Rock", False))}
+        Dim tab As New MeshCollections.MainViewModel(packages, Nothing, False, Nothing)
+
+        tab.Initialize()
+        Await Reloaded(tab)
+        Assert.Equal({"Body", "Rock"}, tab.Items.Select(Function(x) x.Name))
+        Assert.Equal({1, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
+        tab.SelectedItem = tab.Items.Last()
+        Assert.Equal({"A.upk", "B.upk"}, tab.Detail.PackageNames)
+        Assert.True(tab.Detail.ShowPackages)
+
+        tab.GroupByObjectId = False
+        Await Reloaded(tab)
+        Assert.Equal({2, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
+        Assert.Equal({"Body", "Rock", "Rock"}, tab.Items.Select(Function(x) x.Id))
+
+        tab.SearchFilter = "OD"
+        Assert.Equal({"Body"}, tab.Items.Select(Function(x) x.Id))
+        tab.ShowSkeletalMeshes = False
+        Assert.Empty(tab.Items)
+    End Function
+
     <Fact>
     Public Sub BonesViewModel_ShowsTheRootBoneAndTheBonesBelowIt()
         Dim package = Open("Bones.upk", New PackageBuilder().AddMesh("Body", True))
