@@ -17,6 +17,13 @@ Namespace Core
             Return _pathName
         End Function
 
+        ''' <summary>The path name, as ToString gives it.</summary>
+        Public ReadOnly Property Id As String
+            Get
+                Return _pathName
+            End Get
+        End Property
+
         ''' <summary>
         ''' A file name for the object: its path name, with the characters a file name cannot hold
         ''' replaced by "_", then extension (with its dot).
