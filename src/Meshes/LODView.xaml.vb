@@ -130,8 +130,8 @@ Partial Public Class LODView
         ' LoadMesh runs on both Loaded and DataContextChanged. Without clearing, the models would
         ' pile up.
         _modelGroup.Children.Clear()
-        ' The collapsed ItemsControl only resolves MeshSectionsView. With no matching items, only
-        ' the axes are added.
+        ' The collapsed ItemsControl holds the view model's MeshSections; each becomes a model,
+        ' then the axes are added.
         Dim renderViewModel As Renders.MeshSectionViewModel() = Me._meshSections.Items.SourceCollection.OfType(Of Renders.MeshSectionViewModel)().ToArray
         For i As Integer = 0 To (renderViewModel.Count - 1)
             Dim meshSection As Renders.MeshSectionViewModel = renderViewModel(i)

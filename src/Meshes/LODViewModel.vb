@@ -429,6 +429,7 @@ Namespace Meshes
                 section.ShowAlphaChannel = _showAlphaChannel
                 section.ShowTextures = _showTextures
                 section.ShowNormals = _showNormals
+                section.ShowNullMaterials = _showNullMaterials
             Next
             ' Vertices and textures are built only once per instance.
             If _isInitialized Then
