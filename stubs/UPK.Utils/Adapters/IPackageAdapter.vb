@@ -26,20 +26,19 @@ Namespace Adapters
         ReadOnly Property ObjectImports As IReadOnlyList(Of IObjectImportAdapter)
         ReadOnly Property ObjectExports As IReadOnlyList(Of IObjectExportAdapter)
 
-        ''' <summary>
-        ''' The object of an export, read from the package. Throws NotSupportedException for a class
-        ''' the stand-in cannot read yet (meshes).
-        ''' </summary>
+        ''' <summary>The object of an export, read from the package.</summary>
         Function GetObject(export As IObjectExportAdapter) As IObjectAdapter
         Function GetTextures() As IEnumerable(Of ITexture2DAdapter)
         ''' <summary>The textures whose Id is one of ids.</summary>
         Function GetTextures(ids As String()) As IEnumerable(Of ITexture2DAdapter)
         Function GetMaterials() As IEnumerable(Of IMaterialAdapter)
         Function GetMaterialInstanceConstants() As IEnumerable(Of IMaterialInstanceConstantAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter)
-        ''' <summary>Throws NotSupportedException when the package has any (not supported yet).</summary>
         Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter)
+        ''' <summary>The exports of the StaticMesh class, without reading them.</summary>
+        Function GetStaticMeshObjectExports() As IEnumerable(Of IObjectExportAdapter)
+        ''' <summary>The exports of the skeletal mesh classes, without reading them.</summary>
+        Function GetSkeletalMeshObjectExports() As IEnumerable(Of IObjectExportAdapter)
         ''' <summary>Forgets the objects read so far.</summary>
         Sub ClearCache()
         ''' <summary>

@@ -72,7 +72,12 @@ Namespace Adapters.Objects
             If Not IsRead Then Throw New InvalidOperationException($"{Id} is not read.")
             writer.Write(_netIndex)
             Properties.Write(writer)
-            writer.Write(_classData)
+            WriteClassData(writer, _classData)
+        End Sub
+
+        ''' <summary>Writes the bytes after the properties as read; a class whose own data has edits writes them in.</summary>
+        Protected Overridable Sub WriteClassData(writer As BinaryWriter, classData As Byte())
+            writer.Write(classData)
         End Sub
 
         Public Function GetScannedExtraData() As IEnumerable(Of IScannedExtraData) Implements IObjectAdapter.GetScannedExtraData

@@ -3,6 +3,7 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.ExternalStorages
+Imports UPK.Utils.Images
 
 Namespace Adapters.Objects.Textures
     ''' <summary>
@@ -68,7 +69,7 @@ Namespace Adapters.Objects.Textures
     ''' offset in the package or the TFC, and where its bytes were found when in the package.
     ''' </summary>
     Friend NotInheritable Class Mipmap
-        Implements IMipmapAdapter
+        Implements IMipmapAdapter, IMipmap
 
         Public Const InTextureFileCacheFlag As UInteger = &H1UI
         Public Const EmptyFlag As UInteger = &H20UI
@@ -98,8 +99,8 @@ Namespace Adapters.Objects.Textures
         Public ReadOnly Property SizeOnDisk As Integer
         Public ReadOnly Property OffsetInFile As Integer
         Public ReadOnly Property DataPosition As Long
-        Public ReadOnly Property SizeX As UInteger Implements IMipmapAdapter.SizeX
-        Public ReadOnly Property SizeY As UInteger Implements IMipmapAdapter.SizeY
+        Public ReadOnly Property SizeX As UInteger Implements IMipmapAdapter.SizeX, IMipmap.SizeX
+        Public ReadOnly Property SizeY As UInteger Implements IMipmapAdapter.SizeY, IMipmap.SizeY
         Public ReadOnly Property SubMipIndex As Integer Implements IMipmapAdapter.SubMipIndex
         Public ReadOnly Property IsSubmip As Boolean Implements IMipmapAdapter.IsSubmip
 

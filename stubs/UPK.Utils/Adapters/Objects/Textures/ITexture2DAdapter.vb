@@ -29,5 +29,10 @@ Namespace Adapters.Objects.Textures
         ''' The stand-in needs no resolver for the name (it resolves only TFC files).
         ''' </summary>
         Function GetTFCName(resolver As IExternalStorageResolver, mipIndex As Integer) As String
+        ''' <summary>
+        ''' The largest mip holding data that can be reached: in the package, or in a TFC file that
+        ''' exists; Nothing when there is none.
+        ''' </summary>
+        Function GetFirstResolvedMip(resolver As IExternalStorageResolver) As IMipmapAdapter
     End Interface
 End Namespace
