@@ -102,6 +102,13 @@ Namespace Adapters.Objects.Textures
             Return result
         End Function
 
+        Public Function GetFirstResolvedMip(resolver As IExternalStorageResolver) As IMipmapAdapter Implements ITexture2DAdapter.GetFirstResolvedMip
+            Dim tfcName = GetNameValue("TextureFileCacheName")
+            Return GetMipmaps(MipLoadMode.FromHighestQuality, AccessMode.Read, False).FirstOrDefault(
+                Function(x) x.StorageType = BulkDataStorageType.Local OrElse
+                            (Not String.IsNullOrEmpty(tfcName) AndAlso resolver.GetTFCFile(tfcName).Exists))
+        End Function
+
         Public Function GetTFCName(resolver As IExternalStorageResolver, mipIndex As Integer) As String Implements ITexture2DAdapter.GetTFCName
             If mipIndex < 0 OrElse mipIndex >= _mipmaps.Count Then Return Nothing
             If _mipmaps(mipIndex).StorageType <> BulkDataStorageType.TextureFileCache Then Return Nothing
