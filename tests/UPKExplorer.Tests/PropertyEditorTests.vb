@@ -176,7 +176,7 @@ Public Class PropertyEditorTests
     End Function
 
     Public Function CreateSelectObjectReferenceViewModel(reference As Integer, typeFilter As String) As Packages.Dialogs.SelectObjectReferenceViewModel Implements IPackageDialogService.CreateSelectObjectReferenceViewModel
-        Return New Packages.Dialogs.SelectObjectReferenceViewModel(_package, reference)
+        Return New Packages.Dialogs.SelectObjectReferenceViewModel(_package, reference, typeFilter)
     End Function
 
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync

@@ -179,7 +179,7 @@ Namespace Packages.Dialogs
 
         Private Async Function EditPackageCommandExecute() As Task
             ' The picker opens on the current index and suffix.
-            Dim dialog As New SelectNames.MainViewModel(_package.Names.Names, PackageName.NameIndex, PackageName.Suffix, True, True)
+            Dim dialog As New SelectNameViewModel(_package.Names.Names, PackageName.NameIndex, PackageName.Suffix)
             Await ShowDialogAsync(dialog)
 
             ' A cancelled dialog or an empty selection leaves both the value and its flag
@@ -195,7 +195,7 @@ Namespace Packages.Dialogs
         End Function
 
         Private Async Function EditTypeCommandExecute() As Task
-            Dim dialog As New SelectNames.MainViewModel(_package.Names.Names, TypeName.NameIndex, TypeName.Suffix, True, True)
+            Dim dialog As New SelectNameViewModel(_package.Names.Names, TypeName.NameIndex, TypeName.Suffix)
             Await ShowDialogAsync(dialog)
 
             If dialog.IsCancelled = False AndAlso dialog.SelectedItem IsNot Nothing Then
@@ -209,7 +209,7 @@ Namespace Packages.Dialogs
         End Function
 
         Private Async Function EditNameCommandExecute() As Task
-            Dim dialog As New SelectNames.MainViewModel(_package.Names.Names, Name.NameIndex, Name.Suffix, True, True)
+            Dim dialog As New SelectNameViewModel(_package.Names.Names, Name.NameIndex, Name.Suffix)
             Await ShowDialogAsync(dialog)
 
             If dialog.IsCancelled = False AndAlso dialog.SelectedItem IsNot Nothing Then
@@ -224,7 +224,7 @@ Namespace Packages.Dialogs
 
         Private Async Function EditOwnerCommandExecute() As Task
             ' The reference picker opens on the current owner.
-            Dim dialog As New SelectObjectReferences.MainViewModel(_package, OwnerRef, Nothing)
+            Dim dialog As New SelectObjectReferenceViewModel(_package, OwnerRef, Nothing)
             Await ShowDialogAsync(dialog)
 
             ' Unlike the name pickers, any result that was not cancelled is accepted. An index

@@ -27,9 +27,9 @@ Namespace Packages.Dialogs
         nameViewModels.Add(New NameViewModel(x, names(x)))
       Next
 
-      ' nameIndex must lie in 0 to names.Count - 1. It is set before UpdatePreview and
-      ' UpdateFilter so both start from the current name.
-      _selectedItem = nameViewModels(nameIndex)
+      ' A nameIndex outside 0 to names.Count - 1 (-1: no name picked yet) selects nothing. It is
+      ' set before UpdatePreview and UpdateFilter so both start from the current name.
+      _selectedItem = nameViewModels.ElementAtOrDefault(nameIndex)
       _items = nameViewModels
       UpdatePreview()
       UpdateFilter()

@@ -17,7 +17,7 @@ Namespace Packages.Dialogs
     Private _Value As Integer
 
     Public Sub New(package As IPackageAdapter,
-                   reference As Integer)
+                   reference As Integer, typeFilter As String)
       ' _Value holds the current choice and _reference the starting one. Open is enabled only
       ' while they differ.
       _Value = reference
@@ -26,6 +26,7 @@ Namespace Packages.Dialogs
       ' Both lists get the same reference, and each preselects only when the sign matches.
       ' Handlers are attached afterwards, so that preselection leaves _Value at reference.
       _exports = New SelectObjectExportViewModel(package, reference)
+      _exports.ClassSearchFilter = typeFilter
       AddHandler _exports.PropertyChanged,
                  AddressOf OnExportsPropertyChanged
       _imports = New SelectObjectImportViewModel(package, reference)

@@ -31,7 +31,7 @@ Namespace Adapters
             _package = package
             _objectDescriptors = objectDescriptors
             PackageFolder = If(package.PackageFolder, game?.CreateDefaultPackageFolder())
-            Names = New NameTable(package.Names)
+            Names = package.NameTable
         End Sub
 
         Public ReadOnly Property PackageFolder As IPackageFolder Implements IPackageAdapter.PackageFolder
@@ -91,6 +91,17 @@ Namespace Adapters
             If _objects.TryGetValue(export, result) Then Return result
             If Not _package.ObjectExports.Contains(TryCast(export, ObjectExport)) Then Throw New ArgumentException("The export is not one of this package's.", NameOf(export))
 
+            Dim adapter = DirectCast(CreateObjectAdapter(export), ObjectAdapter)
+            Using reader = _package.CreateDataReader(export.SerializedData.Offset)
+                adapter.Read(reader, _package.Profile)
+            End Using
+            _objects.Add(export, adapter)
+            Return adapter
+        End Function
+
+        ''' <summary>The adapter of the export's class, not read yet.</summary>
+        Public Function CreateObjectAdapter(export As IObjectExportAdapter) As IObjectAdapter Implements IPackageAdapter.CreateObjectAdapter
+            If export Is Nothing Then Throw New ArgumentNullException(NameOf(export))
             Dim adapter As ObjectAdapter
             Select Case _objectDescriptors.GetKind(export.ClassName)
                 Case ObjectKind.Texture2D
@@ -105,10 +116,6 @@ Namespace Adapters
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
             adapter.Package = Me
-            Using reader = _package.CreateDataReader(export.SerializedData.Offset)
-                adapter.Read(reader, _package.Profile)
-            End Using
-            _objects.Add(export, adapter)
             Return adapter
         End Function
 

@@ -19,6 +19,10 @@ Namespace Core
         End Sub
 
         Public ReadOnly Property Index As Integer
+
+        Public Shared Function Create(index As Integer) As UObjectReference
+            Return New UObjectReference(index)
+        End Function
     End Class
 
     ''' <summary>

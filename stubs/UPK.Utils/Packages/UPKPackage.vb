@@ -16,9 +16,9 @@ Namespace Packages
     ''' </summary>
     Public Class UPKPackage
 
-        Private _names As String()
-        Private _imports As ObjectImport()
-        Private _exports As ObjectExport()
+        Private _names As List(Of String)
+        Private _imports As List(Of ObjectImport)
+        Private _exports As List(Of ObjectExport)
 
         Private Sub New(file As FileInfo, packageFolder As IPackageFolder)
             Me.File = file
@@ -51,6 +51,10 @@ Namespace Packages
                 Return _names
             End Get
         End Property
+
+        ''' <summary>The flags of each name, in the order of Names.</summary>
+        Friend ReadOnly Property NameFlags As New List(Of ULong)
+        Friend ReadOnly Property NameTable As NameTable
 
         Friend ReadOnly Property ObjectImports As IReadOnlyList(Of ObjectImport)
             Get
@@ -109,16 +113,17 @@ Namespace Packages
                 names = New String(summary.NameCount - 1) {}
                 For i = 0 To names.Length - 1
                     names(i) = reader.ReadFString()
-                    reader.ReadUInt64() ' flags
+                    NameFlags.Add(reader.ReadUInt64())
                 Next
             End Using
 
+            _names = names.ToList()
+            _NameTable = New NameTable(_names)
             Using reader = CreateReader(0, names)
                 _imports = ReadImports(reader, summary)
                 _exports = ReadExports(reader, summary)
             End Using
             ResolveExports()
-            _names = names
             _Profile = New PackageProfile(summary, platform)
         End Sub
 
@@ -130,9 +135,20 @@ Namespace Packages
 
         ''' <summary>The name of the object at an object index: &gt;0 export index - 1, &lt;0 import -index - 1.</summary>
         Private Function GetObjectName(index As Integer) As String
-            If index > 0 AndAlso index <= _exports.Length Then Return _exports(index - 1).ObjectName
-            If index < 0 AndAlso -index <= _imports.Length Then Return _imports(-index - 1).Name
-            Throw New InvalidDataException($"Object index {index} is outside the import and export tables.")
+            Dim name = GetObjectReferenceString(index, False)
+            If name Is Nothing Then Throw New InvalidDataException($"Object index {index} is outside the import and export tables.")
+            Return name
+        End Function
+
+        ''' <summary>
+        ''' The path name (or with isPathName False the name) of the export or import at an object
+        ''' index, "None" for 0, Nothing for an index outside the tables.
+        ''' </summary>
+        Friend Function GetObjectReferenceString(index As Integer, Optional isPathName As Boolean = True) As String
+            If index = 0 Then Return "None"
+            If index > 0 AndAlso index <= _exports.Count Then Return If(isPathName, _exports(index - 1).ObjectId?.ToString(), _exports(index - 1).ObjectName.ToString())
+            If index < 0 AndAlso -index <= _imports.Count Then Return _imports(-index - 1).Name
+            Return Nothing
         End Function
 
         Private Function CreateReader(offset As Long, names As IReadOnlyList(Of String)) As PackageReader
@@ -141,50 +157,46 @@ Namespace Packages
             Return New PackageReader(stream, names)
         End Function
 
-        Private Shared Function ReadImports(reader As PackageReader, summary As PackageSummary) As ObjectImport()
+        Private Function ReadImports(reader As PackageReader, summary As PackageSummary) As List(Of ObjectImport)
             reader.BaseStream.Position = summary.ImportOffset
-            Dim result = New ObjectImport(summary.ImportCount - 1) {}
-            For i = 0 To result.Length - 1
-                Dim classPackage = reader.ReadName()
-                Dim className = reader.ReadName()
-                Dim outer = reader.ReadInt32()
-                result(i) = New ObjectImport(classPackage, className, outer, reader.ReadName())
+            Dim result As New List(Of ObjectImport)
+            For i = 0 To summary.ImportCount - 1
+                Dim value = FObjectImport.Read(reader)
+                For Each name In {value.PackageName, value.TypeName, value.Name}
+                    If Not _NameTable.HasIndex(name.NameIndex) Then Throw New InvalidDataException($"Name index {name.NameIndex} of import {i} is outside the name table.")
+                Next
+                result.Add(New ObjectImport(Me, value))
             Next
             Return result
         End Function
 
-        Private Shared Function ReadExports(reader As PackageReader, summary As PackageSummary) As ObjectExport()
+        Private Function ReadExports(reader As PackageReader, summary As PackageSummary) As List(Of ObjectExport)
             reader.BaseStream.Position = summary.ExportOffset
-            Dim result = New ObjectExport(summary.ExportCount - 1) {}
-            For i = 0 To result.Length - 1
-                Dim classIndex = reader.ReadInt32()
-                reader.ReadInt32() ' super
-                Dim outer = reader.ReadInt32()
-                Dim name = reader.ReadName()
-                reader.ReadInt32() ' archetype
-                reader.ReadUInt64() ' object flags
-                Dim size = reader.ReadInt32()
-                Dim offset = reader.ReadInt32()
-                reader.ReadInt32() ' export flags
-                Dim netObjectCount = reader.ReadInt32()
-                If netObjectCount < 0 Then Throw New InvalidDataException($"Export {i} has {netObjectCount} net objects.")
-                reader.Skip(netObjectCount * 4L + 16 + 4) ' net objects, GUID, package flags
+            Dim result As New List(Of ObjectExport)
+            For i = 0 To summary.ExportCount - 1
+                Dim value = FObjectExport.Read(reader)
+                Dim size = value.SerialSize
+                Dim offset = value.SerialOffset
+                If Not _NameTable.HasIndex(value.ObjectName.NameIndex) Then Throw New InvalidDataException($"Name index {value.ObjectName.NameIndex} of export {i} is outside the name table.")
                 If size < 0 OrElse offset < 0 OrElse offset > reader.BaseStream.Length - size Then
-                    Throw New InvalidDataException($"The data of export {i} ({name}: offset {offset}, size {size}) does not fit in the file.")
+                    Throw New InvalidDataException($"The data of export {i} ({New NameAdapter(_NameTable, value.ObjectName)}: offset {offset}, size {size}) does not fit in the file.")
                 End If
-                result(i) = New ObjectExport(classIndex, outer, name, New SerializedData(offset, size))
+                result.Add(New ObjectExport(Me, value) With {.Index = i})
             Next
             Return result
         End Function
 
-        ''' <summary>Gives each export its class name and its path name (outers joined by dots).</summary>
-        Private Sub ResolveExports()
+        ''' <summary>
+        ''' Gives each export its class name and its path name (outers joined by dots); again after
+        ''' each change of the tables.
+        ''' </summary>
+        Friend Sub ResolveExports()
             For Each export In _exports
                 export.ClassName = If(export.ClassIndex = 0, "Class", GetObjectName(export.ClassIndex))
-                Dim path As New List(Of String) From {export.ObjectName}
+                Dim path As New List(Of String) From {export.ObjectName.ToString()}
                 Dim outer = export.OuterIndex
                 While outer <> 0
-                    If path.Count > _exports.Length + _imports.Length Then Throw New InvalidDataException($"The outers of {export.ObjectName} form a loop.")
+                    If path.Count > _exports.Count + _imports.Count Then Throw New InvalidDataException($"The outers of {export.ObjectName} form a loop.")
                     path.Insert(0, GetObjectName(outer))
                     outer = If(outer > 0, _exports(outer - 1).OuterIndex, _imports(-outer - 1).OuterIndex)
                 End While
