@@ -8,9 +8,10 @@ Public MustInherit Class FilteredCollectionViewModelBase(Of TItem)
     Inherits ViewModelBase
 
     ''' <summary>
-    ''' Every loaded item; Nothing before the first load.
+    ''' Every loaded item; Nothing before the first load. A sequence, so that Count(predicate) is
+    ''' LINQ's and _items(i) is the item at i.
     ''' </summary>
-    Protected _items As List(Of TItem)
+    Protected _items As IEnumerable(Of TItem)
 
     Private _filteredItems As IEnumerable(Of TItem) = Array.Empty(Of TItem)()
     Private _searchFilter As String
@@ -79,14 +80,15 @@ Public MustInherit Class FilteredCollectionViewModelBase(Of TItem)
     End Sub
 
     Protected Sub AddItem(item As TItem)
-        If _items Is Nothing Then _items = New List(Of TItem)
-        _items.Add(item)
+        _items = If(_items, Array.Empty(Of TItem)()).Concat({item}).ToList()
         UpdateFilter()
     End Sub
 
     Protected Sub RemoveItem(item As TItem)
         If _items Is Nothing Then Return
-        _items.Remove(item)
+        Dim items = _items.ToList()
+        items.Remove(item)
+        _items = items
         UpdateFilter()
     End Sub
 

@@ -23,10 +23,10 @@ Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewM
 ''' <summary>
 ''' Job 9: the properties of an object written by PackageBuilder, edited through
 ''' Properties.MainViewModel, PropertyFactory and the value editors, then read back from the object
-''' adapter. The test is its own dialog service: a dialog picks _choice and is opened.
+''' adapter. The test is the dialog displayer of the package's dialog service: a dialog picks _choice and is opened.
 ''' </summary>
 Public Class PropertyEditorTests
-    Implements IDisposable, IPackageDialogService
+    Implements IDisposable, IDialogDisplayer
 
     Private ReadOnly _file As New FileInfo(Path.Combine(Path.GetTempPath(), $"upk-props-{Guid.NewGuid():N}.upk"))
     Private ReadOnly _b As New PackageBuilder()
@@ -45,7 +45,7 @@ Public Class PropertyEditorTests
         upk.ReadHeader(Platforms.PC, CompressionFlag.None)
         _package = New PackageAdapter(upk, GameProfiles.ObjectDescriptors, Nothing)
         _object = _package.GetObject(_package.ObjectExports.Last())
-        Return New PropertiesViewModel(_object, Me)
+        Return New PropertiesViewModel(_object, New PackageDialogService(_package, Me))
     End Function
 
     Private Shared Function Editor(Of T)(vm As EditableObjectDataCollectionViewModelBase, name As String) As T
@@ -170,14 +170,6 @@ Public Class PropertyEditorTests
         Assert.ThrowsAny(Of Exception)(Sub() vm.Save())
         Assert.Equal(3, Value(Of FColor)("Tint").R)
     End Sub
-
-    Public Function CreateSelectNameViewModel(nameIndex As Integer, suffix As Integer) As Packages.Dialogs.SelectNameViewModel Implements IPackageDialogService.CreateSelectNameViewModel
-        Return New Packages.Dialogs.SelectNameViewModel(_package.Names.Names, nameIndex, suffix)
-    End Function
-
-    Public Function CreateSelectObjectReferenceViewModel(reference As Integer, typeFilter As String) As Packages.Dialogs.SelectObjectReferenceViewModel Implements IPackageDialogService.CreateSelectObjectReferenceViewModel
-        Return New Packages.Dialogs.SelectObjectReferenceViewModel(_package, reference, typeFilter)
-    End Function
 
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
         Dim names = TryCast(dialog, Packages.Dialogs.SelectNameViewModel)

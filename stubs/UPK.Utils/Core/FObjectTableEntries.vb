@@ -2,6 +2,7 @@
 Imports System.IO
 Imports System.Linq
 Imports UPK.Utils.Adapters
+Imports UPK.Utils.Adapters.Objects.Properties.FObjectPropertyAdapterBase
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles
 
@@ -56,11 +57,6 @@ Namespace Core
         Friend Shared Function Copy(value As UNameIndex) As UNameIndex
             Return New UNameIndex With {.NameIndex = value.NameIndex, .Suffix = value.Suffix}
         End Function
-
-        Friend Shared Sub WriteName(writer As BinaryWriter, value As UNameIndex)
-            writer.Write(value.NameIndex)
-            writer.Write(value.Suffix)
-        End Sub
 
     End Class
 
@@ -129,7 +125,7 @@ Namespace Core
             For Each value In {ClassIndex, SuperIndex, OuterIndex}
                 writer.Write(value)
             Next
-            FObjectImport.WriteName(writer, ObjectName)
+            WriteName(writer, ObjectName)
             writer.Write(ArchetypeIndex)
             writer.Write(ObjectFlags)
             For Each value In {SerialSize, SerialOffset, ExportFlags, NetObjects.Length}.Concat(NetObjects)
