@@ -60,12 +60,15 @@ Namespace Packages
             Return New Dialogs.ImportObjects.MainViewModel(_package, sourceObjectName, targetObjectName, parentPackageName, names, objectReferences, Me)
         End Function
 
+        ''' <summary>The dialog shows its own dialogs through this service too.</summary>
         Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
+            If dialog Is Nothing Then Throw New ArgumentNullException(NameOf(dialog))
+            dialog.Displayer = Me
             Return _dialogDisplayer.ShowDialogAsync(dialog)
         End Function
 
         Public Async Function ShowDialogAsync(dialog As CancellableDialogViewModelBase) As Task(Of Boolean) Implements IPackageDialogService.ShowDialogAsync
-            Await _dialogDisplayer.ShowDialogAsync(dialog)
+            Await ShowDialogAsync(CType(dialog, DialogViewModelBase))
             Return Not dialog.IsCancelled
         End Function
 

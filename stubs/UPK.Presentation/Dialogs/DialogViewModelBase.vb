@@ -46,8 +46,14 @@ Public MustInherit Class DialogViewModelBase
         RaiseEvent CloseRequested(Me, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' The displayer through which the dialog shows its own dialogs; Nothing: each in a modal
+    ''' window (DialogDisplayer).
+    ''' </summary>
+    Public Property Displayer As IDialogDisplayer
+
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
-        Return New DialogDisplayer().ShowDialogAsync(dialog)
+        Return If(Displayer, New DialogDisplayer()).ShowDialogAsync(dialog)
     End Function
 
 End Class
