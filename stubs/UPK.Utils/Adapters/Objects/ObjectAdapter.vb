@@ -12,7 +12,7 @@ Namespace Adapters.Objects
     ''' Reads an object's net index and property tags; a class with its own data reads the rest in
     ''' ReadClassData. The bytes after the properties are kept, so Write can write the object again.
     ''' </summary>
-    Friend Class ObjectAdapter
+    Partial Friend Class ObjectAdapter
         Implements IObjectAdapter
 
         Private _netIndex As Integer
@@ -35,7 +35,7 @@ Namespace Adapters.Objects
             End Get
         End Property
 
-        Protected ReadOnly Property IsRead As Boolean
+        Protected Property IsRead As Boolean
 
         Public ReadOnly Property ObjectId As ObjectId Implements IObjectAdapter.ObjectId
             Get
@@ -50,10 +50,15 @@ Namespace Adapters.Objects
         End Property
 
         Public Sub Read(reader As PackageReader, profile As IPackageProfile) Implements IObjectAdapter.Read
+            Read(reader, profile, ExportObject.SerializedData.Size)
+        End Sub
+
+        ''' <summary>Reads the object from size bytes of data.</summary>
+        Friend Sub Read(reader As PackageReader, profile As IPackageProfile, size As Long)
             If reader Is Nothing Then Throw New ArgumentNullException(NameOf(reader))
             If profile Is Nothing Then Throw New ArgumentNullException(NameOf(profile))
 
-            Dim dataEnd = reader.BaseStream.Position + ExportObject.SerializedData.Size
+            Dim dataEnd = reader.BaseStream.Position + size
             _netIndex = reader.ReadInt32()
             _Properties = ReadProperties(reader, dataEnd, Package, profile, Id)
             Dim propertiesEnd = reader.BaseStream.Position

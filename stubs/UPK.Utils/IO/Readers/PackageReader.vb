@@ -48,8 +48,18 @@ Namespace IO.Readers
         End Function
 
         ''' <summary>A NameRef as it is stored: the name index and the number (the suffix).</summary>
-        Public Function ReadNameIndex() As UNameIndex
+        Public Overridable Function ReadNameIndex() As UNameIndex
             Return New UNameIndex With {.NameIndex = ReadInt32(), .Suffix = ReadInt32()}
+        End Function
+
+        ''' <summary>An object index: &gt;0 export index + 1, &lt;0 -(import index + 1), 0 none.</summary>
+        Public Overridable Function ReadObjectIndex() As Integer
+            Return ReadInt32()
+        End Function
+
+        ''' <summary>A reader of the same kind over bytes read from this one (a property's value).</summary>
+        Friend Overridable Function CreateReader(bytes As Byte()) As PackageReader
+            Return New PackageReader(New MemoryStream(bytes), _names)
         End Function
 
         ''' <summary>Moves past count bytes, which must all be in the stream.</summary>

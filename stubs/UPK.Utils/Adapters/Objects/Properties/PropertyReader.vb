@@ -65,11 +65,11 @@ Namespace Adapters.Objects.Properties
                 If size < 0 OrElse reader.BaseStream.Position + size > dataEnd Then
                     Throw New InvalidDataException($"{owner}: property {tag.NameText} ({size} bytes) does not fit in the object's data.")
                 End If
-                values.Add(CreateProperty(tag, type, reader.ReadBytes(size), boolValue, package, profile))
+                values.Add(CreateProperty(tag, type, reader.ReadBytes(size), boolValue, package, profile, reader))
             Loop
         End Function
 
-        Private Function CreateProperty(tag As PropertyTag, type As String, bytes As Byte(), boolValue As Integer, package As IPackageAdapter, profile As IPackageProfile) As FObjectPropertyAdapterBase
+        Private Function CreateProperty(tag As PropertyTag, type As String, bytes As Byte(), boolValue As Integer, package As IPackageAdapter, profile As IPackageProfile, reader As PackageReader) As FObjectPropertyAdapterBase
             Select Case type
                 Case "intproperty"
                     If bytes.Length = 4 Then Return New FObjectIntPropertyAdapter(tag, package, BitConverter.ToInt32(bytes, 0))
@@ -82,34 +82,34 @@ Namespace Adapters.Objects.Properties
                     Dim isEnum = tag.Extra.ToString() <> "None"
                     If bytes.Length = 1 AndAlso isEnum Then Return New FObjectByteAsEnumPropertyAdapter1(tag, package, bytes(0))
                     If bytes.Length = 1 Then Return New FObjectBytePropertyAdapter(tag, package, bytes(0))
-                    Dim name = If(bytes.Length = 8, TryRead(bytes, package, Function(r) ReadName(r, package.Names)), Nothing)
+                    Dim name = If(bytes.Length = 8, TryRead(bytes, reader, Function(r) ReadName(r, package.Names)), Nothing)
                     If name IsNot Nothing AndAlso isEnum Then Return New FObjectByteAsEnumPropertyAdapter8(tag, package, name)
                     If name IsNot Nothing Then Return New FObjectByteAsNamePropertyAdapter(tag, package, name)
                 Case "nameproperty"
-                    Dim name = If(bytes.Length = 8, TryRead(bytes, package, Function(r) ReadName(r, package.Names)), Nothing)
+                    Dim name = If(bytes.Length = 8, TryRead(bytes, reader, Function(r) ReadName(r, package.Names)), Nothing)
                     If name IsNot Nothing Then Return New FObjectNamePropertyAdapter(tag, package, name)
                 Case "strproperty"
-                    Dim text = TryRead(bytes, package, Function(r) r.ReadFString())
+                    Dim text = TryRead(bytes, reader, Function(r) r.ReadFString())
                     Dim format = If(bytes.Length >= 4 AndAlso BitConverter.ToInt32(bytes, 0) < 0, FStringFormat.UniCode, FStringFormat.Ansi)
                     If text IsNot Nothing Then Return New FObjectStrPropertyAdapter(tag, package, text, format)
                 Case "objectproperty", "classproperty", "componentproperty"
-                    Dim reference = If(bytes.Length = 4, TryRead(bytes, package, Function(r) ReadObjectReference(r, package)), Nothing)
+                    Dim reference = If(bytes.Length = 4, TryRead(bytes, reader, Function(r) ReadObjectReference(r, package)), Nothing)
                     If reference IsNot Nothing Then Return New FObjectReferencePropertyAdapter(tag, package, reference)
                 Case "structproperty"
-                    Return CreateStruct(tag, bytes, package, profile)
+                    Return CreateStruct(tag, bytes, package, profile, reader)
                 Case "arrayproperty"
-                    Return CreateArray(tag, bytes, package, profile)
+                    Return CreateArray(tag, bytes, package, profile, reader)
             End Select
             Return New FObjectPropertyAdapter(tag, package, bytes)
         End Function
 
         ''' <summary>A known struct, else a list of properties, else the bytes.</summary>
-        Private Function CreateStruct(tag As PropertyTag, bytes As Byte(), package As IPackageAdapter, profile As IPackageProfile) As FObjectPropertyAdapterBase
+        Private Function CreateStruct(tag As PropertyTag, bytes As Byte(), package As IPackageAdapter, profile As IPackageProfile, reader As PackageReader) As FObjectPropertyAdapterBase
             Dim create As Func(Of PropertyTag, IPackageAdapter, PackageReader, FObjectPropertyAdapterBase) = Nothing
-            Dim value = If(Structs.TryGetValue(tag.Extra.ToString(), create), TryRead(bytes, package, Function(r) create(tag, package, r)), Nothing)
+            Dim value = If(Structs.TryGetValue(tag.Extra.ToString(), create), TryRead(bytes, reader, Function(r) create(tag, package, r)), Nothing)
             If value IsNot Nothing Then Return value
 
-            Dim properties = TryRead(bytes, package, Function(r) ReadProperties(r, bytes.Length, package, profile, tag.NameText))
+            Dim properties = TryRead(bytes, reader, Function(r) ReadProperties(r, bytes.Length, package, profile, tag.NameText))
             If properties IsNot Nothing Then Return New FObjectObjectPropertyAdapter(tag, package, properties, bytes)
             Return New FObjectStructPropertyAdapter(tag, package, bytes)
         End Function
@@ -119,30 +119,33 @@ Namespace Adapters.Objects.Properties
         ''' object references (4 bytes each, in the tables), lists of properties, items of one size
         ''' above one byte; else the bytes.
         ''' </summary>
-        Private Function CreateArray(tag As PropertyTag, bytes As Byte(), package As IPackageAdapter, profile As IPackageProfile) As FObjectPropertyAdapterBase
+        Private Function CreateArray(tag As PropertyTag, bytes As Byte(), package As IPackageAdapter, profile As IPackageProfile, reader As PackageReader) As FObjectPropertyAdapterBase
             Dim count = If(bytes.Length >= 4, BitConverter.ToInt32(bytes, 0), 0)
             Dim size = bytes.Length - 4
             If count > 0 Then
-                Dim names = If(size = 8 * count, TryRead(bytes, package, Function(r) ReadItems(r, Function() New NameReference(ReadName(r, package.Names)))), Nothing)
+                Dim names = If(size = 8 * count, TryRead(bytes, reader, Function(r) ReadItems(r, Function() New NameReference(ReadName(r, package.Names)))), Nothing)
                 If names IsNot Nothing Then Return New FObjectArrayPropertyAdapterBase(Of NameReference)(tag, package, names, bytes)
 
-                Dim references = If(size = 4 * count, TryRead(bytes, package, Function(r) ReadItems(r, Function() New ObjectReference(ReadObjectReference(r, package)))), Nothing)
+                Dim references = If(size = 4 * count, TryRead(bytes, reader, Function(r) ReadItems(r, Function() New ObjectReference(ReadObjectReference(r, package)))), Nothing)
                 If references IsNot Nothing Then Return New FObjectArrayPropertyAdapterBase(Of ObjectReference)(tag, package, references, bytes)
 
-                Dim items = TryRead(bytes, package, Function(r) ReadItems(r, Function() New ObjectItem(ReadProperties(r, bytes.Length, package, profile, tag.NameText))))
+                Dim items = TryRead(bytes, reader, Function(r) ReadItems(r, Function() New ObjectItem(ReadProperties(r, bytes.Length, package, profile, tag.NameText))))
                 If items IsNot Nothing Then Return New FObjectArrayPropertyAdapterBase(Of ObjectItem)(tag, package, items, bytes)
 
                 If size Mod count = 0 AndAlso size \ count > 1 Then
-                    Dim data = TryRead(bytes, package, Function(r) ReadItems(r, Function() New ByteArray(r.ReadBytes(size \ count))))
+                    Dim data = TryRead(bytes, reader, Function(r) ReadItems(r, Function() New ByteArray(r.ReadBytes(size \ count))))
                     Return New FObjectFixedSizeArrayPropertyAdapter(Of ByteArray)(tag, package, data, bytes)
                 End If
             End If
             Return New FObjectArrayPropertyAdapter(tag, package, bytes)
         End Function
 
-        ''' <summary>Reads bytes with read; Nothing unless read takes them all without a fault.</summary>
-        Private Function TryRead(Of T As Class)(bytes As Byte(), package As IPackageAdapter, read As Func(Of PackageReader, T)) As T
-            Using reader As New PackageReader(New MemoryStream(bytes), package.Names.Names)
+        ''' <summary>
+        ''' Reads bytes with read, through a reader of the same kind as parent; Nothing unless read
+        ''' takes them all without a fault.
+        ''' </summary>
+        Private Function TryRead(Of T As Class)(bytes As Byte(), parent As PackageReader, read As Func(Of PackageReader, T)) As T
+            Using reader = parent.CreateReader(bytes)
                 Try
                     Dim value = read(reader)
                     If reader.BaseStream.Position = bytes.Length Then Return value
@@ -167,7 +170,7 @@ Namespace Adapters.Objects.Properties
         End Function
 
         Private Function ReadObjectReference(reader As PackageReader, package As IPackageAdapter) As IObjectReferenceAdapter
-            Dim index = reader.ReadInt32()
+            Dim index = reader.ReadObjectIndex()
             If package.GetObjectReferenceString(index) Is Nothing Then Throw New InvalidDataException($"Object index {index} is outside the import and export tables.")
             Return New ObjectReferenceAdapter(package, index)
         End Function

@@ -1,0 +1,79 @@
+' Stands in for the maker's UPK.Utils library.
+Imports System.IO
+Imports System.Linq
+Imports UPK.Utils.BinaryExports
+Imports UPK.Utils.GamePatches
+Imports UPK.Utils.PackageProfiles
+
+Namespace Adapters.Objects
+    Partial Public Interface IObjectAdapter
+        ''' <summary>True for the object of an export added to the package: its data is not in the package file.</summary>
+        Property IsNew As Boolean
+        ''' <summary>Set when the object is saved: the package's save writes its data again.</summary>
+        Property MarkedAsUpdated As Boolean
+        ''' <summary>The size of the object's data as Write gives it.</summary>
+        Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long
+        ''' <summary>The object's place in the export table, its export entry and its data, for a game patch.</summary>
+        Function GetPackagePatchEntry() As ObjectUpdate
+        ''' <summary>
+        ''' Makes the object's data (and name) those of a patch entry, its name and object indexes
+        ''' remapped; each name index must then be one of nameProvider's.
+        ''' </summary>
+        Sub LoadObjectUpdate(update As ObjectUpdate, nameProvider As INameProvider, remapper As IReferenceRemapper)
+        ''' <summary>Makes sure the whole data is read; the stand-in reads it all in Read.</summary>
+        Sub LoadAllData()
+        ''' <summary>Forgets the data read, so Read can read it again.</summary>
+        Sub ClearData()
+    End Interface
+
+    Partial Friend Class ObjectAdapter
+
+        Public Property IsNew As Boolean Implements IObjectAdapter.IsNew
+        Public Property MarkedAsUpdated As Boolean Implements IObjectAdapter.MarkedAsUpdated
+
+        Public Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long Implements IObjectAdapter.GetCalculatedLocalDataSize
+            Return GetData().Length
+        End Function
+
+        Public Function GetPackagePatchEntry() As ObjectUpdate Implements IObjectAdapter.GetPackagePatchEntry
+            Return New ObjectUpdate(ExportObject.Index, ExportObject.Value, GetData())
+        End Function
+
+        Public Sub LoadObjectUpdate(update As ObjectUpdate, nameProvider As INameProvider, remapper As IReferenceRemapper) Implements IObjectAdapter.LoadObjectUpdate
+            If update Is Nothing Then Throw New ArgumentNullException(NameOf(update))
+            If nameProvider Is Nothing Then Throw New ArgumentNullException(NameOf(nameProvider))
+
+            Using reader As New RemappingReader(New MemoryStream(update.Data), Package.Names.Names, remapper)
+                ClearData()
+                Read(reader, Package.Profile, update.Data.Length)
+                Dim missing = reader.NameIndexes.Select(AddressOf remapper.RemapName).FirstOrDefault(Function(x) Not nameProvider.HasIndex(x))
+                If missing <> 0 Then Throw New InvalidDataException($"{Id}: the update uses name index {missing}, which the package does not have.")
+            End Using
+            Dim name = update.Export.ObjectName
+            If name.NameIndex <> ExportObject.ObjectName.NameIndex.NameIndex OrElse name.Suffix <> ExportObject.ObjectName.NameIndex.Suffix Then
+                Package.ObjectExportManager.RenameExport(ExportObject, name)
+            End If
+        End Sub
+
+        Public Sub LoadAllData() Implements IObjectAdapter.LoadAllData
+            If Not IsRead Then Throw New InvalidOperationException($"{Id} is not read.")
+        End Sub
+
+        Public Sub ClearData() Implements IObjectAdapter.ClearData
+            IsRead = False
+            _Properties = Nothing
+            _classData = Nothing
+            _ExtraDataSize = 0
+        End Sub
+
+        ''' <summary>The object's data as Write gives it.</summary>
+        Friend Function GetData() As Byte()
+            Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
+                Write(writer)
+                writer.Flush()
+                Return stream.ToArray()
+            End Using
+        End Function
+
+    End Class
+End Namespace
