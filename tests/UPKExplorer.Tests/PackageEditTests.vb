@@ -91,4 +91,24 @@ Public Class PackageEditTests
         Assert.Equal((0, 0), (vm.IsDirtyCount, vm.SizeDiff))
     End Sub
 
+    <Fact>
+    Public Sub EditedImportEntryIsSavedAndReadBack()
+        Dim package = Open()
+        Dim vm As New ObjectImportsViewModel(package, New PackageDialogService(package, Me))
+        vm.Initialize()
+        Dim row = vm.Items.Single(Function(x) x.Name = "Engine")
+        _answers.Enqueue(Sub(d)
+                             Dim dialog = DirectCast(d, CreateObjectImportViewModel)
+                             PickName("Thing", dialog.EditNameCommand)
+                             dialog.OpenCommand.Execute(Nothing)
+                         End Sub)
+
+        Run(row.EditCommand)
+        vm.Save()
+        package.Updater.Write(package.FileInfo, CompressionFlag.None)
+
+        Assert.Equal({"Thing", "Thing"}, {row.Name, Open().ObjectImports(3).Name})
+        Assert.False(vm.IsDirty)
+    End Sub
+
 End Class

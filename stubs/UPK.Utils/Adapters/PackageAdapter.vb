@@ -31,11 +31,14 @@ Namespace Adapters
             _package = package
             _objectDescriptors = objectDescriptors
             PackageFolder = If(package.PackageFolder, game?.CreateDefaultPackageFolder())
-            Names = package.NameTable
         End Sub
 
         Public ReadOnly Property PackageFolder As IPackageFolder Implements IPackageAdapter.PackageFolder
         Public ReadOnly Property Names As NameTable Implements IPackageAdapter.Names
+            Get
+                Return _package.NameTable
+            End Get
+        End Property
 
         Public ReadOnly Property FileInfo As FileInfo Implements IPackageAdapter.FileInfo
             Get

@@ -101,6 +101,14 @@ Namespace Core
             Return result
         End Function
 
+        ''' <summary>A copy with the data at another place.</summary>
+        Friend Function WithSerialData(offset As Integer, size As Integer) As FObjectExport
+            Dim result = DirectCast(MemberwiseClone(), FObjectExport)
+            result.SerialOffset = offset
+            result.SerialSize = size
+            Return result
+        End Function
+
         Friend Shared Function Read(reader As PackageReader) As FObjectExport
             Dim result As New FObjectExport With {
                 .ClassIndex = reader.ReadInt32(),

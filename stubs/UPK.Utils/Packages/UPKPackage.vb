@@ -111,6 +111,7 @@ Namespace Packages
 
                 reader.BaseStream.Position = summary.NameOffset
                 names = New String(summary.NameCount - 1) {}
+                NameFlags.Clear()
                 For i = 0 To names.Length - 1
                     names(i) = reader.ReadFString()
                     NameFlags.Add(reader.ReadUInt64())

@@ -62,6 +62,7 @@ Namespace Adapters.Objects
             _netIndex = reader.ReadInt32()
             _Properties = ReadProperties(reader, dataEnd, Package, profile, Id)
             Dim propertiesEnd = reader.BaseStream.Position
+            ClassDataOffset = propertiesEnd - (dataEnd - size)
             ReadClassData(reader, profile)
 
             Dim position = reader.BaseStream.Position

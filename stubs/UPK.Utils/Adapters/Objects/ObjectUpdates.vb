@@ -30,6 +30,10 @@ Namespace Adapters.Objects
 
         Public Property IsNew As Boolean Implements IObjectAdapter.IsNew
         Public Property MarkedAsUpdated As Boolean Implements IObjectAdapter.MarkedAsUpdated
+        ''' <summary>Where the class data starts in the object's data, as read: the net index and properties come before.</summary>
+        Friend Property ClassDataOffset As Long
+        ''' <summary>True when the data was not read from the package file (a patch's); a save writes it whole.</summary>
+        Friend Property IsReplaced As Boolean
 
         Public Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long Implements IObjectAdapter.GetCalculatedLocalDataSize
             Return GetData().Length
@@ -46,6 +50,7 @@ Namespace Adapters.Objects
             Using reader As New RemappingReader(New MemoryStream(update.Data), Package.Names.Names, remapper)
                 ClearData()
                 Read(reader, Package.Profile, update.Data.Length)
+                IsReplaced = True
                 Dim missing = reader.NameIndexes.Select(AddressOf remapper.RemapName).FirstOrDefault(Function(x) Not nameProvider.HasIndex(x))
                 If missing <> 0 Then Throw New InvalidDataException($"{Id}: the update uses name index {missing}, which the package does not have.")
             End Using
@@ -61,6 +66,7 @@ Namespace Adapters.Objects
 
         Public Sub ClearData() Implements IObjectAdapter.ClearData
             IsRead = False
+            IsReplaced = False
             _Properties = Nothing
             _classData = Nothing
             _ExtraDataSize = 0
