@@ -44,6 +44,27 @@ Friend Class PackageBuilder
         Return Me
     End Function
 
+    ''' <summary>
+    ''' A StaticMesh or SkeletalMesh object: no properties, one LOD, a unit quad (two triangles, one
+    ''' UV set) in one section without material that claims triangles; a skeletal mesh then has the
+    ''' bones Root and Spine (its child).
+    ''' </summary>
+    Public Function AddMesh(name As String, isSkeletal As Boolean, Optional triangles As Integer = 2) As PackageBuilder
+        Dim values As New List(Of Byte())
+        values.AddRange(New Integer() {1, 1, 0, 0, triangles, 1, 4}.Select(Function(x) BitConverter.GetBytes(x))) ' LODs, sections, material, first index, triangles, UV sets, vertices
+        For Each corner In {(0F, 0F), (1F, 0F), (1F, 1F), (0F, 1F)}
+            values.AddRange(New Single() {corner.Item1, corner.Item2, 0F, 0F, 0F, 1F, corner.Item1, corner.Item2}.Select(Function(x) BitConverter.GetBytes(x))) ' position, normal, UV
+        Next
+        values.AddRange(New Integer() {6, 0, 1, 2, 0, 2, 3}.Select(Function(x) BitConverter.GetBytes(x))) ' indices
+        If isSkeletal Then
+            values.Add(BitConverter.GetBytes(2))
+            For Each bone In {("Root", -1), ("Spine", 0)}
+                values.AddRange({NameRef(bone.Item1), New Byte(27) {}, BitConverter.GetBytes(bone.Item2)}) ' name, orientation, position, parent
+            Next
+        End If
+        Return AddObject(name, If(isSkeletal, "SkeletalMesh", "StaticMesh"), Properties().Concat(values.SelectMany(Function(x) x)).ToArray())
+    End Function
+
     ''' <summary>A property tag and its value; extra is the struct or enum name, or a bool's bytes.</summary>
     Public Function Tag(name As String, type As String, value As Byte(), Optional extra As Object = Nothing) As Byte()
         Dim header = NameRef(name).Concat(NameRef(type)).Concat(BitConverter.GetBytes(value.Length)).Concat(BitConverter.GetBytes(0))

@@ -10,6 +10,8 @@ Namespace Adapters
         ReadOnly Property Value As UObjectReference
         ''' <summary>Makes the reference point to another object index.</summary>
         Sub Update(index As Integer)
+        ''' <summary>True for the object index 0 (no object).</summary>
+        ReadOnly Property IsNull As Boolean
     End Interface
 
     ''' <summary>
@@ -37,6 +39,12 @@ Namespace Adapters
         Public Sub Update(index As Integer) Implements IObjectReferenceAdapter.Update
             _Value = New UObjectReference(index)
         End Sub
+
+        Public ReadOnly Property IsNull As Boolean Implements IObjectReferenceAdapter.IsNull
+            Get
+                Return Value.Index = 0
+            End Get
+        End Property
 
         Public Overrides Function ToString() As String
             Return If(_package.GetObjectReferenceString(Value.Index), $"Invalid object reference {Value.Index}")

@@ -115,6 +115,10 @@ Namespace Adapters
                     adapter = New MaterialInstanceConstantAdapter(export)
                 Case ObjectKind.Other
                     adapter = New ObjectAdapter(export)
+                Case ObjectKind.StaticMesh
+                    adapter = New StaticMeshAdapter(export)
+                Case ObjectKind.SkeletalMesh
+                    adapter = New SkeletalMeshAdapter(export)
                 Case Else
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
@@ -142,11 +146,19 @@ Namespace Adapters
         End Function
 
         Public Function GetStaticMeshes() As IEnumerable(Of IStaticMeshAdapter) Implements IPackageAdapter.GetStaticMeshes
-            Return GetNotSupported(Of IStaticMeshAdapter)(ObjectKind.StaticMesh, "Static meshes")
+            Return GetStaticMeshObjectExports().Select(Function(x) CType(GetObject(x), IStaticMeshAdapter)).ToList()
         End Function
 
         Public Function GetSkeletalMeshes() As IEnumerable(Of ISkeletalMeshAdapter) Implements IPackageAdapter.GetSkeletalMeshes
-            Return GetNotSupported(Of ISkeletalMeshAdapter)(ObjectKind.SkeletalMesh, "Skeletal meshes")
+            Return GetSkeletalMeshObjectExports().Select(Function(x) CType(GetObject(x), ISkeletalMeshAdapter)).ToList()
+        End Function
+
+        Public Function GetStaticMeshObjectExports() As IEnumerable(Of IObjectExportAdapter) Implements IPackageAdapter.GetStaticMeshObjectExports
+            Return GetExports(ObjectKind.StaticMesh)
+        End Function
+
+        Public Function GetSkeletalMeshObjectExports() As IEnumerable(Of IObjectExportAdapter) Implements IPackageAdapter.GetSkeletalMeshObjectExports
+            Return GetExports(ObjectKind.SkeletalMesh)
         End Function
 
         Public Sub ClearCache() Implements IPackageAdapter.ClearCache
@@ -162,12 +174,6 @@ Namespace Adapters
 
         Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
             Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)
-        End Function
-
-        ''' <summary>Empty for a package without objects of that kind; else NotSupportedException until the stand-in reads them.</summary>
-        Private Function GetNotSupported(Of T)(kind As ObjectKind, description As String) As IEnumerable(Of T)
-            If GetExports(kind).Any() Then Throw New NotSupportedException($"{description} are not supported yet.")
-            Return Enumerable.Empty(Of T)()
         End Function
 
     End Class

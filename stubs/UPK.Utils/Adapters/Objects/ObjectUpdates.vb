@@ -72,6 +72,14 @@ Namespace Adapters.Objects
             _ExtraDataSize = 0
         End Sub
 
+        ''' <summary>True when Write writes other class data than was read (a mesh's edited materials).</summary>
+        Friend ReadOnly Property IsClassDataChanged As Boolean
+            Get
+                Dim data = GetData()
+                Return Not data.Skip(data.Length - _classData.Length).SequenceEqual(_classData)
+            End Get
+        End Property
+
         ''' <summary>The object's data as Write gives it.</summary>
         Friend Function GetData() As Byte()
             Using stream As New MemoryStream(), writer As New BinaryWriter(stream)

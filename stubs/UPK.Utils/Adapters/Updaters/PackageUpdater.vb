@@ -80,8 +80,8 @@ Namespace Adapters.Updaters
 
         ''' <summary>
         ''' The saved objects whose data is written again: the net index and properties of an
-        ''' object read from the package (its class data stays), or the whole data of a new object
-        ''' or of one whose data was replaced.
+        ''' object read from the package (its class data stays, unless edited), or the whole data
+        ''' of a new object or of one whose data was replaced.
         ''' </summary>
         Public Sub UpdateObjects(results As IEnumerable(Of ObjectUpdateResult))
             If results Is Nothing Then Throw New ArgumentNullException(NameOf(results))
@@ -165,7 +165,7 @@ Namespace Adapters.Updaters
                 Dim at = export.SerializedData.Offset
                 If export.Index >= oldExportCount Then
                     whole(export) = New Splice(source.Length, source.Length, Sub(w) w.Write(data))
-                ElseIf adapter.IsReplaced Then
+                ElseIf adapter.IsReplaced OrElse adapter.IsClassDataChanged Then
                     whole(export) = New Splice(at, at + export.SerializedData.Size, Sub(w) w.Write(data))
                 Else
                     splices.Add(New Splice(at, at + adapter.ClassDataOffset, Sub(w) w.Write(data, 0, data.Length - CInt(adapter.SerializedDataSize))))
@@ -232,10 +232,10 @@ Namespace Adapters.Updaters
                 End If
                 For Each texture In textures.Where(Function(x) Not _textureUpdates.ContainsKey(x.ExportObject) AndAlso Not DirectCast(x.ExportObject, ObjectExport).IsDeleted)
                     Dim splice As Splice = Nothing
-                    Dim isWhole = whole.TryGetValue(DirectCast(texture.ExportObject, ObjectExport), splice)
+                    Dim isReplaced = whole.TryGetValue(DirectCast(texture.ExportObject, ObjectExport), splice) AndAlso texture.IsReplaced
                     For Each mip In texture.Mipmaps.Where(Function(x) x.StorageType = BulkDataStorageType.Local)
-                        ' A texture written whole was read from its data alone: its mips' positions are in the data.
-                        If isWhole Then
+                        ' A replaced texture was read from its data alone: its mips' positions are in the data.
+                        If isReplaced Then
                             patchAt(splice.NewStart + mip.DataPosition - 4, splice.NewStart + mip.DataPosition)
                         Else
                             patch(mip.DataPosition - 4, moved(mip.OffsetInFile))
