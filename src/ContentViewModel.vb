@@ -94,7 +94,7 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         If Workspace.Mode >= Workspace.WorkspaceMode.Managing Then
             Dim editPackagesTabHeader As String = "Edit packages"
             If isSinglePackage Then editPackagesTabHeader = "Edit package"
-            _tabItems.Add(New TabItemViewModel(editPackagesTabHeader, Function() New UPK.Explorer.PackageCollections.MainViewModel(packages)))
+            _tabItems.Add(New TabItemViewModel(editPackagesTabHeader, Function() New UPK.Explorer.PackageCollections.MainViewModel(packages, gameComponent, externalStorageResolver, isSinglePackage, dialogDisplayer)))
         End If
 
         ' The extract tab is always added first, so a tab is always selected after construction.

@@ -83,6 +83,11 @@ Public NotInheritable Class Workspace
         Return Path.Combine(GetComponentFolderPath(gameComponent), "Export", "Packages")
     End Function
 
+    ''' <summary>Export\BinaryData in the component's folder: the objects' data exported and imported.</summary>
+    Public Shared Function GetExportBinaryDataFolderPath(gameComponent As IGameComponent) As String
+        Return Path.Combine(GetComponentFolderPath(gameComponent), "Export", "BinaryData")
+    End Function
+
     ''' <summary>Export\TexturePack in the component's folder: the texture pack's files.</summary>
     Public Shared Function GetExportTexturePackFolderPath(gameComponent As IGameComponent) As String
         Return Path.Combine(GetComponentFolderPath(gameComponent), "Export", "TexturePack")

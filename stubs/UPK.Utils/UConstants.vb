@@ -14,6 +14,13 @@ Public NotInheritable Class UConstants
     Public Const StaticMesh As String = "StaticMesh"
     Public Shared ReadOnly Property SkeletalMeshClasses As IReadOnlyCollection(Of String) = {"SkeletalMesh"}
 
+    ' The classes' default objects (Default__ and the class name), which have no data of their own to show.
+    Public Const DefaultTexture2DGroupPath As String = "Default__Texture2D"
+    Public Const DefaultStaticMeshGroupPath As String = "Default__StaticMesh"
+    Public Shared ReadOnly Property DefaultSkeletalMeshGroupPaths As IReadOnlyCollection(Of String) = {"Default__SkeletalMesh"}
+    Public Const DefaultMaterialGroupPath As String = "Default__Material"
+    Public Const DefaultMaterialInstanceConstantGroupPath As String = "Default__MaterialInstanceConstant"
+
     ' Where a texture's data lies, shown in place of a TFC name.
     Public Const LocalStorageName As String = "Local"
     Public Const LocalSeparateDataStorageName As String = "Local (separate data)"

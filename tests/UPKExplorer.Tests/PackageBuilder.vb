@@ -14,7 +14,7 @@ Friend Class PackageBuilder
     Private ReadOnly _names As New List(Of String)
     Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, TFCName As String, SeparateOffset As Integer))
     Private ReadOnly _packages As New List(Of String)
-    Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte()))
+    Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte(), Outer As String))
 
     Public Property FileVersion As UShort = 868
 
@@ -38,9 +38,9 @@ Friend Class PackageBuilder
         Return Me
     End Function
 
-    ''' <summary>An export after the textures (export index = textures + position + 1); its data is net index 0, then data.</summary>
-    Public Function AddObject(name As String, className As String, data As Byte()) As PackageBuilder
-        _objects.Add((name, className, data))
+    ''' <summary>An export after the textures (export index = textures + position + 1), inside the export named outer; its data is net index 0, then data.</summary>
+    Public Function AddObject(name As String, className As String, data As Byte(), Optional outer As String = Nothing) As PackageBuilder
+        _objects.Add((name, className, data, outer))
         Return Me
     End Function
 
@@ -147,7 +147,7 @@ Friend Class PackageBuilder
             For i = 0 To exports.Count - 1
                 writer.Write(exports(i).Item2) ' class: its import
                 writer.Write(0) ' super
-                writer.Write(0) ' outer
+                writer.Write(If(i < _textures.Count OrElse _objects(i - _textures.Count).Outer Is Nothing, 0, 1 + exports.FindIndex(Function(x) x.Name = _objects(i - _textures.Count).Outer))) ' outer: an export named
                 WriteName(writer, exports(i).Name)
                 writer.Write(0) ' archetype
                 writer.Write(0UL) ' object flags

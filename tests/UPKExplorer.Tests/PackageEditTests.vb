@@ -2,39 +2,74 @@ Imports System.IO
 Imports System.Linq
 Imports UPK.Explorer.Packages
 Imports UPK.Explorer.Packages.Dialogs
+Imports UPK.Explorer.Packages.Objects
 Imports UPK.Presentation
 Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
+Imports UPK.Utils.Adapters.Objects
+Imports UPK.Utils.Adapters.Objects.Properties
+Imports UPK.Utils.Adapters.Updaters.Results
+Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Compressions
+Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.Packages
 Imports Xunit
+Imports EditTab = UPK.Explorer.PackageCollections.MainViewModel
 
 ''' <summary>
-''' Job 7: a package written by PackageBuilder (imports Core, Texture2D, Thing, Engine; exports A,
-''' B of class Thing), edited through the package's view models and its dialog service. The test is
-''' the dialog displayer: each dialog shown runs the next queued answer.
+''' Jobs 7 and 8: a package written by PackageBuilder (imports Core, Texture2D, Thing, Engine;
+''' exports A and B of class Thing, each with an IntProperty N), edited through the Edit package tab
+''' and its dialogs, saved and read back. The test is the dialog displayer: each dialog shown runs
+''' the next queued answer.
 ''' </summary>
+<Collection("Busyness")>
 Public Class PackageEditTests
     Implements IDisposable, IDialogDisplayer
 
-    Private ReadOnly _file As New FileInfo(Path.Combine(Path.GetTempPath(), $"upk-edit-{Guid.NewGuid():N}.upk"))
+    Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-edit-" & Guid.NewGuid().ToString("N")))
+    Private ReadOnly _file As New FileInfo(Path.Combine(_root.FullName, "Edit.upk"))
     Private ReadOnly _b As New PackageBuilder()
     Private ReadOnly _answers As New Queue(Of Action(Of DialogViewModelBase))
 
     Public Sub New()
-        _b.AddImport("Engine").AddObject("A", "Thing", _b.Properties()).AddObject("B", "Thing", _b.Properties()).Write(_file)
+        TestBusyness.Register()
+        _b.AddImport("Engine").AddObject("A", "Thing", N(3)).AddObject("B", "Thing", N(5)).Write(_file)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _file.Delete()
+        _root.Delete(True)
     End Sub
 
-    Private Function Open() As IPackageAdapter
-        Dim upk = UPKPackage.GetPackage(_file, Nothing)
+    Private Function N(value As Integer) As Byte()
+        Return _b.Properties(_b.Tag("N", "IntProperty", BitConverter.GetBytes(value)))
+    End Function
+
+    Private Shared Function Open(file As FileInfo) As IPackageAdapter
+        Dim upk = UPKPackage.GetPackage(file, Nothing)
         upk.ReadHeader(Platforms.PC, CompressionFlag.None)
         Return New PackageAdapter(upk, GameProfiles.ObjectDescriptors, Nothing)
+    End Function
+
+    Private Function OpenTab() As EditTab
+        Dim component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First()
+        Return New EditTab({Open(_file)}, component, New ExternalStorageResolver(_root), True, Me)
+    End Function
+
+    Private Shared Function Value(package As IPackageAdapter, name As String) As Integer
+        Dim item = package.GetObject(package.ObjectExports.Single(Function(x) x.ObjectName.ToString() = name))
+        Return item.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().Value
+    End Function
+
+    ''' <summary>Selects the object in the tree and sets its N in the properties tab.</summary>
+    Private Shared Function Edit(tab As EditTab, name As String, value As Integer) As Objects.MainViewModel
+        Dim objects = tab.SelectedPackage.Objects
+        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = name)
+        Dim properties = DirectCast(objects.Detail.Content, Objects.Properties.MainViewModel)
+        Dim row = properties.Properties.Cast(Of NamedEditableValueViewModel)().Single()
+        DirectCast(DirectCast(row.Content, Objects.Properties.EditablePropertyViewModel).Content, Objects.ValueEditors.SimpleTypes.IntViewModel).IntValue = value
+        Return objects.Detail
     End Function
 
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
@@ -58,7 +93,7 @@ Public Class PackageEditTests
 
     <Fact>
     Public Sub ImportEntryIsAddedWithThePickersThenUndone()
-        Dim package = Open()
+        Dim package = Open(_file)
         Dim vm As New ObjectImportsViewModel(package, New PackageDialogService(package, Me))
         vm.Initialize()
         _answers.Enqueue(Sub(d)
@@ -93,10 +128,8 @@ Public Class PackageEditTests
 
     <Fact>
     Public Sub EditedImportEntryIsSavedAndReadBack()
-        Dim package = Open()
-        Dim vm As New ObjectImportsViewModel(package, New PackageDialogService(package, Me))
-        vm.Initialize()
-        Dim row = vm.Items.Single(Function(x) x.Name = "Engine")
+        Dim tab = OpenTab()
+        Dim row = tab.SelectedPackage.Imports.Items.Single(Function(x) x.Name = "Engine")
         _answers.Enqueue(Sub(d)
                              Dim dialog = DirectCast(d, CreateObjectImportViewModel)
                              PickName("Thing", dialog.EditNameCommand)
@@ -104,11 +137,99 @@ Public Class PackageEditTests
                          End Sub)
 
         Run(row.EditCommand)
-        vm.Save()
-        package.Updater.Write(package.FileInfo, CompressionFlag.None)
+        tab.Save()
 
-        Assert.Equal({"Thing", "Thing"}, {row.Name, Open().ObjectImports(3).Name})
-        Assert.False(vm.IsDirty)
+        Assert.Equal("Thing", Open(_file).ObjectImports(3).Name)
+        Assert.False(tab.SelectedPackage.IsDirty)
+    End Sub
+
+    <Fact>
+    Public Sub EditedRenamedAndDeletedObjectsAreSavedAndReadBack()
+        Dim tab = OpenTab()
+        Dim b = Edit(tab, "B", 42)
+        PickName("Engine", b.EditNameCommand)
+        Dim a = Edit(tab, "A", 3)
+        a.DeleteCommand.Execute(Nothing)
+        Assert.Equal(2, tab.SelectedPackage.Objects.IsDirtyCount)
+
+        tab.Save()
+
+        Dim package = Open(_file)
+        Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
+        Assert.Equal((0, 42), (package.ObjectExports(0).SerializedData.Size, Value(package, "Engine")))
+        Assert.Equal(0, tab.SelectedPackage.Objects.IsDirtyCount)
+    End Sub
+
+    <Fact>
+    Public Sub ObjectTreeGroupsByOuterAndFilters()
+        _b.AddObject("Group", "Package", _b.Properties()).AddObject("Inner", "Thing", N(1), "Group").Write(_file)
+        Dim objects = OpenTab().SelectedPackage.Objects
+
+        Assert.Equal({"A", "B", "Group"}, objects.RootItems.Select(Function(x) x.Name))
+        Assert.Equal({"A", "B", "Group"}, objects.Items.Select(Function(x) x.Name))
+        objects.RootItems.Last().IsExpanded = True
+        Assert.Equal({"A", "B", "Group", "Inner"}, objects.Items.Select(Function(x) x.Name))
+        Assert.Equal(1, objects.Items.Last().Level)
+
+        objects.RootItems.Last().IsExpanded = False
+        objects.TypeSearchFilter = "thing"
+        objects.SearchFilter = "group."
+        Assert.Equal({"Inner"}, objects.Items.Select(Function(x) x.Name))
+        objects.SearchFilter = Nothing
+        objects.TypeSearchFilter = "Pack"
+        objects.ExactTypeMatch = True
+        Assert.Empty(objects.Items)
+    End Sub
+
+    <Fact>
+    Public Async Function ObjectImportedFromAnotherPackageHasItsNamesAndReferencesRemapped() As Task
+        Dim source As New PackageBuilder()
+        source.AddImport("Other").AddImport("Engine").AddObject("Src", "Thing", source.Properties(source.Tag("Tag", "NameProperty", source.NameRef("Alpha")), source.Tag("Ref", "ObjectProperty", BitConverter.GetBytes(-5)))).
+            Write(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
+        Dim export = Path.Combine(_root.FullName, "Src.Thing")
+        Dim sourcePackage = Open(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
+        sourcePackage.GetObject(sourcePackage.ObjectExports.Single()).GetBinaryDataExport(export).Write()
+        Dim package = Open(_file)
+        Dim target = package.GetObject(package.ObjectExports(1))
+        Dim service As New PackageDialogService(package, Me)
+        Dim data As New ObjectBinaryDataExport(export)
+        data.Read()
+        _answers.Enqueue(Sub(d) DirectCast(d, Packages.Dialogs.SelectImportProperties.MainViewModel).OpenCommand.Execute(Nothing))
+        _answers.Enqueue(Sub(d)
+                             Dim dialog = DirectCast(d, Packages.Dialogs.ImportObjects.MainViewModel)
+                             Assert.False(dialog.OpenCommand.CanExecute(Nothing))
+                             dialog.Names.AutoFillNullCommand.Execute(Nothing)
+                             dialog.OpenCommand.Execute(Nothing)
+                         End Sub)
+
+        Dim importer As New ObjectImporter()
+        Dim loaded = Await importer.LoadBinaryDataExport(target, data, "Src", service)
+        Dim remappings = Await importer.GetImportRemappings(target, data, "Src", service)
+        Assert.True(Await importer.FinalizeImport(target, data, loaded, remappings, "Src", service))
+        package.Updater.UpdateObjects({New ObjectUpdateResult(target, False, True, False, 0, 0, 0)})
+        package.Updater.Write(_file, CompressionFlag.None)
+
+        package = Open(_file)
+        Dim values = package.GetObject(package.ObjectExports(1)).Properties.Values
+        Assert.Equal({"Tag", "Ref", "N"}, values.Select(Function(x) x.Name))
+        Assert.Equal({"Alpha", "Engine"}, values.Take(2).Select(Function(x) x.ValueString))
+    End Function
+
+    <Fact>
+    Public Sub GamePatchIsSavedAndLoadedIntoThePackage()
+        Dim patch As New FileInfo(Path.Combine(_root.FullName, "Edit.upkpatch"))
+        Dim tab = OpenTab()
+        Edit(tab, "B", 7)
+        PickName("Engine", tab.SelectedPackage.Objects.Detail.EditNameCommand)
+        tab.SaveGamePatch(patch)
+
+        Dim other = OpenTab()
+        other.LoadGamePatch(patch)
+        other.Save()
+
+        Dim package = Open(_file)
+        Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
+        Assert.Equal(7, Value(package, "Engine"))
     End Sub
 
 End Class

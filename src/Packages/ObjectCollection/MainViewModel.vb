@@ -249,6 +249,7 @@ Namespace Packages.ObjectCollection
                 ' Top-level objects are indexed in name order. Each BuildIndex call starts from
                 ' lastIndex.
                 Dim vmsWithoutParents = vms.Where(Function(x) Not x.ParentGroupIndex.HasValue).OrderBy(Function(x) x.Name).ToArray()
+                _rootItems = vmsWithoutParents
                 Dim lastIndex As Integer = 0
                 For Each vm As ObjectSummaryViewModel In vmsWithoutParents
                     vm.BuildIndex(lastIndex)

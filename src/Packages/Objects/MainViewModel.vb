@@ -325,7 +325,7 @@ Public Class MainViewModel
             End If
 
             If Not Me._objectData Is Nothing Then
-                For Each data In Me._objectData
+                For Each data As EditableObjectDataCollectionViewModelBase In Me._objectData
                     If data.IsDirty Then
                         data.Save()
 

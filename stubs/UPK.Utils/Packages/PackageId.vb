@@ -9,13 +9,16 @@ Namespace Packages
     ''' </summary>
     Public Class PackageId
 
-        Friend Sub New(fileVersion As UShort, licenseeVersion As UShort)
+        Friend Sub New(fileVersion As UShort, licenseeVersion As UShort, Optional platform As GameProfiles.Platforms = GameProfiles.Platforms.Unknown)
             Me.FileVersion = fileVersion
             Me.LicenseeVersion = licenseeVersion
+            Me.Platform = platform
         End Sub
 
         Public ReadOnly Property FileVersion As UShort
         Public ReadOnly Property LicenseeVersion As UShort
+        ''' <summary>The platform the header was read for; Unknown when only the file's start was read.</summary>
+        Public ReadOnly Property Platform As GameProfiles.Platforms
 
         Public ReadOnly Property CompressionFlag As CompressionFlag
             Get

@@ -19,7 +19,7 @@ Namespace Packages.Dialogs.ImportObjects
 
             _items = SortItems(entries.Select(Function(x) CreateItemViewModel(package, x, parentPackageName, dialogDisplayer)).ToArray())
             For Each item In _items
-                AddHandler item.PropertyChanged, AddressOf OnItemPropertyChanged
+                AddHandler item.PropertyChanged, AddressOf Item_PropertyChanged
             Next
             UpdateIsResolved()
         End Sub
@@ -50,13 +50,13 @@ Namespace Packages.Dialogs.ImportObjects
 
         Protected Overrides Sub OnDispose()
             For Each item In _items
-                RemoveHandler item.PropertyChanged, AddressOf OnItemPropertyChanged
+                RemoveHandler item.PropertyChanged, AddressOf Item_PropertyChanged
                 item.Dispose()
             Next
             MyBase.OnDispose()
         End Sub
 
-        Private Sub OnItemPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        Private Sub Item_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
             If e.PropertyName = NameOf(ReferenceViewModelBase.IsResolved) Then UpdateIsResolved()
         End Sub
 

@@ -108,6 +108,27 @@ Namespace Adapters.Updaters
             If file Is Nothing Then Throw New ArgumentNullException(NameOf(file))
             If compressionFlag <> CompressionFlag.None Then Throw New NotSupportedException($"Writing compressed ({compressionFlag}) packages is not supported.")
 
+            WritePackage(file, _textureUpdates, _objectUpdates, Nothing)
+            _textureUpdates.Clear()
+            _objectUpdates.Clear()
+            If String.Equals(file.FullName, _package.File.FullName, StringComparison.OrdinalIgnoreCase) Then
+                _package.ReadHeader(_package.Profile.Platform, CompressionFlag.None)
+                _adapter.ClearCache()
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Writes to file a package that holds the data of export only, as read: the other exports
+        ''' keep their entries, without data; the updates wait.
+        ''' </summary>
+        Friend Sub WriteObject(file As FileInfo, export As IObjectExportAdapter)
+            WritePackage(file, New Dictionary(Of IObjectExportAdapter, TextureUpdate), New Dictionary(Of IObjectExportAdapter, ObjectAdapter), DirectCast(export, ObjectExport))
+        End Sub
+
+        ''' <summary>Writes the package with the updates; with kept, every other export is written without data.</summary>
+        Private Sub WritePackage(file As FileInfo, textureUpdates As IDictionary(Of IObjectExportAdapter, TextureUpdate), objectUpdates As IDictionary(Of IObjectExportAdapter, ObjectAdapter), kept As ObjectExport)
+            Dim isDropped = Function(x As ObjectExport) x.IsDeleted OrElse (kept IsNot Nothing AndAlso x IsNot kept)
+
             Dim source = System.IO.File.ReadAllBytes(_package.File.FullName)
             Dim int = Function(at As Long) BitConverter.ToInt32(source, CInt(at))
             ' The summary: name count after the folder name's FString and the package flags, then
@@ -138,7 +159,7 @@ Namespace Adapters.Updaters
             splices.Add(New Splice(int(tables + 20), int(tables + 20) + 28L * int(tables + 16), Sub(w) _package.ObjectImports.ToList().ForEach(Sub(x) x.Value.Write(w))))
 
             Dim textures = _adapter.GetTextures().Cast(Of Texture2DAdapter)().ToArray()
-            For Each update In _textureUpdates.Values
+            For Each update In textureUpdates.Values
                 Dim mips = update.Data.Mipmaps.ToArray()
                 Dim texture = DirectCast(update.Texture, Texture2DAdapter)
                 splices.Add(New Splice(texture.MipsStart, texture.MipsEnd, Sub(w)
@@ -158,9 +179,9 @@ Namespace Adapters.Updaters
 
             ' Objects whose whole data is written: new ones (at the end) and replaced ones.
             Dim whole As New Dictionary(Of ObjectExport, Splice)
-            For Each export In exports.Where(Function(x) Not x.IsDeleted)
+            For Each export In exports.Where(Function(x) Not isDropped(x))
                 Dim adapter As ObjectAdapter = Nothing
-                If Not _objectUpdates.TryGetValue(export, adapter) Then Continue For
+                If Not objectUpdates.TryGetValue(export, adapter) Then Continue For
                 Dim data = adapter.GetData()
                 Dim at = export.SerializedData.Offset
                 If export.Index >= oldExportCount Then
@@ -172,7 +193,7 @@ Namespace Adapters.Updaters
                 End If
             Next
             splices.AddRange(whole.Values)
-            For Each export In exports.Take(oldExportCount).Where(Function(x) x.IsDeleted)
+            For Each export In exports.Take(oldExportCount).Where(Function(x) isDropped(x))
                 splices.Add(New Splice(export.SerializedData.Offset, export.SerializedData.Offset + export.SerializedData.Size, Sub(w)
                                                                                                                                  End Sub))
             Next
@@ -186,7 +207,7 @@ Namespace Adapters.Updaters
             Dim moved As Func(Of Long, Long) = Function(position) position
             Dim placed = Function(export As ObjectExport) As FObjectExport
                              Dim splice As Splice = Nothing
-                             If export.IsDeleted Then Return export.Value.WithSerialData(0, 0)
+                             If isDropped(export) Then Return export.Value.WithSerialData(0, 0)
                              If whole.TryGetValue(export, splice) AndAlso splice.Start = splice.End Then Return export.Value.WithSerialData(CInt(splice.NewStart), CInt(splice.Size))
                              Dim offset = export.SerializedData.Offset
                              Return export.Value.WithSerialData(CInt(moved(offset)), CInt(moved(offset + export.SerializedData.Size) - moved(offset)))
@@ -230,7 +251,7 @@ Namespace Adapters.Updaters
                     patch(generation, exports.Count)
                     patch(generation + 4, _package.Names.Count)
                 End If
-                For Each texture In textures.Where(Function(x) Not _textureUpdates.ContainsKey(x.ExportObject) AndAlso Not DirectCast(x.ExportObject, ObjectExport).IsDeleted)
+                For Each texture In textures.Where(Function(x) Not textureUpdates.ContainsKey(x.ExportObject) AndAlso Not isDropped(DirectCast(x.ExportObject, ObjectExport)))
                     Dim splice As Splice = Nothing
                     Dim isReplaced = whole.TryGetValue(DirectCast(texture.ExportObject, ObjectExport), splice) AndAlso texture.IsReplaced
                     For Each mip In texture.Mipmaps.Where(Function(x) x.StorageType = BulkDataStorageType.Local)
@@ -244,16 +265,10 @@ Namespace Adapters.Updaters
                 Next
                 System.IO.File.WriteAllBytes(file.FullName, stream.ToArray())
             End Using
-            _textureUpdates.Clear()
-            _objectUpdates.Clear()
-            If String.Equals(file.FullName, _package.File.FullName, StringComparison.OrdinalIgnoreCase) Then
-                _package.ReadHeader(_package.Profile.Platform, CompressionFlag.None)
-                _adapter.ClearCache()
-            End If
         End Sub
 
         ''' <summary>One byte per character (Latin-1), or UTF-16 for a name that needs it.</summary>
-        Private Shared Sub WriteFString(writer As BinaryWriter, value As String)
+        Friend Shared Sub WriteFString(writer As BinaryWriter, value As String)
             Dim isUnicode = value.Any(Function(x) AscW(x) > 255)
             writer.Write(If(isUnicode, -(value.Length + 1), value.Length + 1))
             writer.Write(If(isUnicode, System.Text.Encoding.Unicode, System.Text.Encoding.GetEncoding(28591)).GetBytes(value & ChrW(0)))

@@ -1,6 +1,7 @@
 ' Stands in for the maker's UPK.Utils library.
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Linq
 Imports UPK.Utils.Core
 Imports UPK.Utils.PackageProfiles
 
@@ -21,6 +22,15 @@ Namespace Adapters.Objects.Properties
         End Sub
 
         Public ReadOnly Property Values As IReadOnlyList(Of FObjectPropertyAdapterBase)
+
+        ''' <summary>Leaves out the properties of those names.</summary>
+        Friend Sub Remove(names As IEnumerable(Of String))
+            _Values = Values.Where(Function(x) Not names.Contains(x.Name)).ToList()
+        End Sub
+
+        Friend Sub Add(values As IEnumerable(Of FObjectPropertyAdapterBase))
+            _Values = Me.Values.Concat(values).ToList()
+        End Sub
 
         Friend Sub Write(writer As BinaryWriter)
             For Each value In Values
