@@ -182,7 +182,7 @@ Public Class PackageEditTests
     End Sub
 
     <Fact>
-    Public Async Function ObjectImportedFromAnotherPackageHasItsNamesAndReferencesRemapped() As Task
+    Public Async Function ObjectImportedAsCopyFromAnotherPackageHasItsNamesAndReferencesRemapped() As Task
         Dim source As New PackageBuilder()
         source.AddImport("Other").AddImport("Engine").AddObject("Src", "Thing", source.Properties(source.Tag("Tag", "NameProperty", source.NameRef("Alpha")), source.Tag("Ref", "ObjectProperty", BitConverter.GetBytes(-5)))).
             Write(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
@@ -190,8 +190,10 @@ Public Class PackageEditTests
         Dim sourcePackage = Open(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
         sourcePackage.GetObject(sourcePackage.ObjectExports.Single()).GetBinaryDataExport(export).Write()
         Dim package = Open(_file)
-        Dim target = package.GetObject(package.ObjectExports(1))
         Dim service As New PackageDialogService(package, Me)
+        Dim objects As New Packages.ObjectCollection.MainViewModel(package, service, GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First(), New ExternalStorageResolver(_root), True)
+        service.ObjectManager = objects
+        objects.Initialize()
         Dim data As New ObjectBinaryDataExport(export)
         data.Read()
         _answers.Enqueue(Sub(d) DirectCast(d, Packages.Dialogs.SelectImportProperties.MainViewModel).OpenCommand.Execute(Nothing))
@@ -202,17 +204,24 @@ Public Class PackageEditTests
                              dialog.OpenCommand.Execute(Nothing)
                          End Sub)
 
+        ' As the detail's import as copy: a new export like B, its object filled by the importer.
+        Dim newExport = package.CreateObjectExportEntry(package.ObjectExports(1).Value.Clone(package))
+        Dim target = package.CreateObjectAdapter(newExport)
+        target.IsNew = True
         Dim importer As New ObjectImporter()
         Dim loaded = Await importer.LoadBinaryDataExport(target, data, "Src", service)
         Dim remappings = Await importer.GetImportRemappings(target, data, "Src", service)
         Assert.True(Await importer.FinalizeImport(target, data, loaded, remappings, "Src", service))
-        package.Updater.UpdateObjects({New ObjectUpdateResult(target, False, True, False, 0, 0, 0)})
+        service.ObjectExportManager.AddExport(newExport)
+        service.ObjectManager.AddObject(target)
+        package.Updater.UpdateObjects(objects.Save())
         package.Updater.Write(_file, CompressionFlag.None)
 
         package = Open(_file)
-        Dim values = package.GetObject(package.ObjectExports(1)).Properties.Values
-        Assert.Equal({"Tag", "Ref", "N"}, values.Select(Function(x) x.Name))
-        Assert.Equal({"Alpha", "Engine"}, values.Take(2).Select(Function(x) x.ValueString))
+        Dim values = package.GetObject(package.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "B_0")).Properties.Values
+        Assert.Equal({"Tag", "Ref"}, values.Select(Function(x) x.Name))
+        Assert.Equal({"Alpha", "Engine"}, values.Select(Function(x) x.ValueString))
+        Assert.Equal(5, Value(package, "B"))
     End Function
 
     <Fact>

@@ -79,7 +79,9 @@ Namespace Adapters
         Public Function CreateObjectExportEntry(value As FObjectExport) As IObjectExportAdapter Implements IPackageAdapter.CreateObjectExportEntry
             If value Is Nothing Then Throw New ArgumentNullException(NameOf(value))
             If Not Names.HasIndex(value.ObjectName.NameIndex) Then Throw New ArgumentOutOfRangeException(NameOf(value), $"Name index {value.ObjectName.NameIndex} is outside the name table.")
-            Return New ObjectExport(_package, value) With {.Index = ObjectExports.Count}
+            Dim entry As New ObjectExport(_package, value) With {.Index = ObjectExports.Count}
+            _package.Resolve(entry)
+            Return entry
         End Function
 
         Public Sub AddObject(value As IObjectAdapter) Implements IPackageAdapter.AddObject

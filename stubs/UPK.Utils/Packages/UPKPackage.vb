@@ -193,16 +193,21 @@ Namespace Packages
         ''' </summary>
         Friend Sub ResolveExports()
             For Each export In _exports
-                export.ClassName = If(export.ClassIndex = 0, "Class", GetObjectName(export.ClassIndex))
-                Dim path As New List(Of String) From {export.ObjectName.ToString()}
-                Dim outer = export.OuterIndex
-                While outer <> 0
-                    If path.Count > _exports.Count + _imports.Count Then Throw New InvalidDataException($"The outers of {export.ObjectName} form a loop.")
-                    path.Insert(0, GetObjectName(outer))
-                    outer = If(outer > 0, _exports(outer - 1).OuterIndex, _imports(-outer - 1).OuterIndex)
-                End While
-                export.ObjectId = New ObjectId(String.Join(".", path))
+                Resolve(export)
             Next
+        End Sub
+
+        ''' <summary>Gives an export, in the table or not yet, its class name and path name.</summary>
+        Friend Sub Resolve(export As ObjectExport)
+            export.ClassName = If(export.ClassIndex = 0, "Class", GetObjectName(export.ClassIndex))
+            Dim path As New List(Of String) From {export.ObjectName.ToString()}
+            Dim outer = export.OuterIndex
+            While outer <> 0
+                If path.Count > _exports.Count + _imports.Count Then Throw New InvalidDataException($"The outers of {export.ObjectName} form a loop.")
+                path.Insert(0, GetObjectName(outer))
+                outer = If(outer > 0, _exports(outer - 1).OuterIndex, _imports(-outer - 1).OuterIndex)
+            End While
+            export.ObjectId = New ObjectId(String.Join(".", path))
         End Sub
 
     End Class
