@@ -172,8 +172,9 @@ Namespace Adapters
             Return Nothing
         End Function
 
+        ''' <summary>The exports of a kind that have an object: not those without data (deleted), unless new.</summary>
         Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
-            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)
+            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind AndAlso (x.SerializedData.Size > 0 OrElse _objects.ContainsKey(x)))
         End Function
 
     End Class
