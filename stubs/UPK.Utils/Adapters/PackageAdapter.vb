@@ -166,10 +166,7 @@ Namespace Adapters
         End Sub
 
         Public Function GetObjectReferenceString(index As Integer) As String Implements IPackageAdapter.GetObjectReferenceString
-            If index = 0 Then Return "None"
-            If index > 0 AndAlso index <= ObjectExports.Count Then Return ObjectExports(index - 1).ObjectId.ToString()
-            If index < 0 AndAlso -index <= ObjectImports.Count Then Return ObjectImports(-index - 1).Name
-            Return Nothing
+            Return _package.GetObjectReferenceString(index)
         End Function
 
         ''' <summary>The exports of a kind that have an object: not those without data (deleted), unless new.</summary>
