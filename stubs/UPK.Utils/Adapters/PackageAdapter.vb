@@ -31,11 +31,14 @@ Namespace Adapters
             _package = package
             _objectDescriptors = objectDescriptors
             PackageFolder = If(package.PackageFolder, game?.CreateDefaultPackageFolder())
-            Names = New NameTable(package.Names)
         End Sub
 
         Public ReadOnly Property PackageFolder As IPackageFolder Implements IPackageAdapter.PackageFolder
         Public ReadOnly Property Names As NameTable Implements IPackageAdapter.Names
+            Get
+                Return _package.NameTable
+            End Get
+        End Property
 
         Public ReadOnly Property FileInfo As FileInfo Implements IPackageAdapter.FileInfo
             Get
@@ -91,6 +94,17 @@ Namespace Adapters
             If _objects.TryGetValue(export, result) Then Return result
             If Not _package.ObjectExports.Contains(TryCast(export, ObjectExport)) Then Throw New ArgumentException("The export is not one of this package's.", NameOf(export))
 
+            Dim adapter = DirectCast(CreateObjectAdapter(export), ObjectAdapter)
+            Using reader = _package.CreateDataReader(export.SerializedData.Offset)
+                adapter.Read(reader, _package.Profile)
+            End Using
+            _objects.Add(export, adapter)
+            Return adapter
+        End Function
+
+        ''' <summary>The adapter of the export's class, not read yet.</summary>
+        Public Function CreateObjectAdapter(export As IObjectExportAdapter) As IObjectAdapter Implements IPackageAdapter.CreateObjectAdapter
+            If export Is Nothing Then Throw New ArgumentNullException(NameOf(export))
             Dim adapter As ObjectAdapter
             Select Case _objectDescriptors.GetKind(export.ClassName)
                 Case ObjectKind.Texture2D
@@ -109,10 +123,6 @@ Namespace Adapters
                     Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
             adapter.Package = Me
-            Using reader = _package.CreateDataReader(export.SerializedData.Offset)
-                adapter.Read(reader, _package.Profile)
-            End Using
-            _objects.Add(export, adapter)
             Return adapter
         End Function
 
@@ -156,14 +166,12 @@ Namespace Adapters
         End Sub
 
         Public Function GetObjectReferenceString(index As Integer) As String Implements IPackageAdapter.GetObjectReferenceString
-            If index = 0 Then Return "None"
-            If index > 0 AndAlso index <= ObjectExports.Count Then Return ObjectExports(index - 1).ObjectId.ToString()
-            If index < 0 AndAlso -index <= ObjectImports.Count Then Return ObjectImports(-index - 1).Name
-            Return Nothing
+            Return _package.GetObjectReferenceString(index)
         End Function
 
+        ''' <summary>The exports of a kind that have an object: not those without data (deleted), unless new.</summary>
         Private Function GetExports(kind As ObjectKind) As IEnumerable(Of IObjectExportAdapter)
-            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind)
+            Return _package.ObjectExports.Where(Function(x) _objectDescriptors.GetKind(x.ClassName) = kind AndAlso (x.SerializedData.Size > 0 OrElse _objects.ContainsKey(x)))
         End Function
 
     End Class
