@@ -20,19 +20,19 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         End Get
     End Property
 
-    Private _tabItems As List(Of TabItemViewModel) = New List(Of TabItemViewModel)
-    Public ReadOnly Property TabItems As IEnumerable(Of TabItemViewModel)
+    Private _tabItems As List(Of LazyTabItemViewModel) = New List(Of LazyTabItemViewModel)
+    Public ReadOnly Property TabItems As IEnumerable(Of LazyTabItemViewModel)
         Get
             Return _tabItems
         End Get
     End Property
 
-    Private _selectedTabItem As TabItemViewModel
-    Public Property SelectedTabItem As TabItemViewModel
+    Private _selectedTabItem As LazyTabItemViewModel
+    Public Property SelectedTabItem As LazyTabItemViewModel
         Get
             Return _selectedTabItem
         End Get
-        Set(value As TabItemViewModel)
+        Set(value As LazyTabItemViewModel)
             If Not (ReferenceEquals(value, _selectedTabItem)) Then
                 _selectedTabItem = value
                 OnPropertyChanged(NameOf(SelectedTabItem))
@@ -75,7 +75,7 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
 
         ' Each tab gets a factory rather than a built view model. Creating the view model and
         ' calling Initialize happen only when the factory is invoked.
-        _tabItems.Add(New TabItemViewModel("Extract textures", Function()
+        _tabItems.Add(New LazyTabItemViewModel("Extract textures", Function()
                                                                    Dim vm As UPK.Explorer.TextureCollections.MainViewModel = New UPK.Explorer.TextureCollections.MainViewModel(gameComponent, textureRepo, externalStorageResolver, dialogDisplayer)
                                                                    vm.Initialize()
                                                                    Return vm
@@ -84,7 +84,7 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         ' The same flag also goes to the texture pack view model, so the header and its behaviour
         ' change together.
         If isSinglePackage Then createTexturePackTabHeader = "Inject textures"
-        _tabItems.Add(New TabItemViewModel(createTexturePackTabHeader, Function()
+        _tabItems.Add(New LazyTabItemViewModel(createTexturePackTabHeader, Function()
                                                                            Dim vm As New UPK.Explorer.TexturePacks.MainViewModel(isSinglePackage, packages, gameComponent, New Services.TextureRepositoryProvider(textureRepo), dialogDisplayer, AddressOf Close)
                                                                            vm.Initialize()
                                                                            Return vm
@@ -94,14 +94,14 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         If Workspace.Mode >= Mode.Managing Then
             Dim editPackagesTabHeader As String = "Edit packages"
             If isSinglePackage Then editPackagesTabHeader = "Edit package"
-            _tabItems.Add(New TabItemViewModel(editPackagesTabHeader, Function() New UPK.Explorer.PackageCollections.MainViewModel(packages, gameComponent, externalStorageResolver, isSinglePackage, dialogDisplayer)))
+            _tabItems.Add(New LazyTabItemViewModel(editPackagesTabHeader, Function() New UPK.Explorer.PackageCollections.MainViewModel(packages, gameComponent, externalStorageResolver, isSinglePackage, dialogDisplayer)))
         End If
-        _tabItems.Add(New TabItemViewModel("Meshes", Function()
+        _tabItems.Add(New LazyTabItemViewModel("Meshes", Function()
                                                          Dim vm As New UPK.Explorer.MeshCollections.MainViewModel(packages, gameComponent, isSinglePackage, externalStorageResolver)
                                                          vm.Initialize()
                                                          Return vm
                                                      End Function))
-        _tabItems.Add(New TabItemViewModel("Load order", Function() New UPK.Explorer.PackageLoadOrder.MainViewModel(packages, externalStorageResolver)))
+        _tabItems.Add(New LazyTabItemViewModel("Load order", Function() New UPK.Explorer.PackageLoadOrder.MainViewModel(packages, externalStorageResolver)))
 
         ' The extract tab is always added first, so a tab is always selected after construction.
         SelectedTabItem = _tabItems.FirstOrDefault

@@ -68,36 +68,12 @@ Public Class GameContentViewModel
     End Function
 
     ''' <summary>
-    ''' Opens the component's packages and loads their texture repository off the UI thread; the
-    ''' packages that cannot be read are left out and listed in an error report.
+    ''' Opens the component's packages into the content dialog.
     ''' </summary>
     Public Async Function OpenGameComponentAsync(gameComponent As IGameComponent, checkMode As DuplicateIdCheckMode) As Task(Of ContentViewModel)
         Dim resolver As New ExternalStorageResolver(gameComponent)
-        Dim errors As New Dictionary(Of String, String)
-        Dim packages As New List(Of IPackageAdapter)
-        Dim provider As New TextureRepositoryProvider(packages, gameComponent, resolver, checkMode)
-
-        Busyness.SetBusyness("Opening packages...")
-        Try
-            Await Task.Run(
-                Sub()
-                    For Each file In gameComponent.GetPackageFiles()
-                        Try
-                            packages.Add(OpenPackage(file, gameComponent, gameComponent.Game.Platform))
-                        Catch ex As Exception
-                            errors(file.FullName) = ex.Message
-                        End Try
-                    Next
-                    For Each item In provider.Load()
-                        errors(item.Key) = item.Value
-                    Next
-                End Sub)
-        Finally
-            Busyness.SetIdleness()
-        End Try
-
-        If errors.Any() Then Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel($"{errors.Count} package(s) not read", "Package", "Error", errors))
-        Return New ContentViewModel(packages, resolver, gameComponent, provider.TextureRepository, _dialogDisplayer)
+        Dim opened = Await OpenPackagesAsync(gameComponent.GetPackageFiles(), gameComponent, resolver, gameComponent.Game.Platform, checkMode)
+        Return New ContentViewModel(opened.Packages, resolver, gameComponent, opened.Repository, _dialogDisplayer)
     End Function
 
     ''' <summary>
@@ -117,42 +93,54 @@ Public Class GameContentViewModel
             platform = platformDialog.SelectedPlatform
         End If
 
-        Dim content As ContentViewModel
-        Try
-            content = Await OpenSinglePackageAsync(file, game, platform)
-        Catch ex As Exception
-            Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel("Package not read", "Package", "Error", {New KeyValuePair(Of String, String)(file.FullName, ex.Message)}))
-            Return
-        End Try
-        Using content
-            Await _dialogDisplayer.ShowDialogAsync(content)
+        Using content = Await OpenSinglePackageAsync(file, game, platform)
+            If content IsNot Nothing Then Await _dialogDisplayer.ShowDialogAsync(content)
         End Using
     End Function
 
     ''' <summary>
-    ''' Opens the package in the game component whose packages hold it (else the base game) and
-    ''' loads its textures off the UI thread.
+    ''' Opens the package, in the game component whose packages hold it (else the base game), into
+    ''' the content dialog; Nothing when it cannot be read.
     ''' </summary>
     Public Async Function OpenSinglePackageAsync(file As FileInfo, game As IGame, platform As Platforms) As Task(Of ContentViewModel)
         Dim gameComponent = If(game.Components.FirstOrDefault(Function(x) x.GetPackageFiles().Any(Function(f) f.FullName = file.FullName)), game.Components(0))
         Dim resolver As New ExternalStorageResolver(gameComponent)
-        Dim package As IPackageAdapter = Nothing
-        Dim provider As TextureRepositoryProvider = Nothing
+        Dim opened = Await OpenPackagesAsync({file}, gameComponent, resolver, platform, DuplicateIdCheckMode.None)
+        If opened.Packages.Count = 0 Then Return Nothing
+        Return New ContentViewModel(opened.Packages(0), resolver, gameComponent, opened.Repository, _dialogDisplayer)
+    End Function
 
-        Busyness.SetBusyness("Opening the package...")
+    ''' <summary>
+    ''' Opens the packages and loads their texture repository off the UI thread; the packages that
+    ''' cannot be read are left out and listed in an error report.
+    ''' </summary>
+    Private Async Function OpenPackagesAsync(files As IEnumerable(Of FileInfo), gameComponent As IGameComponent, resolver As IExternalStorageResolver,
+                                             platform As Platforms, checkMode As DuplicateIdCheckMode) As Task(Of (Packages As IList(Of IPackageAdapter), Repository As ITextureRepository))
+        Dim packages As New List(Of IPackageAdapter)
+        Dim provider As New TextureRepositoryProvider(packages, gameComponent, resolver, checkMode)
+        Dim errors As New Dictionary(Of String, String)
+
+        Busyness.SetBusyness("Opening packages...")
         Try
             Await Task.Run(
                 Sub()
-                    package = OpenPackage(file, gameComponent, platform)
-                    provider = New TextureRepositoryProvider({package}, gameComponent, resolver, DuplicateIdCheckMode.None)
-                    Dim item = provider.Load().FirstOrDefault()
-                    If item.Key IsNot Nothing Then Throw New IO.InvalidDataException(item.Value)
+                    For Each file In files
+                        Try
+                            packages.Add(OpenPackage(file, gameComponent, platform))
+                        Catch ex As Exception
+                            errors(file.FullName) = ex.Message
+                        End Try
+                    Next
+                    For Each item In provider.Load()
+                        errors(item.Key) = item.Value
+                    Next
                 End Sub)
         Finally
             Busyness.SetIdleness()
         End Try
 
-        Return New ContentViewModel(package, resolver, gameComponent, provider.TextureRepository, _dialogDisplayer)
+        If errors.Any() Then Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel($"{errors.Count} package(s) not read", "Package", "Error", errors))
+        Return (packages, provider.TextureRepository)
     End Function
 
     Private Shared Function OpenPackage(file As FileInfo, gameComponent As IGameComponent, platform As Platforms) As IPackageAdapter
