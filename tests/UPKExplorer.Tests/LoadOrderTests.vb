@@ -4,10 +4,8 @@ Imports UPK.Explorer.PackageLoadOrder
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
-Imports UPK.Utils.Compressions
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 Imports Xunit
 
 ''' <summary>
@@ -27,9 +25,7 @@ Public Class LoadOrderTests
     Private Function Open(name As String, builder As PackageBuilder) As IPackageAdapter
         Dim file As New FileInfo(Path.Combine(_root.FullName, name))
         builder.Write(file)
-        Dim package = UPKPackage.GetPackage(file, Nothing)
-        package.ReadHeader(Platforms.PC, CompressionFlag.None)
-        Return New PackageAdapter(package, GameProfiles.ObjectDescriptors, Nothing)
+        Return PackageBuilder.Open(file)
     End Function
 
     Private Shared Function FirstMip(texture As ITexture2DAdapter) As IMipmapAdapter

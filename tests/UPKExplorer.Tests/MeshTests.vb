@@ -4,9 +4,7 @@ Imports UPK.Explorer.Meshes
 Imports UPK.Explorer.Reports
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
-Imports UPK.Utils.Compressions
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 Imports Xunit
 
 ''' <summary>
@@ -30,9 +28,7 @@ Public Class MeshTests
     End Function
 
     Private Function Open(name As String, builder As PackageBuilder) As IPackageAdapter
-        Dim package = UPKPackage.GetPackage(Write(name, builder), Nothing)
-        package.ReadHeader(Platforms.PC, CompressionFlag.None)
-        Return New PackageAdapter(package, GameProfiles.ObjectDescriptors, Nothing)
+        Return PackageBuilder.Open(Write(name, builder))
     End Function
 
     ''' <summary>Waits for the list's reload, which selects its first item at the end.</summary>

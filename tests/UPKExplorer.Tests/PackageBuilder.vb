@@ -2,6 +2,10 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
 Imports System.Text
+Imports UPK.Utils.Adapters
+Imports UPK.Utils.Compressions
+Imports UPK.Utils.GameProfiles
+Imports UPK.Utils.Packages
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
@@ -17,6 +21,13 @@ Friend Class PackageBuilder
     Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte(), Outer As String))
 
     Public Property FileVersion As UShort = 868
+
+    ''' <summary>Opens a written package as the tests read it: no game, platform PC, uncompressed.</summary>
+    Public Shared Function Open(file As FileInfo) As IPackageAdapter
+        Dim package = UPKPackage.GetPackage(file, Nothing)
+        package.ReadHeader(Platforms.PC, CompressionFlag.None)
+        Return New PackageAdapter(package, UPK.Utils.GameProfiles.ObjectDescriptors, Nothing)
+    End Function
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger

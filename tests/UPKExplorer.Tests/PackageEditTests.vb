@@ -14,7 +14,6 @@ Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 Imports Xunit
 Imports EditTab = UPK.Explorer.PackageCollections.MainViewModel
 
@@ -46,15 +45,9 @@ Public Class PackageEditTests
         Return _b.Properties(_b.Tag("N", "IntProperty", BitConverter.GetBytes(value)))
     End Function
 
-    Private Shared Function Open(file As FileInfo) As IPackageAdapter
-        Dim upk = UPKPackage.GetPackage(file, Nothing)
-        upk.ReadHeader(Platforms.PC, CompressionFlag.None)
-        Return New PackageAdapter(upk, GameProfiles.ObjectDescriptors, Nothing)
-    End Function
-
     Private Function OpenTab() As EditTab
         Dim component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First()
-        Return New EditTab({Open(_file)}, component, New ExternalStorageResolver(_root), True, Me)
+        Return New EditTab({PackageBuilder.Open(_file)}, component, New ExternalStorageResolver(_root), True, Me)
     End Function
 
     Private Shared Function Value(package As IPackageAdapter, name As String) As Integer
@@ -93,7 +86,7 @@ Public Class PackageEditTests
 
     <Fact>
     Public Sub ImportEntryIsAddedWithThePickersThenUndone()
-        Dim package = Open(_file)
+        Dim package = PackageBuilder.Open(_file)
         Dim vm As New ObjectImportsViewModel(package, New PackageDialogService(package, Me))
         vm.Initialize()
         _answers.Enqueue(Sub(d)
@@ -139,7 +132,7 @@ Public Class PackageEditTests
         Run(row.EditCommand)
         tab.Save()
 
-        Assert.Equal("Thing", Open(_file).ObjectImports(3).Name)
+        Assert.Equal("Thing", PackageBuilder.Open(_file).ObjectImports(3).Name)
         Assert.False(tab.SelectedPackage.IsDirty)
     End Sub
 
@@ -154,7 +147,7 @@ Public Class PackageEditTests
 
         tab.Save()
 
-        Dim package = Open(_file)
+        Dim package = PackageBuilder.Open(_file)
         Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
         Assert.Equal((0, 42), (package.ObjectExports(0).SerializedData.Size, Value(package, "Engine")))
         Assert.Equal(0, tab.SelectedPackage.Objects.IsDirtyCount)
@@ -187,9 +180,9 @@ Public Class PackageEditTests
         source.AddImport("Other").AddImport("Engine").AddObject("Src", "Thing", source.Properties(source.Tag("Tag", "NameProperty", source.NameRef("Alpha")), source.Tag("Ref", "ObjectProperty", BitConverter.GetBytes(-5)))).
             Write(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
         Dim export = Path.Combine(_root.FullName, "Src.Thing")
-        Dim sourcePackage = Open(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
+        Dim sourcePackage = PackageBuilder.Open(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
         sourcePackage.GetObject(sourcePackage.ObjectExports.Single()).GetBinaryDataExport(export).Write()
-        Dim package = Open(_file)
+        Dim package = PackageBuilder.Open(_file)
         Dim service As New PackageDialogService(package, Me)
         Dim objects As New Packages.ObjectCollection.MainViewModel(package, service, GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First(), New ExternalStorageResolver(_root), True)
         service.ObjectManager = objects
@@ -217,7 +210,7 @@ Public Class PackageEditTests
         package.Updater.UpdateObjects(objects.Save())
         package.Updater.Write(_file, CompressionFlag.None)
 
-        package = Open(_file)
+        package = PackageBuilder.Open(_file)
         Dim values = package.GetObject(package.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "B_0")).Properties.Values
         Assert.Equal({"Tag", "Ref"}, values.Select(Function(x) x.Name))
         Assert.Equal({"Alpha", "Engine"}, values.Select(Function(x) x.ValueString))
@@ -236,7 +229,7 @@ Public Class PackageEditTests
         other.LoadGamePatch(patch)
         other.Save()
 
-        Dim package = Open(_file)
+        Dim package = PackageBuilder.Open(_file)
         Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
         Assert.Equal(7, Value(package, "Engine"))
     End Sub

@@ -13,10 +13,8 @@ Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Objects.Properties
-Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 Imports Xunit
 Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewModel
 
@@ -41,9 +39,7 @@ Public Class PropertyEditorTests
     ''' <summary>Export 1 is "Target", the properties are those of export 2.</summary>
     Private Function Open(ParamArray tags As Byte()()) As PropertiesViewModel
         _b.AddObject("Target", "Thing", _b.Properties()).AddObject("Subject", "Thing", _b.Properties(tags)).Write(_file)
-        Dim upk = UPKPackage.GetPackage(_file, Nothing)
-        upk.ReadHeader(Platforms.PC, CompressionFlag.None)
-        _package = New PackageAdapter(upk, GameProfiles.ObjectDescriptors, Nothing)
+        _package = PackageBuilder.Open(_file)
         _object = _package.GetObject(_package.ObjectExports.Last())
         Return New PropertiesViewModel(_object, New PackageDialogService(_package, Me))
     End Function
