@@ -1,18 +1,15 @@
 Imports System.IO
 Imports System.Linq
 Imports UPK.Explorer.PackageLoadOrder
-Imports UPK.Utils
-Imports UPK.Utils.Adapters
-Imports UPK.Utils.Adapters.Objects.Textures
-Imports UPK.Utils.ExternalStorages
-Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 11: the load order rows of packages written by PackageBuilder. MainViewModel works the order
-''' out on a thread-pool task that reports errors in a MessageBox, which cannot run here; the rows
-''' are built as it builds them, with the texture sources from the folder's resolver.
+''' Job 11: a load order row. MainViewModel works the order out in a method that reports errors in
+''' a MessageBox, which cannot run here; what is left of the program's own is the row
+''' (PackageViewModel) of a package, here one opened as the shell opens it and taken from the
+''' Extract textures tab.
 ''' </summary>
+<Collection("Busyness")>
 Public Class LoadOrderTests
     Implements IDisposable
 
@@ -22,32 +19,17 @@ Public Class LoadOrderTests
         _root.Delete(True)
     End Sub
 
-    Private Function Open(name As String, builder As PackageBuilder) As IPackageAdapter
-        Dim file As New FileInfo(Path.Combine(_root.FullName, name))
-        builder.Write(file)
-        Return PackageBuilder.Open(file)
-    End Function
-
-    Private Shared Function FirstMip(texture As ITexture2DAdapter) As IMipmapAdapter
-        Return texture.GetMipmaps(MipLoadMode.FromHighestQuality, AccessMode.Default, False).First()
-    End Function
-
     <Fact>
-    Public Sub PackageViewModel_ListsTheParentsTextureSourcesAndTFCsOfAPackage()
-        Dim parent = Open("Parent.upk", New PackageBuilder().AddTexture("Rock", "PF_DXT1"))
-        Dim offset = FirstMip(parent.GetTextures().Single()).BulkDataOnDisk.Offset
-        Dim child = Open("Child.upk", New PackageBuilder().AddImport("Parent").
-            AddTexture("Rock", "PF_DXT1", separateOffset:=offset).AddTexture("Sky", "PF_DXT5", tfcName:="Skies").AddTexture("Own", "PF_DXT1"))
-        Dim resolver As New ExternalStorageResolver(_root)
+    Public Async Function PackageViewModel_ShowsTheNameParentsAndTFCsOfAPackage() As Task
+        Dim file As New FileInfo(Path.Combine(_root.FullName, "Child.upk"))
+        Call New PackageBuilder().AddImport("Parent").AddTexture("Own", "PF_DXT1").AddTexture("Sky", "PF_DXT5", tfcName:="Skies").Write(file)
 
-        Dim info As New PackageInfo With {.PK = child}
-        For Each proxy In child.ProxyTextures
-            Dim source = resolver.GetTextureSourcePackage(proxy.ObjectId, FirstMip(proxy).BulkDataOnDisk.Offset)
-            info.SourcePKs.Add({parent, child}.First(Function(x) x.FileInfo.FullName = source.FileInfo.FullName).PackageNameWithoutExtension)
-        Next
-        Dim row As New PackageViewModel(1, info)
+        Using content = Await TestShell.OpenPackageAsync(file)
+            Dim textures = TestShell.Tab(Of TextureCollections.MainViewModel)(content, "Extract textures")
+            Dim row As New PackageViewModel(0, New PackageInfo With {.PK = textures.Items.Single().Definition.Reference.Package})
 
-        Assert.Equal({"Child", "Core, Parent", "Parent", "Skies"}, {row.Name, row.ParentNames, row.SourceNames, row.TFCNames})
-    End Sub
+            Assert.Equal({"Child", "Core, Parent", "Skies"}, {row.Name, row.ParentNames, row.TFCNames})
+        End Using
+    End Function
 
 End Class

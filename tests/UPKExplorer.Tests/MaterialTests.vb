@@ -2,21 +2,23 @@ Imports System.IO
 Imports System.Linq
 Imports UPK.Explorer.Packages.Objects
 Imports UPK.Explorer.Reports
-Imports UPK.Utils
-Imports UPK.Utils.Compressions
+Imports UPK.Explorer.Utils
+Imports UPK.Presentation
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 Imports Xunit
 
 ''' <summary>
-''' The material and material instance constant tabs, and their scans (job 12), on a package
-''' written by PackageBuilder: the texture Tex (export 1), materials M1 and M2, instances MI1, MI2.
+''' The material and material instance constant tabs of the object detail, and their scans (job
+''' 12), on a package written by PackageBuilder: the texture Tex (export 1), materials M1 and M2,
+''' instances MI1, MI2.
 ''' </summary>
+<Collection("Busyness")>
 Public Class MaterialTests
     Implements IDisposable
 
     Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
     Private ReadOnly _file As New FileInfo(Path.Combine(_root.FullName, "Materials.upk"))
+    Private ReadOnly _mode As Mode = Workspace.Mode
 
     Public Sub New()
         Dim b As New PackageBuilder()
@@ -31,23 +33,28 @@ Public Class MaterialTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Workspace.Mode = _mode
         _root.Delete(True)
     End Sub
 
+    ''' <summary>In Development mode, as the detail shows the extra data only there.</summary>
     <Fact>
-    Public Sub TabsListTheReferencesAndNamesByName()
-        Dim upk = UPKPackage.GetPackage(_file, Nothing)
-        upk.ReadHeader(Platforms.PC, CompressionFlag.None)
-        Dim package As New UPK.Utils.Adapters.PackageAdapter(upk, GameProfiles.ObjectDescriptors, Nothing)
-        Dim material = package.GetMaterials().First()
-        Dim instances = package.GetMaterialInstanceConstants().ToArray()
+    Public Async Function TabsListTheReferencesAndNamesByName() As Task
+        Workspace.Mode = Mode.Development
+        Using content = Await TestShell.OpenPackageAsync(_file)
+            Dim objects = TestShell.Tab(Of PackageCollections.MainViewModel)(content, "Edit package").SelectedPackage.Objects
+            Dim tab = Function(name As String, header As String) As ViewModelBase
+                          objects.SelectedItem = objects.Items.Single(Function(x) x.Name = name)
+                          Return objects.Detail.TabItems.Single(Function(x) x.Header = header).Content
+                      End Function
 
-        Assert.Equal({"Tex"}, New Materials.ObjectReferencesViewModel(material).Items)
-        Assert.Equal({"Tex"}, New Materials.TexturesViewModel(material).Items)
-        Assert.Equal({"Tex"}, New MaterialInstanceConstants.TexturesViewModel(instances(0)).Items)
-        Assert.Equal({"Diffuse"}, New MaterialInstanceConstants.NamesViewModel(instances(0)).Items)
-        Assert.Equal({&H4030201}, New ExtraDataViewModel(instances(1)).Items.Select(Function(x) x.IntValue))
-    End Sub
+            Assert.Equal({"Tex"}, DirectCast(tab("M1", "1 Expressions"), Materials.ObjectReferencesViewModel).Items)
+            Assert.Equal({"Tex"}, DirectCast(tab("M1", "1 Textures"), Materials.TexturesViewModel).Items)
+            Assert.Equal({"Tex"}, DirectCast(tab("MI1", "1 Textures"), MaterialInstanceConstants.TexturesViewModel).Items)
+            Assert.Equal({"Diffuse"}, DirectCast(tab("MI1", "1 Names"), MaterialInstanceConstants.NamesViewModel).Items)
+            Assert.Equal({&H4030201}, DirectCast(tab("MI2", "Unsupported data (4B)"), ExtraDataViewModel).Items.Select(Function(x) x.IntValue))
+        End Using
+    End Function
 
     ''' <summary>The scan type is given by name: xunit drops theories whose data are of the program's own types.</summary>
     <Theory>

@@ -1,15 +1,14 @@
 Imports System.IO
 Imports System.Linq
-Imports UPK.Explorer.Meshes
 Imports UPK.Explorer.Reports
-Imports UPK.Utils
-Imports UPK.Utils.Adapters
+Imports UPK.Explorer.Repositories
 Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 10 (meshes) and job 12's mesh scans on packages written by PackageBuilder. The 3D preview
-''' and the UV maps build WPF geometry, which cannot run here.
+''' Job 10 (the Meshes tab of packages opened as the shell opens them) and job 12's mesh scans on
+''' packages written by PackageBuilder. The 3D preview and the UV maps build WPF geometry, which
+''' cannot run here.
 ''' </summary>
 <Collection("Busyness")>
 Public Class MeshTests
@@ -27,10 +26,6 @@ Public Class MeshTests
         Return file
     End Function
 
-    Private Function Open(name As String, builder As PackageBuilder) As IPackageAdapter
-        Return PackageBuilder.Open(Write(name, builder))
-    End Function
-
     ''' <summary>Waits for the list's reload, which selects its first item at the end.</summary>
     Private Shared Async Function Reloaded(tab As MeshCollections.MainViewModel) As Task
         For i = 1 To 500
@@ -41,39 +36,42 @@ Public Class MeshTests
 
     <Fact>
     Public Async Function MeshCollections_ListsGroupsAndFiltersTheMeshesOfThePackages() As Task
-        TestBusyness.Register()
-        Dim packages = {Open("A.upk", New PackageBuilder().AddMesh("Rock", False).AddMesh("Body", True)),
-                        Open("B.upk", New PackageBuilder().AddMesh("Rock", False))}
-        Dim tab As New MeshCollections.MainViewModel(packages, Nothing, False, Nothing)
+        Write("A.upk", New PackageBuilder().AddMesh("Rock", False).AddMesh("Body", True))
+        Write("B.upk", New PackageBuilder().AddMesh("Rock", False))
+        Using content = Await TestShell.OpenComponentAsync(_root, 0, DuplicateIdCheckMode.None)
+            Dim tab = TestShell.Tab(Of MeshCollections.MainViewModel)(content, "Meshes")
 
-        tab.Initialize()
-        Await Reloaded(tab)
-        Assert.Equal({"Body", "Rock"}, tab.Items.Select(Function(x) x.Name))
-        Assert.Equal({1, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
-        tab.SelectedItem = tab.Items.Last()
-        Assert.Equal({"A.upk", "B.upk"}, tab.Detail.PackageNames)
-        Assert.True(tab.Detail.ShowPackages)
+            Await Reloaded(tab)
+            Assert.Equal({"Body", "Rock"}, tab.Items.Select(Function(x) x.Name))
+            Assert.Equal({1, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
+            tab.SelectedItem = tab.Items.Last()
+            Assert.Equal({"A.upk", "B.upk"}, tab.Detail.PackageNames)
+            Assert.True(tab.Detail.ShowPackages)
 
-        tab.GroupByObjectId = False
-        Await Reloaded(tab)
-        Assert.Equal({2, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
-        Assert.Equal({"Body", "Rock", "Rock"}, tab.Items.Select(Function(x) x.Id))
+            tab.GroupByObjectId = False
+            Await Reloaded(tab)
+            Assert.Equal({2, 1}, {tab.StaticMeshCount, tab.SkeletalMeshCount})
+            Assert.Equal({"Body", "Rock", "Rock"}, tab.Items.Select(Function(x) x.Id))
 
-        tab.SearchFilter = "OD"
-        Assert.Equal({"Body"}, tab.Items.Select(Function(x) x.Id))
-        tab.ShowSkeletalMeshes = False
-        Assert.Empty(tab.Items)
+            tab.SearchFilter = "OD"
+            Assert.Equal({"Body"}, tab.Items.Select(Function(x) x.Id))
+            tab.ShowSkeletalMeshes = False
+            Assert.Empty(tab.Items)
+        End Using
     End Function
 
     <Fact>
-    Public Sub BonesViewModel_ShowsTheRootBoneAndTheBonesBelowIt()
-        Dim package = Open("Bones.upk", New PackageBuilder().AddMesh("Body", True))
+    Public Async Function Bones_ShowTheRootBoneAndTheBonesBelowIt() As Task
+        Using content = Await TestShell.OpenPackageAsync(Write("Bones.upk", New PackageBuilder().AddMesh("Body", True)))
+            Dim tab = TestShell.Tab(Of MeshCollections.MainViewModel)(content, "Meshes")
+            Await Reloaded(tab)
 
-        Dim bones As New BonesViewModel(package.GetSkeletalMeshes().Single())
+            Dim bones = tab.Detail.Bones
 
-        Assert.Equal("Root", bones.BoneName)
-        Assert.Equal({"Spine"}, bones.SkeletonBoneNames)
-    End Sub
+            Assert.Equal("Root", bones.BoneName)
+            Assert.Equal({"Spine"}, bones.SkeletonBoneNames)
+        End Using
+    End Function
 
     <Theory>
     <InlineData(ScanPackageType.StaticMeshes, 2, ParsingStatus.OK, "2/2 supported static meshes")>

@@ -2,32 +2,21 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
 Imports System.Text
-Imports UPK.Utils.Adapters
-Imports UPK.Utils.Compressions
-Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Packages
 
 ''' <summary>
 ''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
 ''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips,
-''' filled with one byte value, stored in the package or in a separate file; then objects of other
+''' filled with one byte value, stored in the package or in a TFC; then objects of other
 ''' classes (one class import each) with the data a test gives.
 ''' </summary>
 Friend Class PackageBuilder
 
     Private ReadOnly _names As New List(Of String)
-    Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, TFCName As String, SeparateOffset As Integer))
+    Private ReadOnly _textures As New List(Of (Name As String, Format As String, Fill As Byte, TFCName As String))
     Private ReadOnly _packages As New List(Of String)
     Private ReadOnly _objects As New List(Of (Name As String, ClassName As String, Data As Byte(), Outer As String))
 
     Public Property FileVersion As UShort = 868
-
-    ''' <summary>Opens a written package as the tests read it: no game, platform PC, uncompressed.</summary>
-    Public Shared Function Open(file As FileInfo) As IPackageAdapter
-        Dim package = UPKPackage.GetPackage(file, Nothing)
-        package.ReadHeader(Platforms.PC, CompressionFlag.None)
-        Return New PackageAdapter(package, UPK.Utils.GameProfiles.ObjectDescriptors, Nothing)
-    End Function
 
     ''' <summary>Written as the summary's compression flags (0 = uncompressed).</summary>
     Public Property CompressionFlags As UInteger
@@ -35,11 +24,9 @@ Friend Class PackageBuilder
     ''' <summary>When above 0, the file is cut to this many bytes.</summary>
     Public Property TruncateAt As Integer
 
-    ''' <param name="tfcName">The mips lie in that TFC, at separateOffset or 0.</param>
-    ''' <param name="separateOffset">From 0 up, the mips lie at that offset in a separate file: the TFC tfcName, or without one another package.</param>
-    Public Function AddTexture(name As String, format As String, Optional fill As Byte = 0, Optional tfcName As String = Nothing, Optional separateOffset As Integer = -1) As PackageBuilder
-        If tfcName IsNot Nothing Then separateOffset = Math.Max(separateOffset, 0)
-        _textures.Add((name, format, fill, tfcName, separateOffset))
+    ''' <param name="tfcName">The mips lie in that TFC, at offset 0.</param>
+    Public Function AddTexture(name As String, format As String, Optional fill As Byte = 0, Optional tfcName As String = Nothing) As PackageBuilder
+        _textures.Add((name, format, fill, tfcName))
         Return Me
     End Function
 
@@ -144,7 +131,7 @@ Friend Class PackageBuilder
             Dim serialData As New List(Of (Offset As Integer, Size As Integer))
             For Each texture In _textures
                 Dim offset = CInt(stream.Position)
-                WriteTexture(writer, texture.Format, texture.Fill, texture.SeparateOffset, texture.TFCName)
+                WriteTexture(writer, texture.Format, texture.Fill, texture.TFCName)
                 serialData.Add((offset, CInt(stream.Position) - offset))
             Next
             For Each item In _objects
@@ -182,7 +169,7 @@ Friend Class PackageBuilder
     End Sub
 
     ''' <summary>Net index, the Format (and TextureFileCacheName) property, None, then an 8x8 and a 4x4 mip.</summary>
-    Private Sub WriteTexture(writer As BinaryWriter, format As String, fill As Byte, separateOffset As Integer, tfcName As String)
+    Private Sub WriteTexture(writer As BinaryWriter, format As String, fill As Byte, tfcName As String)
         writer.Write(0) ' net index
         WriteName(writer, "Format")
         WriteName(writer, "ByteProperty")
@@ -202,11 +189,11 @@ Friend Class PackageBuilder
         writer.Write(2)
         For Each size In {8, 4}
             Dim data = Enumerable.Repeat(fill, size * size \ 2).ToArray()
-            writer.Write(If(separateOffset >= 0, 1UI, 0UI)) ' bulk flags: in a separate file or in the package
+            writer.Write(If(tfcName IsNot Nothing, 1UI, 0UI)) ' bulk flags: in the TFC or in the package
             writer.Write(data.Length)
             writer.Write(data.Length)
-            writer.Write(If(separateOffset >= 0, separateOffset, CInt(writer.BaseStream.Position) + 4))
-            If separateOffset < 0 Then writer.Write(data)
+            writer.Write(If(tfcName IsNot Nothing, 0, CInt(writer.BaseStream.Position) + 4))
+            If tfcName Is Nothing Then writer.Write(data)
             writer.Write(size)
             writer.Write(size)
         Next

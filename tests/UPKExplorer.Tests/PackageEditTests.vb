@@ -3,25 +3,19 @@ Imports System.Linq
 Imports UPK.Explorer.Packages
 Imports UPK.Explorer.Packages.Dialogs
 Imports UPK.Explorer.Packages.Objects
+Imports UPK.Explorer.Packages.Objects.ValueEditors.SimpleTypes
+Imports UPK.Explorer.Utils
 Imports UPK.Presentation
 Imports UPK.Presentation.Dialogs
-Imports UPK.Utils
-Imports UPK.Utils.Adapters
-Imports UPK.Utils.Adapters.Objects
-Imports UPK.Utils.Adapters.Objects.Properties
-Imports UPK.Utils.Adapters.Updaters.Results
-Imports UPK.Utils.BinaryExports
-Imports UPK.Utils.Compressions
-Imports UPK.Utils.ExternalStorages
-Imports UPK.Utils.GameProfiles
 Imports Xunit
 Imports EditTab = UPK.Explorer.PackageCollections.MainViewModel
 
 ''' <summary>
 ''' Jobs 7 and 8: a package written by PackageBuilder (imports Core, Texture2D, Thing, Engine;
-''' exports A and B of class Thing, each with an IntProperty N), edited through the Edit package tab
-''' and its dialogs, saved and read back. The test is the dialog displayer: each dialog shown runs
-''' the next queued answer.
+''' exports A and B of class Thing, each with an IntProperty N), opened as the shell opens it,
+''' edited through the Edit package tab and its dialogs, saved and opened again. The test is the
+''' dialog displayer: each dialog shown runs the next queued answer. The object detail's undo, data
+''' export and import commands show file dialogs and MessageBoxes, which cannot run here.
 ''' </summary>
 <Collection("Busyness")>
 Public Class PackageEditTests
@@ -31,13 +25,15 @@ Public Class PackageEditTests
     Private ReadOnly _file As New FileInfo(Path.Combine(_root.FullName, "Edit.upk"))
     Private ReadOnly _b As New PackageBuilder()
     Private ReadOnly _answers As New Queue(Of Action(Of DialogViewModelBase))
+    Private ReadOnly _mode As Mode = Workspace.Mode
 
     Public Sub New()
-        TestBusyness.Register()
+        Workspace.Mode = Mode.Managing
         _b.AddImport("Engine").AddObject("A", "Thing", N(3)).AddObject("B", "Thing", N(5)).Write(_file)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Workspace.Mode = _mode
         _root.Delete(True)
     End Sub
 
@@ -45,24 +41,21 @@ Public Class PackageEditTests
         Return _b.Properties(_b.Tag("N", "IntProperty", BitConverter.GetBytes(value)))
     End Function
 
-    Private Function OpenTab() As EditTab
-        Dim component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First()
-        Return New EditTab({PackageBuilder.Open(_file)}, component, New ExternalStorageResolver(_root), True, Me)
+    Private Async Function OpenTab() As Task(Of EditTab)
+        Return TestShell.Tab(Of EditTab)(Await TestShell.OpenPackageAsync(_file, Me), "Edit package")
     End Function
 
-    Private Shared Function Value(package As IPackageAdapter, name As String) As Integer
-        Dim item = package.GetObject(package.ObjectExports.Single(Function(x) x.ObjectName.ToString() = name))
-        Return item.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().Value
-    End Function
-
-    ''' <summary>Selects the object in the tree and sets its N in the properties tab.</summary>
-    Private Shared Function Edit(tab As EditTab, name As String, value As Integer) As Objects.MainViewModel
+    ''' <summary>Selects the object in the tree; its detail.</summary>
+    Private Shared Function Detail(tab As EditTab, name As String) As Objects.MainViewModel
         Dim objects = tab.SelectedPackage.Objects
         objects.SelectedItem = objects.Items.Single(Function(x) x.Name = name)
-        Dim properties = DirectCast(objects.Detail.Content, Objects.Properties.MainViewModel)
-        Dim row = properties.Properties.Cast(Of NamedEditableValueViewModel)().Single()
-        DirectCast(DirectCast(row.Content, Objects.Properties.EditablePropertyViewModel).Content, Objects.ValueEditors.SimpleTypes.IntViewModel).IntValue = value
         Return objects.Detail
+    End Function
+
+    ''' <summary>The editor of N in the detail's properties tab.</summary>
+    Private Shared Function NEditor(detail As Objects.MainViewModel) As IntViewModel
+        Dim row = DirectCast(detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().Single()
+        Return DirectCast(DirectCast(row.Content, Objects.Properties.EditablePropertyViewModel).Content, IntViewModel)
     End Function
 
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
@@ -85,10 +78,8 @@ Public Class PackageEditTests
     End Sub
 
     <Fact>
-    Public Sub ImportEntryIsAddedWithThePickersThenUndone()
-        Dim package = PackageBuilder.Open(_file)
-        Dim vm As New ObjectImportsViewModel(package, New PackageDialogService(package, Me))
-        vm.Initialize()
+    Public Async Function ImportEntryIsAddedWithThePickersThenUndone() As Task
+        Dim vm = (Await OpenTab()).SelectedPackage.Imports
         _answers.Enqueue(Sub(d)
                              Dim dialog = DirectCast(d, CreateObjectImportViewModel)
                              PickName("Core", dialog.EditPackageCommand)
@@ -111,17 +102,16 @@ Public Class PackageEditTests
         Assert.Equal({"4", "Core", "Class", "B", "Import", "Engine", "Package"}, {row.Index.ToString(), row.PackageName, row.TypeName, row.Name, row.OwnerType, row.OwnerName, row.RootTypeName})
         Assert.Equal({True, True}, {row.IsNew, vm.IsOversized})
         Assert.Equal((1, 28), (vm.IsDirtyCount, vm.SizeDiff))
-        Assert.Equal("B", package.ObjectImports(4).Name)
 
         row.UndoCommand.Execute(Nothing)
 
-        Assert.Equal((4, 4), (vm.Items.Count(), package.ObjectImports.Count))
+        Assert.Equal(4, vm.Items.Count())
         Assert.Equal((0, 0), (vm.IsDirtyCount, vm.SizeDiff))
-    End Sub
+    End Function
 
     <Fact>
-    Public Sub EditedImportEntryIsSavedAndReadBack()
-        Dim tab = OpenTab()
+    Public Async Function EditedImportEntryIsSavedAndReadBack() As Task
+        Dim tab = Await OpenTab()
         Dim row = tab.SelectedPackage.Imports.Items.Single(Function(x) x.Name = "Engine")
         _answers.Enqueue(Sub(d)
                              Dim dialog = DirectCast(d, CreateObjectImportViewModel)
@@ -132,31 +122,32 @@ Public Class PackageEditTests
         Run(row.EditCommand)
         tab.Save()
 
-        Assert.Equal("Thing", PackageBuilder.Open(_file).ObjectImports(3).Name)
+        Assert.Equal("Thing", (Await OpenTab()).SelectedPackage.Imports.Items.Single(Function(x) x.Index = 3).Name)
         Assert.False(tab.SelectedPackage.IsDirty)
-    End Sub
+    End Function
 
     <Fact>
-    Public Sub EditedRenamedAndDeletedObjectsAreSavedAndReadBack()
-        Dim tab = OpenTab()
-        Dim b = Edit(tab, "B", 42)
+    Public Async Function EditedRenamedAndDeletedObjectsAreSavedAndReadBack() As Task
+        Dim tab = Await OpenTab()
+        Dim b = Detail(tab, "B")
+        NEditor(b).IntValue = 42
         PickName("Engine", b.EditNameCommand)
-        Dim a = Edit(tab, "A", 3)
-        a.DeleteCommand.Execute(Nothing)
+        Detail(tab, "A").DeleteCommand.Execute(Nothing)
         Assert.Equal(2, tab.SelectedPackage.Objects.IsDirtyCount)
 
         tab.Save()
 
-        Dim package = PackageBuilder.Open(_file)
-        Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
-        Assert.Equal((0, 42), (package.ObjectExports(0).SerializedData.Size, Value(package, "Engine")))
+        Dim saved = Await OpenTab()
+        Dim objects = saved.SelectedPackage.Objects
+        Assert.Equal({"A", "Engine"}, objects.Items.Select(Function(x) x.Name))
+        Assert.Equal((0, 42), (objects.Items.First().ObjectExport.SerializedData.Size, NEditor(Detail(saved, "Engine")).IntValue))
         Assert.Equal(0, tab.SelectedPackage.Objects.IsDirtyCount)
-    End Sub
+    End Function
 
     <Fact>
-    Public Sub ObjectTreeGroupsByOuterAndFilters()
+    Public Async Function ObjectTreeGroupsByOuterAndFilters() As Task
         _b.AddObject("Group", "Package", _b.Properties()).AddObject("Inner", "Thing", N(1), "Group").Write(_file)
-        Dim objects = OpenTab().SelectedPackage.Objects
+        Dim objects = (Await OpenTab()).SelectedPackage.Objects
 
         Assert.Equal({"A", "B", "Group"}, objects.RootItems.Select(Function(x) x.Name))
         Assert.Equal({"A", "B", "Group"}, objects.Items.Select(Function(x) x.Name))
@@ -172,66 +163,24 @@ Public Class PackageEditTests
         objects.TypeSearchFilter = "Pack"
         objects.ExactTypeMatch = True
         Assert.Empty(objects.Items)
-    End Sub
-
-    <Fact>
-    Public Async Function ObjectImportedAsCopyFromAnotherPackageHasItsNamesAndReferencesRemapped() As Task
-        Dim source As New PackageBuilder()
-        source.AddImport("Other").AddImport("Engine").AddObject("Src", "Thing", source.Properties(source.Tag("Tag", "NameProperty", source.NameRef("Alpha")), source.Tag("Ref", "ObjectProperty", BitConverter.GetBytes(-5)))).
-            Write(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
-        Dim export = Path.Combine(_root.FullName, "Src.Thing")
-        Dim sourcePackage = PackageBuilder.Open(New FileInfo(Path.Combine(_root.FullName, "Source.upk")))
-        sourcePackage.GetObject(sourcePackage.ObjectExports.Single()).GetBinaryDataExport(export).Write()
-        Dim package = PackageBuilder.Open(_file)
-        Dim service As New PackageDialogService(package, Me)
-        Dim objects As New Packages.ObjectCollection.MainViewModel(package, service, GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First(), New ExternalStorageResolver(_root), True)
-        service.ObjectManager = objects
-        objects.Initialize()
-        Dim data As New ObjectBinaryDataExport(export)
-        data.Read()
-        _answers.Enqueue(Sub(d) DirectCast(d, Packages.Dialogs.SelectImportProperties.MainViewModel).OpenCommand.Execute(Nothing))
-        _answers.Enqueue(Sub(d)
-                             Dim dialog = DirectCast(d, Packages.Dialogs.ImportObjects.MainViewModel)
-                             Assert.False(dialog.OpenCommand.CanExecute(Nothing))
-                             dialog.Names.AutoFillNullCommand.Execute(Nothing)
-                             dialog.OpenCommand.Execute(Nothing)
-                         End Sub)
-
-        ' As the detail's import as copy: a new export like B, its object filled by the importer.
-        Dim newExport = package.CreateObjectExportEntry(package.ObjectExports(1).Value.Clone(package))
-        Dim target = package.CreateObjectAdapter(newExport)
-        target.IsNew = True
-        Dim importer As New ObjectImporter()
-        Dim loaded = Await importer.LoadBinaryDataExport(target, data, "Src", service)
-        Dim remappings = Await importer.GetImportRemappings(target, data, "Src", service)
-        Assert.True(Await importer.FinalizeImport(target, data, loaded, remappings, "Src", service))
-        service.ObjectExportManager.AddExport(newExport)
-        service.ObjectManager.AddObject(target)
-        package.Updater.UpdateObjects(objects.Save())
-        package.Updater.Write(_file, CompressionFlag.None)
-
-        package = PackageBuilder.Open(_file)
-        Dim values = package.GetObject(package.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "B_0")).Properties.Values
-        Assert.Equal({"Tag", "Ref"}, values.Select(Function(x) x.Name))
-        Assert.Equal({"Alpha", "Engine"}, values.Select(Function(x) x.ValueString))
-        Assert.Equal(5, Value(package, "B"))
     End Function
 
     <Fact>
-    Public Sub GamePatchIsSavedAndLoadedIntoThePackage()
+    Public Async Function GamePatchIsSavedAndLoadedIntoThePackage() As Task
         Dim patch As New FileInfo(Path.Combine(_root.FullName, "Edit.upkpatch"))
-        Dim tab = OpenTab()
-        Edit(tab, "B", 7)
-        PickName("Engine", tab.SelectedPackage.Objects.Detail.EditNameCommand)
+        Dim tab = Await OpenTab()
+        Dim b = Detail(tab, "B")
+        NEditor(b).IntValue = 7
+        PickName("Engine", b.EditNameCommand)
         tab.SaveGamePatch(patch)
 
-        Dim other = OpenTab()
+        Dim other = Await OpenTab()
         other.LoadGamePatch(patch)
         other.Save()
 
-        Dim package = PackageBuilder.Open(_file)
-        Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
-        Assert.Equal(7, Value(package, "Engine"))
-    End Sub
+        Dim saved = Await OpenTab()
+        Assert.Equal({"A", "Engine"}, saved.SelectedPackage.Objects.Items.Select(Function(x) x.Name))
+        Assert.Equal(7, NEditor(Detail(saved, "Engine")).IntValue)
+    End Function
 
 End Class

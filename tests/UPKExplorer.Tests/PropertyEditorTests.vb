@@ -7,42 +7,59 @@ Imports UPK.Explorer.Packages.Objects.Properties
 Imports UPK.Explorer.Packages.Objects.Properties.Arrays
 Imports UPK.Explorer.Packages.Objects.ValueEditors.SimpleTypes
 Imports UPK.Explorer.Packages.Objects.ValueEditors.Structures
+Imports UPK.Explorer.Utils
 Imports UPK.Presentation
 Imports UPK.Presentation.Dialogs
-Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Core
-Imports UPK.Utils.GameProfiles
 Imports Xunit
 Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewModel
 
 ''' <summary>
-''' Job 9: the properties of an object written by PackageBuilder, edited through
-''' Properties.MainViewModel, PropertyFactory and the value editors, then read back from the object
-''' adapter. The test is the dialog displayer of the package's dialog service: a dialog picks _choice and is opened.
+''' Job 9: the properties of an object written by PackageBuilder, opened as the shell opens it,
+''' edited through the object detail's properties tab (Properties.MainViewModel, PropertyFactory and
+''' the value editors), then saved by the detail and read back from the object adapter that the save
+''' gives. The test is the dialog displayer of the content dialog: a dialog picks _choice and is opened.
 ''' </summary>
+<Collection("Busyness")>
 Public Class PropertyEditorTests
     Implements IDisposable, IDialogDisplayer
 
-    Private ReadOnly _file As New FileInfo(Path.Combine(Path.GetTempPath(), $"upk-props-{Guid.NewGuid():N}.upk"))
+    Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-props-" & Guid.NewGuid().ToString("N")))
+    Private ReadOnly _file As New FileInfo(Path.Combine(_root.FullName, "Props.upk"))
     Private ReadOnly _b As New PackageBuilder()
-    Private _package As IPackageAdapter
+    Private ReadOnly _mode As Mode = Workspace.Mode
+    Private _detail As Objects.MainViewModel
     Private _object As IObjectAdapter
     Private _choice As String
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _file.Delete()
+        Workspace.Mode = _mode
+        _root.Delete(True)
     End Sub
 
-    ''' <summary>Export 1 is "Target", the properties are those of export 2.</summary>
-    Private Function Open(ParamArray tags As Byte()()) As PropertiesViewModel
+    ''' <summary>Export 1 is "Target", the properties are those of export 2, in the Edit package tab.</summary>
+    Private Async Function Open(ParamArray tags As Byte()()) As Task(Of PropertiesViewModel)
         _b.AddObject("Target", "Thing", _b.Properties()).AddObject("Subject", "Thing", _b.Properties(tags)).Write(_file)
-        _package = PackageBuilder.Open(_file)
-        _object = _package.GetObject(_package.ObjectExports.Last())
-        Return New PropertiesViewModel(_object, New PackageDialogService(_package, Me))
+        Workspace.Mode = Mode.Managing
+        Dim objects = TestShell.Tab(Of PackageCollections.MainViewModel)(Await TestShell.OpenPackageAsync(_file, Me), "Edit package").SelectedPackage.Objects
+        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = "Subject")
+        _detail = objects.Detail
+        Return DirectCast(_detail.Content, PropertiesViewModel)
     End Function
+
+    ''' <summary>Saves the object as the package's save does.</summary>
+    Private Sub Save()
+        _object = _detail.Save().Adapter
+    End Sub
+
+    Private ReadOnly Property Size As Integer
+        Get
+            Return _detail.ObjectExport.SerializedData.Size
+        End Get
+    End Property
 
     Private Shared Function Editor(Of T)(vm As EditableObjectDataCollectionViewModelBase, name As String) As T
         Dim row = vm.Properties.Cast(Of NamedEditableValueViewModel)().Single(Function(x) x.Name = name)
@@ -77,7 +94,7 @@ Public Class PropertyEditorTests
     Public Async Function EachEditorWritesItsEditToTheAdapter() As Task
         _b.NameRef("KIND_B") : _b.NameRef("Beta")
         Dim item = Function(a As Integer) _b.Properties(_b.Tag("A", "IntProperty", BitConverter.GetBytes(a)))
-        Dim vm = Open(
+        Dim vm = Await Open(
             _b.Tag("Count", "IntProperty", BitConverter.GetBytes(7)),
             _b.Tag("Scale", "FloatProperty", Bytes(1.5)),
             _b.Tag("bOn", "BoolProperty", {}, New Byte() {0}),
@@ -92,7 +109,6 @@ Public Class PropertyEditorTests
             _b.Tag("Glow", "StructProperty", Bytes(0, 0, 0, 1), "LinearColor"),
             _b.Tag("Inner", "StructProperty", _b.Properties(_b.Tag("S", "StrProperty", FString("x"))), "InnerStruct"),
             _b.Tag("Items", "ArrayProperty", BitConverter.GetBytes(2).Concat(item(1)).Concat(item(2)).ToArray()))
-        Dim size = _object.ExportObject.SerializedData.Size
 
         Editor(Of IntViewModel)(vm, "Count").IntValue = 8
         Editor(Of FloatViewModel)(vm, "Scale").FloatValue = 2.5
@@ -114,7 +130,7 @@ Public Class PropertyEditorTests
         Assert.True(vm.IsDirty)
         Assert.Equal(5, vm.SizeDiff)
 
-        vm.Save()
+        Save()
 
         Assert.False(vm.IsDirty)
         Assert.Equal({8, 1}, {Value(Of Integer)("Count"), Value(Of Byte)("bOn")})
@@ -127,45 +143,46 @@ Public Class PropertyEditorTests
         Assert.Equal(New Byte() {&HFF, &H10, &H20, &H30}, {tint.A, tint.R, tint.G, tint.B})
         Assert.Equal(0.5F, Value(Of FLinearColor)("Glow").R)
         Assert.Equal(BitConverter.GetBytes(2).Concat(item(1)).Concat(item(5)), _object.Properties.Values.OfType(Of FObjectPropertyAdapter).Single(Function(x) x.Name = "Items").ValueAsBytes)
-        Assert.Equal(size + 5, Written().Length)
+        Assert.Equal(Size + 5, Written().Length)
     End Function
 
     <Fact>
-    Public Sub UnicodeStringCountsTwoBytesPerCharacter()
-        Dim vm = Open(_b.Tag("Label", "StrProperty", BitConverter.GetBytes(-2).Concat(Encoding.Unicode.GetBytes("é" & ChrW(0))).ToArray()))
-        Dim size = _object.ExportObject.SerializedData.Size
+    Public Async Function UnicodeStringCountsTwoBytesPerCharacter() As Task
+        Dim vm = Await Open(_b.Tag("Label", "StrProperty", BitConverter.GetBytes(-2).Concat(Encoding.Unicode.GetBytes("é" & ChrW(0))).ToArray()))
 
         Editor(Of StringViewModel)(vm, "Label").StringValue = "éèê"
-        vm.Save()
+        Save()
 
         Assert.Equal(4, vm.SizeDiff)
         Assert.Equal("éèê", Value(Of String)("Label"))
-        Assert.Equal(size + 4, Written().Length)
-    End Sub
+        Assert.Equal(Size + 4, Written().Length)
+    End Function
 
     <Fact>
-    Public Sub BoolOfAnOlderPackageIsAnInt32InTheTag()
+    Public Async Function BoolOfAnOlderPackageIsAnInt32InTheTag() As Task
         _b.FileVersion = 600
-        Dim vm = Open(_b.Tag("bOn", "BoolProperty", {}, BitConverter.GetBytes(0)), _b.Tag("Count", "IntProperty", BitConverter.GetBytes(7)))
-        Dim data = Written()
+        Dim vm = Await Open(_b.Tag("bOn", "BoolProperty", {}, BitConverter.GetBytes(0)), _b.Tag("Count", "IntProperty", BitConverter.GetBytes(7)))
 
         Editor(Of BoolAsInt32ViewModel)(vm, "bOn").BoolValue = True
-        vm.Save()
+        Save()
 
         Assert.Equal(1, Value(Of Integer)("bOn"))
-        Assert.Equal(data.Length, Written().Length)
+        Assert.Equal(Size, Written().Length)
         Assert.Equal(7, Value(Of Integer)("Count"))
-    End Sub
+    End Function
 
+    ''' <summary>The colour is saved once, so that the object's adapter is at hand after the failed save.</summary>
     <Fact>
-    Public Sub InvalidColorTextLeavesTheColorUnchanged()
-        Dim vm = Open(_b.Tag("Tint", "StructProperty", {1, 2, 3, 4}, "Color"))
+    Public Async Function InvalidColorTextLeavesTheColorUnchanged() As Task
+        Dim tint = Editor(Of ColorViewModel)(Await Open(_b.Tag("Tint", "StructProperty", {1, 2, 3, 4}, "Color")), "Tint")
+        tint.Color = "#FF102030"
+        Save()
 
-        Editor(Of ColorViewModel)(vm, "Tint").Color = "#12"
+        tint.Color = "#12"
 
-        Assert.ThrowsAny(Of Exception)(Sub() vm.Save())
-        Assert.Equal(3, Value(Of FColor)("Tint").R)
-    End Sub
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() _detail.Save())
+        Assert.Equal(&H10, Value(Of FColor)("Tint").R)
+    End Function
 
     Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
         Dim names = TryCast(dialog, Packages.Dialogs.SelectNameViewModel)

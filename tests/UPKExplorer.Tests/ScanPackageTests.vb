@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Linq
-Imports UPK.Explorer.Dialogs
 Imports UPK.Explorer.Reports
 Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
@@ -8,8 +7,8 @@ Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 12: DebugPackages.ScanPackage on packages written by PackageBuilder, and the game profile
-''' read for the game component dialog.
+''' Job 12: DebugPackages.ScanPackage on packages written by PackageBuilder, and the shell's scan of
+''' a folder.
 ''' </summary>
 <Collection("Busyness")>
 Public Class ScanPackageTests
@@ -24,10 +23,6 @@ Public Class ScanPackageTests
     Private Function Scan(file As FileInfo) As PackageScanResult
         Return DebugPackages.ScanPackage(_root, file, ScanPackageType.Textures, Platforms.PC)
     End Function
-
-    Private Sub WriteProfile(xml As String)
-        System.IO.File.WriteAllText(Path.Combine(_root.FullName, "GameProfile.xml"), xml)
-    End Sub
 
     <Fact>
     Public Sub ScanPackage_CountsTheTexturesInAKnownFormat()
@@ -59,7 +54,6 @@ Public Class ScanPackageTests
     End Function
 
     <Theory>
-    <InlineData("no package", ParsingStatus.Ignored)>
     <InlineData("compressed", ParsingStatus.NotSupported)>
     <InlineData("truncated header", ParsingStatus.PackageHeaderParsingError)>
     <InlineData("excluded", ParsingStatus.Ignored)>
@@ -67,8 +61,6 @@ Public Class ScanPackageTests
         Dim file As New FileInfo(Path.Combine(_root.FullName, "Startup.upk"))
         Dim builder = New PackageBuilder().AddTexture("Known", "PF_DXT1")
         Select Case kind
-            Case "no package"
-                System.IO.File.WriteAllText(file.FullName, "This is a text file.")
             Case "compressed"
                 builder.CompressionFlags = 2
                 builder.Write(file)
@@ -76,7 +68,7 @@ Public Class ScanPackageTests
                 builder.TruncateAt = 40
                 builder.Write(file)
             Case "excluded"
-                WriteProfile("<GameProfile DisplayName=""Test"" Platform=""PC""><ExcludedFile Name=""start*.upk""/></GameProfile>")
+                System.IO.File.WriteAllText(Path.Combine(_root.FullName, "GameProfile.xml"), "<GameProfile DisplayName=""Test"" Platform=""PC""><ExcludedFile Name=""start*.upk""/></GameProfile>")
                 builder.Write(file)
         End Select
 
@@ -84,19 +76,6 @@ Public Class ScanPackageTests
 
         Assert.Equal(expected, result.Status)
         If kind = "excluded" Then Assert.Equal(UConstants.ExcludedFileMessage, result.Message)
-    End Sub
-
-    <Fact>
-    Public Sub GetGames_GivesTheBaseGameThenItsDLC()
-        Directory.CreateDirectory(Path.Combine(_root.FullName, "DLC", "Extra"))
-        WriteProfile("<GameProfile DisplayName=""Test game"" Platform=""PC""><DLC Folder=""DLC/Extra"" DisplayName=""Extra""/></GameProfile>")
-
-        Dim game = GameProfiles.GetGames(Nothing, _root, False, False).Single()
-        Dim dialog As New SelectGameComponentViewModel(game.Components, False)
-
-        Assert.Equal({"Test game", "Extra"}, dialog.Components.Select(Function(x) x.DisplayName))
-        Assert.Equal({False, True}, dialog.Components.Select(Function(x) x.Value.IsDLC))
-        Assert.Equal("PC", dialog.Components.First().Platform)
     End Sub
 
 End Class

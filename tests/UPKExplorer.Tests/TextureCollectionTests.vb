@@ -3,37 +3,34 @@ Imports System.Text
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.TextureCollections
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation.Dialogs
-Imports UPK.Utils
-Imports UPK.Utils.ExternalStorages
-Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 4: the Extract textures tab on a package with a DXT1, a DXT5 and a texture whose TFC is missing.
+''' Job 4: the Extract textures tab of a game component opened as the shell opens it, with a
+''' package holding a DXT1, a DXT5 and a texture whose TFC is missing.
 ''' </summary>
 <Collection("Busyness")>
 Public Class TextureCollectionTests
-    Implements IDisposable
+    Implements IAsyncLifetime
 
     Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
-    Private ReadOnly _component As IGameComponent
-    Private ReadOnly _tab As MainViewModel
+    Private _content As ContentViewModel
+    Private _tab As MainViewModel
 
-    Public Sub New()
+    Public Async Function InitializeAsync() As Task Implements IAsyncLifetime.InitializeAsync
         Call New PackageBuilder().AddTexture("Plain", "PF_DXT1", 5).AddTexture("Alpha", "PF_DXT5").AddTexture("Cached", "PF_DXT1", tfcName:="Missing").
             Write(New FileInfo(Path.Combine(_root.FullName, "P.upk")))
-        _component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components(0)
-        _tab = New MainViewModel(_component, TextureRepositoryTests.LoadRepository(_component, DuplicateIdCheckMode.None), New ExternalStorageResolver(_component), New DialogDisplayer())
-        _tab.Initialize()
-    End Sub
+        _content = Await TestShell.OpenComponentAsync(_root, 0, DuplicateIdCheckMode.None)
+        _tab = TestShell.Tab(Of MainViewModel)(_content, "Extract textures")
+    End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _tab.Dispose()
+    Public Function DisposeAsync() As Task Implements IAsyncLifetime.DisposeAsync
+        _content.Dispose()
         _root.Delete(True)
         Dim exports As New DirectoryInfo(Path.Combine(Workspace.Folder.FullName, _root.Name))
         If exports.Exists Then exports.Delete(True)
-    End Sub
+        Return Task.CompletedTask
+    End Function
 
     Private Function GetFilter(panel As FilterCollectionViewModel, name As String) As FilterViewModel
         Return panel.Items.OfType(Of FilterViewModel)().Single(Function(x) x.Name = name)
@@ -67,7 +64,7 @@ Public Class TextureCollectionTests
     <Fact>
     Public Async Function ExportAllCommand_WritesTheFirstUsedMipOfEachExportableTextureAsDDS() As Task
         GetFilter(_tab.StorageFilter, "Missing").IsChecked = True
-        Dim files = _tab.Items.ToDictionary(Function(x) x.Id, Function(x) Workspace.GetExportTextureFileInfo(_component, x.Definition.Reference.Texture.ExportObject.ObjectId, x.PixelFormat))
+        Dim files = _tab.Items.ToDictionary(Function(x) x.Id, Function(x) Workspace.GetExportTextureFileInfo(x.GameComponent, x.Definition.Reference.Texture.ExportObject.ObjectId, x.PixelFormat))
 
         Await _tab.ExportAllCommand.ExecuteAsync()
 
