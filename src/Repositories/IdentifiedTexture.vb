@@ -1,7 +1,7 @@
 Namespace Repositories
     ''' <summary>
     ''' One texture id and its definitions: the instances that the duplicate-id check finds to be
-    ''' the same texture share a definition, in the order they were added.
+    ''' the same texture share a definition, whose reference is the first of them added.
     ''' </summary>
     Public Class IdentifiedTexture
 
@@ -14,20 +14,15 @@ Namespace Repositories
 
         Public ReadOnly Property Id As String
 
-        Public ReadOnly Property Definitions As IEnumerable(Of ITextureDefinition)
+        Public ReadOnly Property Definitions As IEnumerable(Of IReadOnlyTextureDefinition)
             Get
                 Return _definitions.Values
             End Get
         End Property
 
-        ''' <summary>Adds the instance to the definition of its key, or to a new one.</summary>
+        ''' <summary>Makes the instance the reference of a new definition when no definition has its key yet.</summary>
         Friend Sub AddInstance(instance As TextureInstance, key As String)
-            Dim definition As TextureDefinition = Nothing
-            If _definitions.TryGetValue(key, definition) Then
-                definition.AddInstance(instance)
-            Else
-                _definitions.Add(key, New TextureDefinition(instance))
-            End If
+            If Not _definitions.ContainsKey(key) Then _definitions.Add(key, New TextureDefinition(instance))
         End Sub
 
     End Class

@@ -1,16 +1,14 @@
 Namespace Repositories
     ''' <summary>
-    ''' One definition of a texture id: its instances, the first of which is the reference.
+    ''' One definition of a texture id: the first instance of it found, its reference.
     ''' </summary>
     Friend NotInheritable Class TextureDefinition
-        Implements ITextureDefinition
+        Implements IReadOnlyTextureDefinition
 
         Private ReadOnly _reference As TextureInstance
-        Private ReadOnly _instances As New List(Of IReadOnlyTextureInstance)
 
         Public Sub New(reference As TextureInstance)
             _reference = reference
-            _instances.Add(reference)
         End Sub
 
         Public ReadOnly Property Id As String Implements IReadOnlyTextureDefinition.Id
@@ -25,19 +23,9 @@ Namespace Repositories
             End Get
         End Property
 
-        Public ReadOnly Property Instances As IEnumerable(Of IReadOnlyTextureInstance) Implements ITextureDefinition.Instances
-            Get
-                Return _instances
-            End Get
-        End Property
-
         Public Function GetStorageName() As String Implements IReadOnlyTextureDefinition.GetStorageName
             Return _reference.StorageName
         End Function
-
-        Public Sub AddInstance(instance As TextureInstance)
-            _instances.Add(instance)
-        End Sub
 
     End Class
 End Namespace

@@ -18,7 +18,6 @@ Namespace Adapters
         ReadOnly Property PackageNameWithoutExtension As String
         ''' <summary>The file's path below the package folder, or its name when there is no folder or it lies outside.</summary>
         ReadOnly Property RelativePathFileName As String
-        ReadOnly Property RelativePathFileNameLowerCase As String
         ''' <summary>May be Nothing for a package outside any game.</summary>
         ReadOnly Property PackageFolder As IPackageFolder
         ReadOnly Property Profile As IPackageProfile

@@ -63,12 +63,6 @@ Namespace Adapters
             End Get
         End Property
 
-        Public ReadOnly Property RelativePathFileNameLowerCase As String Implements IPackageAdapter.RelativePathFileNameLowerCase
-            Get
-                Return RelativePathFileName.ToLowerInvariant()
-            End Get
-        End Property
-
         Public ReadOnly Property Profile As IPackageProfile Implements IPackageAdapter.Profile
             Get
                 Return _package.Profile
@@ -117,10 +111,8 @@ Namespace Adapters
                     adapter = New ObjectAdapter(export)
                 Case ObjectKind.StaticMesh
                     adapter = New StaticMeshAdapter(export)
-                Case ObjectKind.SkeletalMesh
+                Case Else ' ObjectKind.SkeletalMesh
                     adapter = New SkeletalMeshAdapter(export)
-                Case Else
-                    Throw New NotSupportedException($"{export.ClassName} objects are not supported yet.")
             End Select
             adapter.Package = Me
             Return adapter

@@ -21,11 +21,6 @@ Namespace ExternalStorages
 
         Private ReadOnly _directories As DirectoryInfo()
 
-        Public Sub New(directory As DirectoryInfo)
-            If directory Is Nothing Then Throw New ArgumentNullException(NameOf(directory))
-            _directories = {directory}
-        End Sub
-
         Public Sub New(gameComponent As IGameComponent)
             If gameComponent Is Nothing Then Throw New ArgumentNullException(NameOf(gameComponent))
             _directories = {gameComponent.PackageFolder.Directory, gameComponent.Game.Components(0).PackageFolder.Directory}

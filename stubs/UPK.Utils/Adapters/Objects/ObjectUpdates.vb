@@ -9,7 +9,7 @@ Namespace Adapters.Objects
     Partial Public Interface IObjectAdapter
         ''' <summary>True for the object of an export added to the package: its data is not in the package file.</summary>
         Property IsNew As Boolean
-        ''' <summary>Set when the object is saved: the package's save writes its data again.</summary>
+        ''' <summary>Set by the program when it saves the object; nothing reads it: the package's save writes the objects given to its UpdateObjects.</summary>
         Property MarkedAsUpdated As Boolean
         ''' <summary>The size of the object's data as Write gives it.</summary>
         Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long
