@@ -26,6 +26,8 @@ Namespace Repositories
 
             If FirstUsedMipmap Is Nothing Then
                 StorageName = If(allMips.Any(), UConstants.EmptyMipmapStorageName, UConstants.NoMipmapStorageName)
+            ElseIf FirstUsedMipmap.StorageType = BulkDataStorageType.TextureFileCache AndAlso texture.GetTFCName(resolver, allMips.IndexOf(FirstUsedMipmap)) Is Nothing Then
+                StorageName = UConstants.LocalStorageAsExternalPackageName
             ElseIf FirstUsedMipmap.StorageType = BulkDataStorageType.TextureFileCache Then
                 StorageName = texture.GetTFCName(resolver, allMips.IndexOf(FirstUsedMipmap))
                 Dim tfcFile = resolver.GetTFCFile(StorageName)

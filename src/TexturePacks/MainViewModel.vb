@@ -131,7 +131,7 @@ Public Class MainViewModel
 	End Function
 
 	Protected Overrides Function IsFiltered(item As DDSSummaryViewModel, searchFilter As String) As Boolean
-		' Only the key is lowercased. The filter is compared exactly as passed in.
+		' The base class passes the filter in lower case, so only the key is lowercased.
 		Return item.Key.ToLower().Contains(searchFilter)
 	End Function
 

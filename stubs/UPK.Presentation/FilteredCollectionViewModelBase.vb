@@ -51,7 +51,7 @@ Public MustInherit Class FilteredCollectionViewModelBase(Of TItem)
     End Sub
 
     ''' <summary>
-    ''' True when the item matches the search text; called only with a non-empty text.
+    ''' True when the item matches the search text; called only with a non-empty text, in lower case.
     ''' </summary>
     Protected MustOverride Function IsFiltered(item As TItem, searchFilter As String) As Boolean
 
@@ -97,7 +97,7 @@ Public MustInherit Class FilteredCollectionViewModelBase(Of TItem)
     ''' </summary>
     Protected Sub UpdateFilter()
         Dim isFiltering = Not String.IsNullOrEmpty(_searchFilter)
-        Dim searched = If(_items Is Nothing OrElse Not isFiltering, _items, _items.Where(Function(x) IsFiltered(x, _searchFilter)))
+        Dim searched = If(_items Is Nothing OrElse Not isFiltering, _items, _items.Where(Function(x) IsFiltered(x, _searchFilter.ToLower())))
         _filteredItems = If(GetSubFilteredItems(searched, isFiltering)?.ToArray(), Array.Empty(Of TItem)())
         OnPropertyChanged(NameOf(Items))
         If _selectedItem IsNot Nothing AndAlso Not _filteredItems.Contains(_selectedItem) Then SelectedItem = Nothing

@@ -85,4 +85,16 @@ Public Class ContentViewModelTests
         Assert.Equal({Path.Combine(_root.FullName, "B.upk")}, report.Errors.Select(Function(x) x.Key))
     End Function
 
+    <Fact>
+    Public Async Function OpenGameComponent_ProxyTextureLiesInAnotherPackage() As Task
+        Call New PackageBuilder().AddTexture("Proxy", "PF_DXT1", separateOffset:=0).Write(New FileInfo(Path.Combine(_root.FullName, "A.upk")))
+        Dim game = GameProfiles.GetGames(Nothing, _root, True, False).Single()
+
+        Using content = Await New GameContentViewModel(Me).OpenGameComponentAsync(game.Components(0), DuplicateIdCheckMode.None)
+            Dim texture = Assert.Single(DirectCast(content.SelectedTabItem.Content, TextureCollections.MainViewModel).Items)
+            Assert.Equal(UConstants.LocalStorageAsExternalPackageName, texture.TFC)
+        End Using
+        Assert.Empty(_shown)
+    End Function
+
 End Class

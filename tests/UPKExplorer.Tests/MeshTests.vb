@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Linq
 Imports UPK.Explorer.Meshes
 Imports UPK.Explorer.Reports
+Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.GameProfiles
@@ -13,13 +14,18 @@ Imports Xunit
 ''' </summary>
 <Collection("Busyness")>
 Public Class MeshTests
-    Implements IDisposable
+    Implements IDisposable, IDialogDisplayer
 
     Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _root.Delete(True)
     End Sub
+
+    ''' <summary>Opening a package through the shell shows no dialog here.</summary>
+    Public Function ShowDialogAsync(dialog As DialogViewModelBase) As Task Implements IDialogDisplayer.ShowDialogAsync
+        Throw New InvalidOperationException($"Unexpected dialog {dialog}.")
+    End Function
 
     Private Function Write(name As String, builder As PackageBuilder) As FileInfo
         Dim file As New FileInfo(Path.Combine(_root.FullName, name))
@@ -87,5 +93,19 @@ Public Class MeshTests
 
         Assert.Equal({status.ToString(), message}, {result.Status.ToString(), result.Message})
     End Sub
+
+    <Fact>
+    Public Async Function MeshCollections_DamagedMeshDetailOpensWithItsReadError() As Task
+        TestBusyness.Register()
+        Dim file = Write("Damaged.upk", New PackageBuilder().AddMesh("Body", True, 3))
+
+        Using content = Await New GameContentViewModel(Me).OpenSinglePackageAsync(file, GameProfiles.GetGames(file, _root, True, False).Single(), Platforms.PC)
+            Dim tab = DirectCast(content.TabItems.Single(Function(x) x.Header = "Meshes").Content, MeshCollections.MainViewModel)
+            Await Reloaded(tab)
+
+            Assert.Equal("Body: a section of 3 triangles from index 0 of 6.", tab.Detail.Bones.ErrorMessage)
+            Assert.True(tab.SelectedItem.HasError)
+        End Using
+    End Function
 
 End Class

@@ -3,6 +3,7 @@ Imports System.Linq
 Imports UPK.Explorer.Packages
 Imports UPK.Explorer.Packages.Dialogs
 Imports UPK.Explorer.Packages.Objects
+Imports UPK.Explorer.Utils
 Imports UPK.Presentation
 Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
@@ -31,6 +32,7 @@ Public Class PackageEditTests
     Private ReadOnly _file As New FileInfo(Path.Combine(_root.FullName, "Edit.upk"))
     Private ReadOnly _b As New PackageBuilder()
     Private ReadOnly _answers As New Queue(Of Action(Of DialogViewModelBase))
+    Private ReadOnly _mode As Mode = Workspace.Mode
 
     Public Sub New()
         TestBusyness.Register()
@@ -38,6 +40,7 @@ Public Class PackageEditTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Workspace.Mode = _mode
         _root.Delete(True)
     End Sub
 
@@ -48,6 +51,13 @@ Public Class PackageEditTests
     Private Function OpenTab() As EditTab
         Dim component = GameProfiles.GetGames(Nothing, _root, True, False).Single().Components.First()
         Return New EditTab({PackageBuilder.Open(_file)}, component, New ExternalStorageResolver(_root), True, Me)
+    End Function
+
+    ''' <summary>The Edit package tab of the package, opened as the shell opens it in Managing mode.</summary>
+    Private Async Function OpenThroughShell() As Task(Of EditTab)
+        Workspace.Mode = Mode.Managing
+        Dim content = Await New GameContentViewModel(Me).OpenSinglePackageAsync(_file, GameProfiles.GetGames(_file, _root, True, False).Single(), Platforms.PC)
+        Return DirectCast(content.TabItems.Single(Function(x) x.Header = "Edit package").Content, EditTab)
     End Function
 
     Private Shared Function Value(package As IPackageAdapter, name As String) As Integer
@@ -233,5 +243,40 @@ Public Class PackageEditTests
         Assert.Equal({"A", "Engine"}, package.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
         Assert.Equal(7, Value(package, "Engine"))
     End Sub
+
+    <Fact>
+    Public Async Function RenameAloneMakesThePackageDirtyAndIsSavedAndReadBack() As Task
+        Dim tab = Await OpenThroughShell()
+        Dim objects = tab.SelectedPackage.Objects
+        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = "B")
+
+        PickName("Engine", objects.Detail.EditNameCommand)
+
+        Assert.True(objects.Detail.UndoCommand.CanExecute(Nothing))
+        Assert.True(tab.SaveCommand.CanExecute(Nothing))
+        tab.Save()
+        Assert.Equal({"A", "Engine"}, (Await OpenThroughShell()).SelectedPackage.Objects.Items.Select(Function(x) x.Name))
+    End Function
+
+    <Fact>
+    Public Async Function NameEditorsShowTheCurrentName() As Task
+        _b.AddObject("Named", "Thing", _b.Properties(_b.Tag("Tag", "NameProperty", _b.NameRef("Alpha")), _b.Tag("Kind", "ByteProperty", _b.NameRef("KIND_A"), "EKind"))).Write(_file)
+        Dim objects = (Await OpenThroughShell()).SelectedPackage.Objects
+        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = "Named")
+
+        Dim editors = DirectCast(objects.Detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().
+            Select(Function(x) DirectCast(x.Content, Objects.Properties.EditablePropertyViewModel).Content).ToArray()
+        Assert.Equal("Alpha", DirectCast(editors(0), Objects.ValueEditors.SimpleTypes.NameViewModel).ValueString)
+        Assert.Equal("KIND_A", DirectCast(editors(1), Objects.ValueEditors.SimpleTypes.EnumWithNameViewModel).ValueString)
+    End Function
+
+    <Fact>
+    Public Async Function ImportSearchWithCapitalsFindsTheRow() As Task
+        Dim [imports] = (Await OpenThroughShell()).SelectedPackage.Imports
+
+        [imports].SearchFilter = "ENG"
+
+        Assert.Equal({"Engine"}, [imports].Items.Select(Function(x) x.Name))
+    End Function
 
 End Class

@@ -359,9 +359,9 @@ Public Class MainViewModel
     End Sub
 
     Private Sub UpdateIsDirty()
-        ' The import flag or dirty properties keep the object dirty. Otherwise the flag follows
-        ' the object data, so it clears again once every child is clean.
-        Me.IsDirty = If(Me._properties.IsDirty OrElse Me._isImported,
+        ' The import or rename flag or dirty properties keep the object dirty. Otherwise the flag
+        ' follows the object data, so it clears again once every child is clean.
+        Me.IsDirty = If(Me._properties.IsDirty OrElse Me._isImported OrElse Me._isRenamed,
                         True,
                         (If(Me._objectData Is Nothing,
                             False,
@@ -386,6 +386,7 @@ Public Class MainViewModel
                 ' The rename is applied to the export immediately. The flag is reported in the
                 ' next Save result.
                 _isRenamed = True
+                Me.IsDirty = True
 
                 OnPropertyChanged(NameOf(Name))
             End If

@@ -34,7 +34,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
             TypeString = tagType
             _valueNameIndex = value.NameIndex.NameIndex
             _valueSuffix = value.NameIndex.Suffix
-            ValueString = valueString
+            Me.ValueString = valueString
         End Sub
 
         Public Overrides ReadOnly Property RowCount As Integer

@@ -31,7 +31,7 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
             _updateAction = updateAction
             _nameIndex = value.NameIndex.NameIndex
             _suffix = value.NameIndex.Suffix
-            ValueString = valueString
+            Me.ValueString = valueString
         End Sub
 
         Public Overrides ReadOnly Property DataType As String

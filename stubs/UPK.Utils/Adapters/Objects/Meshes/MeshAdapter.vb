@@ -27,6 +27,7 @@ Namespace Adapters.Objects.Meshes
         Private _diffuseMaterials As ResolvingResult()
         Private ReadOnly _materialOffsets As New List(Of (Offset As Integer, Material As IObjectReferenceAdapter))
         Private _classDataStart As Long
+        Private _readError As InvalidDataException
 
         Protected Sub New(exportObject As IObjectExportAdapter)
             MyBase.New(exportObject)
@@ -34,10 +35,12 @@ Namespace Adapters.Objects.Meshes
 
         Public Function GetLODs() As IEnumerable(Of IMeshLODAdapter) Implements IMeshAdapter.GetLODs
             If Not IsRead Then Throw New InvalidOperationException($"{Id} is not read.")
+            ThrowReadError()
             Return _lods
         End Function
 
         Public Function GetUniqueMaterialReferences() As IEnumerable(Of IObjectReferenceAdapter) Implements IMeshAdapter.GetUniqueMaterialReferences
+            ThrowReadError()
             Return _materials
         End Function
 
@@ -66,10 +69,26 @@ Namespace Adapters.Objects.Meshes
             _materials.Clear()
             _materialOffsets.Clear()
             _diffuseMaterials = Nothing
+            _readError = Nothing
             _classDataStart = reader.BaseStream.Position
-            For i = 1 To ReadCount(reader, 4, "LODs")
-                _lods.Add(ReadLOD(reader))
-            Next
+            ' A damaged mesh is still read: GetLODs, GetUniqueMaterialReferences and
+            ' GetSkeletonBoneNames throw its error, so the parts that show them show it.
+            Try
+                For i = 1 To ReadCount(reader, 4, "LODs")
+                    _lods.Add(ReadLOD(reader))
+                Next
+                ReadBones(reader)
+            Catch ex As InvalidDataException
+                _readError = ex
+            End Try
+        End Sub
+
+        ''' <summary>Reads what the kind of mesh keeps after the LODs.</summary>
+        Protected Overridable Sub ReadBones(reader As PackageReader)
+        End Sub
+
+        Protected Sub ThrowReadError()
+            If _readError IsNot Nothing Then Throw New InvalidDataException(_readError.Message, _readError)
         End Sub
 
         Protected Overrides Sub WriteClassData(writer As BinaryWriter, classData As Byte())
@@ -181,12 +200,12 @@ Namespace Adapters.Objects.Meshes
         End Function
 
         Public Overrides Function GetSkeletonBoneNames() As IEnumerable(Of FMeshBone)
+            ThrowReadError()
             Dim root = _bones.FirstOrDefault(Function(x) x.ParentIndex < 0)
             Return _bones.Where(Function(x) x IsNot root).ToArray()
         End Function
 
-        Protected Overrides Sub ReadClassData(reader As PackageReader, profile As IPackageProfile)
-            MyBase.ReadClassData(reader, profile)
+        Protected Overrides Sub ReadBones(reader As PackageReader)
             _bones.Clear()
             Dim count = ReadCount(reader, 40, "bones")
             For i = 0 To count - 1
