@@ -86,4 +86,15 @@ Public Class MeshTests
         Assert.Equal({status.ToString(), message}, {result.Status.ToString(), result.Message})
     End Sub
 
+    <Fact>
+    Public Async Function MeshCollections_DamagedMeshDetailOpensWithItsReadError() As Task
+        Using content = Await TestShell.OpenPackageAsync(Write("Damaged.upk", New PackageBuilder().AddMesh("Body", True, 3)))
+            Dim tab = TestShell.Tab(Of MeshCollections.MainViewModel)(content, "Meshes")
+            Await Reloaded(tab)
+
+            Assert.Equal("Body: a section of 3 triangles from index 0 of 6.", tab.Detail.Bones.ErrorMessage)
+            Assert.True(tab.SelectedItem.HasError)
+        End Using
+    End Function
+
 End Class

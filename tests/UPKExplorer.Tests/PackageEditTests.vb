@@ -183,4 +183,37 @@ Public Class PackageEditTests
         Assert.Equal(7, NEditor(Detail(saved, "Engine")).IntValue)
     End Function
 
+    <Fact>
+    Public Async Function RenameAloneMakesThePackageDirtyAndIsSavedAndReadBack() As Task
+        Dim tab = Await OpenTab()
+        Dim b = Detail(tab, "B")
+
+        PickName("Engine", b.EditNameCommand)
+
+        Assert.True(b.UndoCommand.CanExecute(Nothing))
+        Assert.True(tab.SaveCommand.CanExecute(Nothing))
+        tab.Save()
+        Assert.Equal({"A", "Engine"}, (Await OpenTab()).SelectedPackage.Objects.Items.Select(Function(x) x.Name))
+    End Function
+
+    <Fact>
+    Public Async Function NameEditorsShowTheCurrentName() As Task
+        _b.AddObject("Named", "Thing", _b.Properties(_b.Tag("Tag", "NameProperty", _b.NameRef("Alpha")), _b.Tag("Kind", "ByteProperty", _b.NameRef("KIND_A"), "EKind"))).Write(_file)
+        Dim detail = Me.Detail(Await OpenTab(), "Named")
+
+        Dim editors = DirectCast(detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().
+            Select(Function(x) DirectCast(x.Content, Objects.Properties.EditablePropertyViewModel).Content).ToArray()
+        Assert.Equal("Alpha", DirectCast(editors(0), Objects.ValueEditors.SimpleTypes.NameViewModel).ValueString)
+        Assert.Equal("KIND_A", DirectCast(editors(1), EnumWithNameViewModel).ValueString)
+    End Function
+
+    <Fact>
+    Public Async Function ImportSearchWithCapitalsFindsTheRow() As Task
+        Dim [imports] = (Await OpenTab()).SelectedPackage.Imports
+
+        [imports].SearchFilter = "ENG"
+
+        Assert.Equal({"Engine"}, [imports].Items.Select(Function(x) x.Name))
+    End Function
+
 End Class
