@@ -26,14 +26,17 @@ Namespace Repositories
 
             If FirstUsedMipmap Is Nothing Then
                 StorageName = If(allMips.Any(), UConstants.EmptyMipmapStorageName, UConstants.NoMipmapStorageName)
-            ElseIf FirstUsedMipmap.StorageType = BulkDataStorageType.TextureFileCache AndAlso texture.GetTFCName(resolver, allMips.IndexOf(FirstUsedMipmap)) Is Nothing Then
-                StorageName = UConstants.LocalStorageAsExternalPackageName
             ElseIf FirstUsedMipmap.StorageType = BulkDataStorageType.TextureFileCache Then
                 StorageName = texture.GetTFCName(resolver, allMips.IndexOf(FirstUsedMipmap))
-                Dim tfcFile = resolver.GetTFCFile(StorageName)
-                IsMissingTFC = Not tfcFile.Exists
-                Dim componentFolder = gameComponent.PackageFolder.Directory.FullName.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-                IsMainGame = IsMainGame OrElse Not (IsMissingTFC OrElse tfcFile.FullName.StartsWith(componentFolder, StringComparison.OrdinalIgnoreCase))
+                If StorageName Is Nothing Then
+                    ' A texture that names no TFC has its mips in another package: there is no TFC file.
+                    StorageName = UConstants.LocalStorageAsExternalPackageName
+                Else
+                    Dim tfcFile = resolver.GetTFCFile(StorageName)
+                    IsMissingTFC = Not tfcFile.Exists
+                    Dim componentFolder = gameComponent.PackageFolder.Directory.FullName.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                    IsMainGame = IsMainGame OrElse Not (IsMissingTFC OrElse tfcFile.FullName.StartsWith(componentFolder, StringComparison.OrdinalIgnoreCase))
+                End If
             Else
                 StorageName = UConstants.LocalStorageName
             End If
