@@ -4,7 +4,6 @@ Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Utils
 Imports UPK.Presentation.Dialogs
 Imports UPK.Utils
-Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
@@ -17,10 +16,6 @@ Public Class ContentViewModelTests
     Private ReadOnly _root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "upk-tests-" & Guid.NewGuid().ToString("N")))
     Private ReadOnly _mode As Mode = Workspace.Mode
     Private ReadOnly _shown As New List(Of DialogViewModelBase)
-
-    Public Sub New()
-        TestBusyness.Register()
-    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Workspace.Mode = _mode
@@ -43,9 +38,8 @@ Public Class ContentViewModelTests
         Workspace.Mode = mode
         Dim file As New FileInfo(Path.Combine(_root.FullName, "A.upk"))
         Call New PackageBuilder().AddTexture("Rock", "PF_DXT1").Write(file)
-        Dim game = GameProfiles.GetGames(file, file.Directory, True, False).Single()
 
-        Using content = Await New GameContentViewModel(Me).OpenSinglePackageAsync(file, game, Platforms.PC)
+        Using content = Await TestShell.OpenPackageAsync(file, Me)
             Assert.Equal(file.FullName, content.Title)
             Assert.Equal(expected, Headers(content))
             Dim textures = DirectCast(content.SelectedTabItem.Content, TextureCollections.MainViewModel)
@@ -61,9 +55,8 @@ Public Class ContentViewModelTests
         File.WriteAllText(Path.Combine(_root.FullName, "GameProfile.xml"), "<GameProfile DisplayName=""Some Game""><DLC Folder=""DLC"" DisplayName=""First pack""/></GameProfile>")
         Call New PackageBuilder().AddTexture("Rock", "PF_DXT1").Write(New FileInfo(Path.Combine(_root.FullName, "A.upk")))
         Call New PackageBuilder().AddTexture("Sky", "PF_DXT5").Write(New FileInfo(Path.Combine(_root.CreateSubdirectory("DLC").FullName, "B.upk")))
-        Dim game = GameProfiles.GetGames(Nothing, _root, True, False).Single()
 
-        Using content = Await New GameContentViewModel(Me).OpenGameComponentAsync(game.Components(component), DuplicateIdCheckMode.None)
+        Using content = Await TestShell.OpenComponentAsync(_root, component, DuplicateIdCheckMode.None, Me)
             Assert.Equal(title, content.Title)
             Assert.Equal(expected, Headers(content))
             Assert.Single(DirectCast(content.SelectedTabItem.Content, TextureCollections.MainViewModel).Items)
@@ -75,9 +68,8 @@ Public Class ContentViewModelTests
     Public Async Function OpenGameComponent_ReportsAndLeavesOutAPackageItCannotRead() As Task
         Call New PackageBuilder().AddTexture("Rock", "PF_DXT1").Write(New FileInfo(Path.Combine(_root.FullName, "A.upk")))
         Call New PackageBuilder() With {.CompressionFlags = 2}.Write(New FileInfo(Path.Combine(_root.FullName, "B.upk")))
-        Dim game = GameProfiles.GetGames(Nothing, _root, True, False).Single()
 
-        Using content = Await New GameContentViewModel(Me).OpenGameComponentAsync(game.Components(0), DuplicateIdCheckMode.None)
+        Using content = Await TestShell.OpenComponentAsync(_root, 0, DuplicateIdCheckMode.None, Me)
             Assert.Equal($"{_root.Name} (Unknown game)", content.Title)
             Assert.Single(DirectCast(content.SelectedTabItem.Content, TextureCollections.MainViewModel).Items)
         End Using
@@ -88,9 +80,8 @@ Public Class ContentViewModelTests
     <Fact>
     Public Async Function OpenGameComponent_ProxyTextureLiesInAnotherPackage() As Task
         Call New PackageBuilder().AddTexture("Proxy", "PF_DXT1", separateOffset:=0).Write(New FileInfo(Path.Combine(_root.FullName, "A.upk")))
-        Dim game = GameProfiles.GetGames(Nothing, _root, True, False).Single()
 
-        Using content = Await New GameContentViewModel(Me).OpenGameComponentAsync(game.Components(0), DuplicateIdCheckMode.None)
+        Using content = Await TestShell.OpenComponentAsync(_root, 0, DuplicateIdCheckMode.None, Me)
             Dim texture = Assert.Single(DirectCast(content.SelectedTabItem.Content, TextureCollections.MainViewModel).Items)
             Assert.Equal(UConstants.LocalStorageAsExternalPackageName, texture.TFC)
         End Using

@@ -42,11 +42,8 @@ Public Class MaterialTests
     Public Async Function TabsListTheReferencesAndNamesByName() As Task
         Workspace.Mode = Mode.Development
         Using content = Await TestShell.OpenPackageAsync(_file)
-            Dim objects = TestShell.Tab(Of PackageCollections.MainViewModel)(content, "Edit package").SelectedPackage.Objects
-            Dim tab = Function(name As String, header As String) As ViewModelBase
-                          objects.SelectedItem = objects.Items.Single(Function(x) x.Name = name)
-                          Return objects.Detail.TabItems.Single(Function(x) x.Header = header).Content
-                      End Function
+            Dim edit = TestShell.Tab(Of PackageCollections.MainViewModel)(content, "Edit package")
+            Dim tab = Function(name As String, header As String) TestShell.Detail(edit, name).TabItems.Single(Function(x) x.Header = header).Content
 
             Assert.Equal({"Tex"}, DirectCast(tab("M1", "1 Expressions"), Materials.ObjectReferencesViewModel).Items)
             Assert.Equal({"Tex"}, DirectCast(tab("M1", "1 Textures"), Materials.TexturesViewModel).Items)

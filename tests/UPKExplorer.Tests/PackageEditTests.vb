@@ -45,13 +45,6 @@ Public Class PackageEditTests
         Return TestShell.Tab(Of EditTab)(Await TestShell.OpenPackageAsync(_file, Me), "Edit package")
     End Function
 
-    ''' <summary>Selects the object in the tree; its detail.</summary>
-    Private Shared Function Detail(tab As EditTab, name As String) As Objects.MainViewModel
-        Dim objects = tab.SelectedPackage.Objects
-        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = name)
-        Return objects.Detail
-    End Function
-
     ''' <summary>The editor of N in the detail's properties tab.</summary>
     Private Shared Function NEditor(detail As Objects.MainViewModel) As IntViewModel
         Dim row = DirectCast(detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().Single()
@@ -129,10 +122,10 @@ Public Class PackageEditTests
     <Fact>
     Public Async Function EditedRenamedAndDeletedObjectsAreSavedAndReadBack() As Task
         Dim tab = Await OpenTab()
-        Dim b = Detail(tab, "B")
+        Dim b = TestShell.Detail(tab, "B")
         NEditor(b).IntValue = 42
         PickName("Engine", b.EditNameCommand)
-        Detail(tab, "A").DeleteCommand.Execute(Nothing)
+        TestShell.Detail(tab, "A").DeleteCommand.Execute(Nothing)
         Assert.Equal(2, tab.SelectedPackage.Objects.IsDirtyCount)
 
         tab.Save()
@@ -140,7 +133,7 @@ Public Class PackageEditTests
         Dim saved = Await OpenTab()
         Dim objects = saved.SelectedPackage.Objects
         Assert.Equal({"A", "Engine"}, objects.Items.Select(Function(x) x.Name))
-        Assert.Equal((0, 42), (objects.Items.First().ObjectExport.SerializedData.Size, NEditor(Detail(saved, "Engine")).IntValue))
+        Assert.Equal((0, 42), (objects.Items.First().ObjectExport.SerializedData.Size, NEditor(TestShell.Detail(saved, "Engine")).IntValue))
         Assert.Equal(0, tab.SelectedPackage.Objects.IsDirtyCount)
     End Function
 
@@ -169,7 +162,7 @@ Public Class PackageEditTests
     Public Async Function GamePatchIsSavedAndLoadedIntoThePackage() As Task
         Dim patch As New FileInfo(Path.Combine(_root.FullName, "Edit.upkpatch"))
         Dim tab = Await OpenTab()
-        Dim b = Detail(tab, "B")
+        Dim b = TestShell.Detail(tab, "B")
         NEditor(b).IntValue = 7
         PickName("Engine", b.EditNameCommand)
         tab.SaveGamePatch(patch)
@@ -180,13 +173,13 @@ Public Class PackageEditTests
 
         Dim saved = Await OpenTab()
         Assert.Equal({"A", "Engine"}, saved.SelectedPackage.Objects.Items.Select(Function(x) x.Name))
-        Assert.Equal(7, NEditor(Detail(saved, "Engine")).IntValue)
+        Assert.Equal(7, NEditor(TestShell.Detail(saved, "Engine")).IntValue)
     End Function
 
     <Fact>
     Public Async Function RenameAloneMakesThePackageDirtyAndIsSavedAndReadBack() As Task
         Dim tab = Await OpenTab()
-        Dim b = Detail(tab, "B")
+        Dim b = TestShell.Detail(tab, "B")
 
         PickName("Engine", b.EditNameCommand)
 
@@ -199,7 +192,7 @@ Public Class PackageEditTests
     <Fact>
     Public Async Function NameEditorsShowTheCurrentName() As Task
         _b.AddObject("Named", "Thing", _b.Properties(_b.Tag("Tag", "NameProperty", _b.NameRef("Alpha")), _b.Tag("Kind", "ByteProperty", _b.NameRef("KIND_A"), "EKind"))).Write(_file)
-        Dim detail = Me.Detail(Await OpenTab(), "Named")
+        Dim detail = TestShell.Detail(Await OpenTab(), "Named")
 
         Dim editors = DirectCast(detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().
             Select(Function(x) DirectCast(x.Content, Objects.Properties.EditablePropertyViewModel).Content).ToArray()

@@ -44,9 +44,7 @@ Public Class PropertyEditorTests
     Private Async Function Open(ParamArray tags As Byte()()) As Task(Of PropertiesViewModel)
         _b.AddObject("Target", "Thing", _b.Properties()).AddObject("Subject", "Thing", _b.Properties(tags)).Write(_file)
         Workspace.Mode = Mode.Managing
-        Dim objects = TestShell.Tab(Of PackageCollections.MainViewModel)(Await TestShell.OpenPackageAsync(_file, Me), "Edit package").SelectedPackage.Objects
-        objects.SelectedItem = objects.Items.Single(Function(x) x.Name = "Subject")
-        _detail = objects.Detail
+        _detail = TestShell.Detail(TestShell.Tab(Of PackageCollections.MainViewModel)(Await TestShell.OpenPackageAsync(_file, Me), "Edit package"), "Subject")
         Return DirectCast(_detail.Content, PropertiesViewModel)
     End Function
 
