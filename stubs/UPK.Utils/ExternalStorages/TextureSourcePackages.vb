@@ -21,21 +21,30 @@ Namespace ExternalStorages
 
     Partial Public Class ExternalStorageResolver
 
+        Private _sourceFiles As FileInfo()
+        Private ReadOnly _sourcePackages As New Dictionary(Of FileInfo, PackageAdapter)
+
         ''' <summary>
         ''' Looks through the .upk files under the folders, in path order. Compressed packages,
-        ''' which the stand-in cannot read, are passed over.
+        ''' which the stand-in cannot read, are passed over. The file list and each package read
+        ''' are kept, so each proxy texture does not read every package again.
         ''' </summary>
         Public Function GetTextureSourcePackage(objectId As ObjectId, offset As Integer) As IExternalPackage Implements IExternalStorageResolver.GetTextureSourcePackage
             If objectId Is Nothing Then Throw New ArgumentNullException(NameOf(objectId))
 
-            For Each file In _directories.SelectMany(Function(x) x.GetFiles("*.upk", SearchOption.AllDirectories)).GroupBy(Function(x) x.FullName).Select(Function(x) x.First()).OrderBy(Function(x) x.FullName)
-                Dim package = UPKPackage.GetPackage(file, Nothing)
-                Try
-                    package.ReadHeader(Platforms.Unknown, CompressionFlag.None)
-                Catch ex As NotSupportedException
-                    Continue For
-                End Try
-                Dim adapter As New PackageAdapter(package, GameProfileReader.ObjectDescriptors, Nothing)
+            If _sourceFiles Is Nothing Then _sourceFiles = _directories.SelectMany(Function(x) x.GetFiles("*.upk", SearchOption.AllDirectories)).GroupBy(Function(x) x.FullName).Select(Function(x) x.First()).OrderBy(Function(x) x.FullName).ToArray()
+            For Each file In _sourceFiles
+                Dim adapter As PackageAdapter = Nothing
+                If Not _sourcePackages.TryGetValue(file, adapter) Then
+                    Dim package = UPKPackage.GetPackage(file, Nothing)
+                    Try
+                        package.ReadHeader(Platforms.Unknown, CompressionFlag.None)
+                        adapter = New PackageAdapter(package, GameProfileReader.ObjectDescriptors, Nothing)
+                    Catch ex As NotSupportedException
+                    End Try
+                    _sourcePackages.Add(file, adapter)
+                End If
+                If adapter Is Nothing Then Continue For
                 Dim texture = adapter.GetTextures({objectId.ToString()}).FirstOrDefault()
                 If texture IsNot Nothing AndAlso texture.GetMipmaps(MipLoadMode.All, AccessMode.Default, False).
                         Any(Function(x) x.StorageType = BulkDataStorageType.Local AndAlso x.BulkDataOnDisk.Offset = offset) Then
