@@ -97,7 +97,8 @@ Public MustInherit Class FilteredCollectionViewModelBase(Of TItem)
     ''' </summary>
     Protected Sub UpdateFilter()
         Dim isFiltering = Not String.IsNullOrEmpty(_searchFilter)
-        Dim searched = If(_items Is Nothing OrElse Not isFiltering, _items, _items.Where(Function(x) IsFiltered(x, _searchFilter.ToLower())))
+        Dim search = _searchFilter?.ToLower()
+        Dim searched = If(_items Is Nothing OrElse Not isFiltering, _items, _items.Where(Function(x) IsFiltered(x, search)))
         _filteredItems = If(GetSubFilteredItems(searched, isFiltering)?.ToArray(), Array.Empty(Of TItem)())
         OnPropertyChanged(NameOf(Items))
         If _selectedItem IsNot Nothing AndAlso Not _filteredItems.Contains(_selectedItem) Then SelectedItem = Nothing
