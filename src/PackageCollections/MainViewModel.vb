@@ -58,7 +58,7 @@ Namespace PackageCollections
 
         ''' <summary>Writes each edited package to its file.</summary>
         Public Sub Save()
-            For Each package In _packages.Where(Function(x) x.IsDirty)
+            For Each package In _packages
                 package.Save()
             Next
         End Sub

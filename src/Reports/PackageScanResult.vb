@@ -4,8 +4,8 @@ Imports UPK.Utils.Packages
 
 Namespace Reports
 ''' <summary>
-''' Result of scanning one package file: its status and message, with what was read of its
-''' signature before the scan stopped.
+''' Result of scanning one package file: its status and message. What the scan read of the
+''' signature and compression is passed in but not kept: the report shows none of it.
 ''' </summary>
 Public Class PackageScanResult
 
@@ -20,18 +20,12 @@ Public Class PackageScanResult
 
         Me.UpkFile = upkFile
         Me.RootDirectory = rootDirectory
-        Me.Signature = signature
-        Me.CompressionFlag = compressionFlag
-        Me.IsFullyCompressed = isFullyCompressed
         Me.Status = status
         Me.Message = message
     End Sub
 
     Public ReadOnly Property UpkFile As FileInfo
     Public ReadOnly Property RootDirectory As DirectoryInfo
-    Public ReadOnly Property Signature As PackageId
-    Public ReadOnly Property CompressionFlag As CompressionFlag?
-    Public ReadOnly Property IsFullyCompressed As Boolean?
     Public ReadOnly Property Status As ParsingStatus
     Public ReadOnly Property Message As String
 

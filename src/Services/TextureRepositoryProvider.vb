@@ -34,10 +34,14 @@ Public Class TextureRepositoryProvider
         If textureRepository Is Nothing Then Throw New ArgumentNullException(NameOf(textureRepository))
 
         _TextureRepository = textureRepository
-        _IsLoaded = True
     End Sub
 
     Public ReadOnly Property IsLoaded As Boolean Implements ITextureRepositoryProvider.IsLoaded
+        Get
+            Return _TextureRepository IsNot Nothing
+        End Get
+    End Property
+
     Public ReadOnly Property TextureRepository As ITextureRepository Implements ITextureRepositoryProvider.TextureRepository
 
     Public Function Load() As IDictionary(Of String, String) Implements ITextureRepositoryProvider.Load
@@ -57,7 +61,6 @@ Public Class TextureRepositoryProvider
         Next
 
         _TextureRepository = repository
-        _IsLoaded = True
         Return errors
     End Function
 

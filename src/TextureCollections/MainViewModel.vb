@@ -81,10 +81,11 @@ Namespace TextureCollections
         Protected Overrides Function GetSubFilteredItems(items As IEnumerable(Of TextureSummaryViewModel)) As IEnumerable(Of TextureSummaryViewModel)
             If items Is Nothing OrElse TypeFilter Is Nothing Then Return items
             Dim searched = items.ToArray()
-            For Each panel In Filters
+            Dim panels = Filters
+            For Each panel In panels
                 panel.UpdateFilteredCount(searched)
             Next
-            Return searched.Where(Function(x) Filters.All(Function(panel) panel.IsFiltered(x)))
+            Return searched.Where(Function(x) panels.All(Function(panel) panel.IsFiltered(x)))
         End Function
 
         Protected Overrides Function CreateDetail(item As TextureSummaryViewModel) As Textures.MipmapsViewModel

@@ -58,7 +58,7 @@ Public NotInheritable Class Workspace
     ''' </summary>
     Public Shared Function GetExportTextureFileInfo(gameComponent As IGameComponent, objectId As ObjectId, pixelFormat As UPixelFormat) As FileInfo
         If objectId Is Nothing Then Throw New ArgumentNullException(NameOf(objectId))
-        Return New FileInfo(Path.Combine(GetComponentFolderPath(gameComponent), "Export", "Textures", pixelFormat.ToString(), ToFileName(objectId.ToString()) & ".dds"))
+        Return New FileInfo(Path.Combine(GetComponentFolderPath(gameComponent), "Export", "Textures", pixelFormat.ToString(), objectId.GetFileName(".dds")))
     End Function
 
     ''' <summary>
@@ -117,8 +117,10 @@ Public NotInheritable Class Workspace
         Return folderPath
     End Function
 
+    Private Shared ReadOnly InvalidFileNameChars As Char() = Path.GetInvalidFileNameChars()
+
     Private Shared Function ToFileName(name As String) As String
-        Return String.Concat(name.Select(Function(x) If(Path.GetInvalidFileNameChars().Contains(x), "_"c, x)))
+        Return String.Concat(name.Select(Function(x) If(InvalidFileNameChars.Contains(x), "_"c, x)))
     End Function
 
 End Class

@@ -29,7 +29,7 @@ Namespace Packages.Objects.ValueEditors.Structures
                 ' Eight bytes: the first four are a name index, the last four a number. A number
                 ' above zero adds a suffix one lower, so a name "Rock" with number 3 shows
                 ' "Rock_2"; zero adds none.
-                _IntValue = BitConverter.ToInt32(value.Take(4).ToArray(), 0)
+                _IntValue = BitConverter.ToInt32(value, 0)
                 _IntValue2 = BitConverter.ToInt32(value, 4)
 
                 If package.Names.NameProvider.HasIndex(IntValue) Then
