@@ -67,7 +67,7 @@ Namespace Adapters
         Public Sub Update(value As UNameIndex) Implements INameAdapter.Update
             If value Is Nothing Then Throw New ArgumentNullException(NameOf(value))
             If Not _names.HasIndex(value.NameIndex) Then Throw New ArgumentOutOfRangeException(NameOf(value), $"Name index {value.NameIndex} is outside the name table.")
-            _NameIndex = New UNameIndex With {.NameIndex = value.NameIndex, .Suffix = value.Suffix}
+            _NameIndex = FObjectImport.Copy(value)
         End Sub
 
         Public Overrides Function ToString() As String

@@ -20,7 +20,6 @@ Namespace GameProfiles
             If folder Is Nothing Then Throw New ArgumentNullException(NameOf(folder))
             If excludedFiles Is Nothing Then Throw New ArgumentNullException(NameOf(excludedFiles))
 
-            Me.Folder = folder
             Me.DisplayName = If(String.IsNullOrWhiteSpace(displayName), folder.Name, displayName)
             Me.IsUnknownGame = isUnknownGame
             Me.Platform = platform
@@ -29,8 +28,6 @@ Namespace GameProfiles
             _components.Add(New GameComponent(Me, Me.DisplayName, False, folder))
         End Sub
 
-        ''' <summary>The folder holding the game profile (or the folder of an unknown game).</summary>
-        Public ReadOnly Property Folder As DirectoryInfo
         Public ReadOnly Property DisplayName As String Implements IGame.DisplayName
         Public ReadOnly Property IsUnknownGame As Boolean Implements IGame.IsUnknownGame
         Public ReadOnly Property Platform As Platforms Implements IGame.Platform
@@ -48,7 +45,7 @@ Namespace GameProfiles
         End Sub
 
         Public Function CreateDefaultPackageFolder() As IPackageFolder Implements IGame.CreateDefaultPackageFolder
-            Return New PackageFolder(_components(0), Folder)
+            Return _components(0).PackageFolder
         End Function
 
         Public Function IsExcludedFile(file As FileInfo) As Boolean Implements IGame.IsExcludedFile

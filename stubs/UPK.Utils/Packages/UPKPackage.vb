@@ -116,11 +116,9 @@ Namespace Packages
                     names(i) = reader.ReadFString()
                     NameFlags.Add(reader.ReadUInt64())
                 Next
-            End Using
 
-            _names = names.ToList()
-            _NameTable = New NameTable(_names)
-            Using reader = CreateReader(0, names)
+                _names = names.ToList()
+                _NameTable = New NameTable(_names)
                 _imports = ReadImports(reader, summary)
                 _exports = ReadExports(reader, summary)
             End Using

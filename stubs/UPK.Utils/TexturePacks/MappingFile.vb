@@ -2,8 +2,8 @@
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
-Imports System.Text
 Imports System.Xml.Linq
+Imports UPK.Utils.Adapters.Updaters
 Imports UPK.Utils.GameProfiles
 
 Namespace TexturePacks
@@ -56,7 +56,6 @@ Namespace TexturePacks
 
         Private ReadOnly _path As String
         Private ReadOnly _entries As List(Of FTextureEntry)
-        Private ReadOnly _version As Integer
 
         Public Sub New(path As String, entries As List(Of FTextureEntry), version As Integer)
             If path Is Nothing Then Throw New ArgumentNullException(NameOf(path))
@@ -64,7 +63,6 @@ Namespace TexturePacks
             CheckVersion(version)
             _path = path
             _entries = entries
-            _version = version
         End Sub
 
         ''' <summary>NotSupportedException for a version other than CurrentVersion.</summary>
@@ -74,12 +72,12 @@ Namespace TexturePacks
 
         Public Sub Write()
             Using writer As New BinaryWriter(New FileStream(_path, FileMode.Create, FileAccess.Write))
-                writer.Write(_version)
+                writer.Write(CurrentVersion)
                 writer.Write(_entries.Count)
                 For Each entry In _entries
-                    WriteFString(writer, entry.TextureId)
-                    WriteFString(writer, entry.TFCName)
-                    WriteFString(writer, If(entry.PixelFormatName, ""))
+                    PackageUpdater.WriteFString(writer, entry.TextureId)
+                    PackageUpdater.WriteFString(writer, entry.TFCName)
+                    PackageUpdater.WriteFString(writer, If(entry.PixelFormatName, ""))
                     writer.Write(entry.Mipmaps.Count)
                     For Each mip In entry.Mipmaps
                         writer.Write(CInt(mip.SizeX))
@@ -89,13 +87,6 @@ Namespace TexturePacks
                     Next
                 Next
             End Using
-        End Sub
-
-        ''' <summary>As the packages store them: Latin-1 with a positive length, else UTF-16 with a negative one.</summary>
-        Private Shared Sub WriteFString(writer As BinaryWriter, value As String)
-            Dim isLatin1 = value.All(Function(x) AscW(x) < 256)
-            writer.Write(If(isLatin1, 1, -1) * (value.Length + 1))
-            writer.Write(If(isLatin1, Encoding.GetEncoding(28591), Encoding.Unicode).GetBytes(value & ChrW(0)))
         End Sub
 
     End Class

@@ -73,20 +73,13 @@ Namespace Adapters.Objects
         End Sub
 
         ''' <summary>True when Write writes other class data than was read (a mesh's edited materials).</summary>
-        Friend ReadOnly Property IsClassDataChanged As Boolean
-            Get
-                Dim data = GetData()
-                Return Not data.Skip(data.Length - _classData.Length).SequenceEqual(_classData)
-            End Get
-        End Property
+        Friend Function IsClassDataChanged(data As Byte()) As Boolean
+            Return Not data.Skip(data.Length - _classData.Length).SequenceEqual(_classData)
+        End Function
 
         ''' <summary>The object's data as Write gives it.</summary>
         Friend Function GetData() As Byte()
-            Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
-                Write(writer)
-                writer.Flush()
-                Return stream.ToArray()
-            End Using
+            Return Adapters.Objects.Properties.FObjectPropertyAdapterBase.ToBytes(AddressOf Write)
         End Function
 
     End Class

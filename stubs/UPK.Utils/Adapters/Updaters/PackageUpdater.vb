@@ -186,7 +186,7 @@ Namespace Adapters.Updaters
                 Dim at = export.SerializedData.Offset
                 If export.Index >= oldExportCount Then
                     whole(export) = New Splice(source.Length, source.Length, Sub(w) w.Write(data))
-                ElseIf adapter.IsReplaced OrElse adapter.IsClassDataChanged Then
+                ElseIf adapter.IsReplaced OrElse adapter.IsClassDataChanged(data) Then
                     whole(export) = New Splice(at, at + export.SerializedData.Size, Sub(w) w.Write(data))
                 Else
                     splices.Add(New Splice(at, at + adapter.ClassDataOffset, Sub(w) w.Write(data, 0, data.Length - CInt(adapter.SerializedDataSize))))
@@ -291,11 +291,7 @@ Namespace Adapters.Updaters
             Public Property NewStart As Long
 
             Public Function Measure() As Long
-                Using stream As New MemoryStream(), writer As New BinaryWriter(stream)
-                    Write.Invoke(writer)
-                    writer.Flush()
-                    Return stream.Length
-                End Using
+                Return Adapters.Objects.Properties.FObjectPropertyAdapterBase.ToBytes(Write).Length
             End Function
         End Class
 

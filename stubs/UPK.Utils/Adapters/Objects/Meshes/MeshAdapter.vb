@@ -108,10 +108,6 @@ Namespace Adapters.Objects.Meshes
             Return count
         End Function
 
-        Protected Shared Function ReadVector(reader As PackageReader) As FVector
-            Return New FVector(reader.ReadSingle(), reader.ReadSingle(), reader.ReadSingle())
-        End Function
-
         Private Function ReadLOD(reader As PackageReader) As MeshLOD
             Dim sections(ReadCount(reader, 12, "sections") - 1) As (Offset As Integer, Material As Integer, FirstIndex As Integer, TriangleCount As Integer)
             For i = 0 To sections.Length - 1

@@ -175,7 +175,7 @@ Namespace Adapters.Objects.Properties
             Return New ObjectReferenceAdapter(package, index)
         End Function
 
-        Private Function ReadVector(reader As PackageReader) As FVector
+        Friend Function ReadVector(reader As PackageReader) As FVector
             Return New FVector(reader.ReadSingle(), reader.ReadSingle(), reader.ReadSingle())
         End Function
 
