@@ -190,17 +190,6 @@ Public Class PackageEditTests
     End Function
 
     <Fact>
-    Public Async Function NameEditorsShowTheCurrentName() As Task
-        _b.AddObject("Named", "Thing", _b.Properties(_b.Tag("Tag", "NameProperty", _b.NameRef("Alpha")), _b.Tag("Kind", "ByteProperty", _b.NameRef("KIND_A"), "EKind"))).Write(_file)
-        Dim detail = TestShell.Detail(Await OpenTab(), "Named")
-
-        Dim editors = DirectCast(detail.Content, Objects.Properties.MainViewModel).Properties.Cast(Of NamedEditableValueViewModel)().
-            Select(Function(x) DirectCast(x.Content, Objects.Properties.EditablePropertyViewModel).Content).ToArray()
-        Assert.Equal("Alpha", DirectCast(editors(0), Objects.ValueEditors.SimpleTypes.NameViewModel).ValueString)
-        Assert.Equal("KIND_A", DirectCast(editors(1), EnumWithNameViewModel).ValueString)
-    End Function
-
-    <Fact>
     Public Async Function ImportSearchWithCapitalsFindsTheRow() As Task
         Dim [imports] = (Await OpenTab()).SelectedPackage.Imports
 

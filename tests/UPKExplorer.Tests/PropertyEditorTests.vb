@@ -108,6 +108,7 @@ Public Class PropertyEditorTests
             _b.Tag("Inner", "StructProperty", _b.Properties(_b.Tag("S", "StrProperty", FString("x"))), "InnerStruct"),
             _b.Tag("Items", "ArrayProperty", BitConverter.GetBytes(2).Concat(item(1)).Concat(item(2)).ToArray()))
 
+        Assert.Equal({"KIND_A", "Alpha"}, {Editor(Of EnumWithNameViewModel)(vm, "Kind").ValueString, Editor(Of NameViewModel)(vm, "Tag").ValueString})
         Editor(Of IntViewModel)(vm, "Count").IntValue = 8
         Editor(Of FloatViewModel)(vm, "Scale").FloatValue = 2.5
         Editor(Of BoolAsByteViewModel)(vm, "bOn").BoolValue = True

@@ -64,7 +64,7 @@ Public Class TextureCollectionTests
     <Fact>
     Public Async Function ExportAllCommand_WritesTheFirstUsedMipOfEachExportableTextureAsDDS() As Task
         GetFilter(_tab.StorageFilter, "Missing").IsChecked = True
-        Dim files = _tab.Items.ToDictionary(Function(x) x.Id, Function(x) Workspace.GetExportTextureFileInfo(x.GameComponent, x.Definition.Reference.Texture.ExportObject.ObjectId, x.PixelFormat))
+        Dim files = _tab.Items.ToDictionary(Function(x) x.Id, Function(x) New FileInfo(Path.Combine(Workspace.Folder.FullName, _root.Name, "Export", "Textures", x.PixelFormat.ToString(), x.Id & ".dds")))
 
         Await _tab.ExportAllCommand.ExecuteAsync()
 
