@@ -88,12 +88,17 @@ Public Class MeshTests
 
     <Fact>
     Public Async Function MeshCollections_DamagedMeshDetailOpensWithItsReadError() As Task
-        Using content = Await TestShell.OpenPackageAsync(Write("Damaged.upk", New PackageBuilder().AddMesh("Body", True, 3)))
+        Using content = Await TestShell.OpenPackageAsync(Write("Damaged.upk", New PackageBuilder().AddMesh("Body", True, 3).AddMesh("Rock", False)))
             Dim tab = TestShell.Tab(Of MeshCollections.MainViewModel)(content, "Meshes")
             Await Reloaded(tab)
 
             Assert.Equal("Body: a section of 3 triangles from index 0 of 6.", tab.Detail.Bones.ErrorMessage)
+            Assert.Equal(tab.Detail.Bones.ErrorMessage, tab.Detail.UVMaps.ErrorMessage)
             Assert.True(tab.SelectedItem.HasError)
+
+            ' Moving on disposes the damaged mesh's detail, whose UV maps hold no materials.
+            tab.SelectedItem = tab.Items.Last()
+            Assert.Equal("Rock", tab.Detail.Name)
         End Using
     End Function
 

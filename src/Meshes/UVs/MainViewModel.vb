@@ -95,7 +95,9 @@ Namespace Meshes.UVs
 
         Protected Overrides Sub OnDispose()
             ' Every material is disposed, including ones that were never selected.
-            Me.Materials.ToList().ForEach(Sub(x) x.Dispose())
+            If Me.Materials IsNot Nothing Then
+                Me.Materials.ToList().ForEach(Sub(x) x.Dispose())
+            End If
 
             MyBase.OnDispose()
         End Sub
