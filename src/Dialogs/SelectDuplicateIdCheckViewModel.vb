@@ -22,6 +22,7 @@ Public Class SelectDuplicateIdCheckViewModel
         _idChecks = New List(Of String)
 
         _idChecks.Add(_none)
+        _idChecks.Add(_standard)
         _idChecks.Add(_checksum)
 
         ' The first entry added, "None", is the default selection.

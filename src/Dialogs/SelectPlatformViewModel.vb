@@ -29,7 +29,7 @@ Public Class SelectPlatformViewModel
             Return _selectedPlatform
         End Get
         Set(value As Platforms)
-            If ReferenceEquals(value, _selectedPlatform) Then Return
+            If value = _selectedPlatform Then Return
 
             _selectedPlatform = value
             OnPropertyChanged(NameOf(SelectedPlatform))

@@ -175,7 +175,7 @@ Namespace MeshCollections
                 Return id
             End If
 
-            Return $"{package.RelativePathFileName}\\{id}"
+            Return $"{package.RelativePathFileName}\{id}"
         End Function
 
         Protected Overrides Function IsFiltered(item As MeshSummaryViewModel, searchFilter As String) As Boolean

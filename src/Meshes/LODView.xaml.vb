@@ -56,18 +56,18 @@ Partial Public Class LODView
             ' that is inverted according to how the z axis actually goes
             If (deltaX <> 0 AndAlso deltaY <> 0) Then
                 ' The drag direction is turned into an angle from 0 to 2π, measured from the
-                ' positive X axis. Asin gives only 0 to π/2, so quadrant offsets are added below.
+                ' positive X axis. Asin gives only 0 to π/2; each quadrant maps it to its range below.
                 rad = Math.Asin((Math.Abs(deltaY) / Math.Sqrt((Math.Pow(deltaX, 2) + Math.Pow(deltaY, 2)))))
                 If (deltaX < 0 AndAlso deltaY > 0) Then
-                    rad = (rad + (Math.PI / 2))
+                    rad = (Math.PI - rad)
                 Else
                     If (deltaX < 0 AndAlso deltaY < 0) Then
                         rad = (rad + Math.PI)
                     Else
                         If (deltaX > 0 AndAlso deltaY < 0) Then
-                            rad = (rad + ((Math.PI _
-                                            * 3) _
-                                            / 2))
+                            rad = ((Math.PI _
+                                            * 2) _
+                                            - rad)
                         End If
 
                     End If

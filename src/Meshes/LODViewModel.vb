@@ -422,9 +422,11 @@ Namespace Meshes
 
         ''' <summary>
         ''' The shared display flags are copied to the sections on every call, even after
-        ''' initialization, because another instance may have changed them meanwhile.
+        ''' initialization, because another instance may have changed them meanwhile. A LOD with no
+        ''' vertices, or whose reading failed, has no sections and nothing to initialize.
         ''' </summary>
         Public Async Function InitializeAsync() As Task
+            If _meshSections Is Nothing Then Return
             For Each section As MeshSectionViewModel In _meshSections
                 section.ShowAlphaChannel = _showAlphaChannel
                 section.ShowTextures = _showTextures
@@ -587,7 +589,7 @@ Namespace Meshes
             End Get
             Set
                 If Value <> _isLoaded Then
-                    _isLoaded = True
+                    _isLoaded = Value
                     OnPropertyChanged("IsLoaded")
                     ' Both light colours depend on IsLoaded, so they are re-notified here.
                     OnPropertyChanged("AddtionalDirectionLightColor")

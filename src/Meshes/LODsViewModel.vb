@@ -105,6 +105,8 @@ Namespace Meshes
         Public Async Function ReloadAsync() As Task
             ' Stays True if GetLODs throws, because the assignment below is then skipped.
             _IsSingleLODLoaded = True
+            ' A reload starts without the error of an earlier one.
+            _ErrorMessage = Nothing
 
             Try
                 ' Old LODs are disposed and cleared before new ones are built, so the view is
@@ -148,6 +150,7 @@ Namespace Meshes
             OnPropertyChanged(NameOf(HasLods))
             OnPropertyChanged(NameOf(SelectedLOD))
             OnPropertyChanged(NameOf(ErrorMessage))
+            OnPropertyChanged(NameOf(HasError))
         End Function
     End Class
 End Namespace

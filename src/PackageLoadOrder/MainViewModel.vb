@@ -48,6 +48,8 @@ Public Class MainViewModel : Inherits ViewModelBase
     End Sub
 
     Public Sub Initialize()
+        ' Read once, as Dispose clears the field while this may still run.
+        Dim externalStorageResolver = _externalStorageResolver
         Try
             Busyness.SetBusyness("Calculating load order...")
             ' A package is added only after its dependencies. Ids follow this dictionary's
@@ -58,7 +60,7 @@ Public Class MainViewModel : Inherits ViewModelBase
             ' repeat visits.
             Dim loadingPackageNames As New List(Of String)
             For Each package In packages
-                LoadPackage(package, _externalStorageResolver, packages, loadedPackages, loadingPackageNames)
+                LoadPackage(package, externalStorageResolver, packages, loadedPackages, loadingPackageNames)
             Next
             Dim packageItems As New List(Of PackageViewModel)
             ' The first listed package gets id 0, the next gets 1, and so on.
@@ -67,6 +69,11 @@ Public Class MainViewModel : Inherits ViewModelBase
                 packageItems.Add(New PackageViewModel(id, kvp.Value))
                 id += 1
             Next
+            ' Disposed meanwhile: the rows are disposed here, as OnDispose no longer can.
+            If _packages Is Nothing Then
+                packageItems.ForEach(Sub(x) x.Dispose())
+                Return
+            End If
             Me.Items = packageItems
             OnPropertyChanged(NameOf(Items))
         Catch ex As Exception

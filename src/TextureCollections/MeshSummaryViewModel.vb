@@ -32,7 +32,7 @@ Namespace TextureCollections
             Else
                 ' In per-package mode each entry holds a single package. packages must not be
                 ' empty.
-                _name = $"{packages.First.RelativePathFileName}\\{_id}"
+                _name = $"{packages.First.RelativePathFileName}\{_id}"
             End If
             _packages = packages
             _gameComponent = gameComponent

@@ -48,8 +48,8 @@ Public Class Stats
                     adapter As IPackageAdapter,
                     resolver As IExternalStorageResolver
                               )
-        For i As Integer = 0 To adapter.GetTextures().Count - 1
-            Dim mat = adapter.GetTextures.ElementAtOrDefault(i)
+        For i As Integer = 0 To adapter.GetMaterials().Count - 1
+            Dim mat = adapter.GetMaterials.ElementAtOrDefault(i)
             Dim debugLevel = UPK.Utils.Debug.CurrentDebugLevel.Value
 
             ' The name lists keep every occurrence, while the key lists hold each id once.

@@ -27,7 +27,7 @@ Public Class DialogTests
                 Return dialog.GetValue()
             End Function).ToArray()
 
-        Assert.Equal({DuplicateIdCheckMode.None, DuplicateIdCheckMode.ImageDataCheckSum}, values)
+        Assert.Equal({DuplicateIdCheckMode.None, DuplicateIdCheckMode.MipmapProperties, DuplicateIdCheckMode.ImageDataCheckSum}, values)
     End Sub
 
     <Fact>

@@ -83,6 +83,8 @@ Public Class PackageEditTests
                                                   owner.IsImport = True
                                                   Dim list = DirectCast(owner.Content, SelectObjectImportViewModel)
                                                   list.SelectedItem = list.Items.Single(Function(x) x.Name = "Engine")
+                                                  owner.IsNull = True
+                                                  owner.IsImport = True
                                                   owner.OpenCommand.Execute(Nothing)
                                               End Sub)
                              Run(dialog.EditOwnerCommand)

@@ -173,7 +173,12 @@ Public Class PropertyEditorTests
     ''' <summary>The colour is saved once, so that the object's adapter is at hand after the failed save.</summary>
     <Fact>
     Public Async Function InvalidColorTextLeavesTheColorUnchanged() As Task
-        Dim tint = Editor(Of ColorViewModel)(Await Open(_b.Tag("Tint", "StructProperty", {1, 2, 3, 4}, "Color")), "Tint")
+        Dim vm = Await Open(_b.Tag("Tint", "StructProperty", {1, 2, 3, 4}, "Color"), _b.Tag("Glow", "StructProperty", Bytes(0, 0, 0, 1), "LinearColor"))
+        Dim glow = Editor(Of LinearColorViewModel)(vm, "Glow")
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() glow.Color = "#80FF")
+        Assert.Equal(("#FF000000", 1.0F, False), (glow.Color, glow.AValue, glow.IsDirty))
+
+        Dim tint = Editor(Of ColorViewModel)(vm, "Tint")
         tint.Color = "#FF102030"
         Save()
 

@@ -76,8 +76,8 @@ Namespace Meshes.UVs
 
         Public ReadOnly Property IsSingleMaterial As Boolean
             Get
-                ' Zero materials also counts as single.
-                Return Me.Materials.Count() <= 1
+                ' Zero materials, or none read, also counts as single.
+                Return If(Me.Materials?.Count(), 0) <= 1
             End Get
         End Property
 

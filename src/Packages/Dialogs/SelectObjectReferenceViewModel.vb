@@ -74,9 +74,9 @@ Namespace Packages.Dialogs
       End Get
       Set(value As Boolean)
         If value = IsImport Then : Return : End If
-        ' _Value becomes -1 whatever row the imports list already has selected. It changes again
-        ' only when that selection changes.
-        _Value = -1
+        ' _Value becomes the row the imports list already has selected, or -1 with none. It
+        ' changes again when that selection changes.
+        _Value = If(_imports.SelectedItem Is Nothing, -1, (_imports.SelectedItem.Index + 1) * -1)
         Me.Content = _imports
         OnPropertyChanged(NameOf(IsNull))
         OnPropertyChanged(NameOf(IsImport))
@@ -89,9 +89,9 @@ Namespace Packages.Dialogs
       End Get
       Set(value As Boolean)
         If value = IsExport Then : Return : End If
-        ' _Value becomes 1 whatever row the exports list already has selected. It changes again
-        ' only when that selection changes.
-        _Value = 1
+        ' _Value becomes the row the exports list already has selected, or 1 with none. It
+        ' changes again when that selection changes.
+        _Value = If(_exports.SelectedItem Is Nothing, 1, _exports.SelectedItem.Index + 1)
         Me.Content = _exports
         OnPropertyChanged(NameOf(IsNull))
         OnPropertyChanged(NameOf(IsImport))

@@ -88,6 +88,9 @@ Public Class LinearColorPropertyViewModel
         End Get
         Set(ByVal value As String)
             If value <> _color Then
+                ' Text other than "#AARRGGBB" throws here, before anything is stored, so the
+                ' string and the channels never disagree.
+                Int32.Parse(value.Substring(1, 8), System.Globalization.NumberStyles.HexNumber)
                 _color = value
                 ' Parses the new hex back into the four channels. This sets the fields directly,
                 ' so the channel setters do not run and the hex string is not rebuilt from them.

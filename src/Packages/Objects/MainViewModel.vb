@@ -234,10 +234,11 @@ Public Class MainViewModel
     Private _dataSize As Integer
     Public ReadOnly Property SizeDiff As Integer
         Get
-            ' This is the data size change plus the properties size change. For example, original
-            ' 1000, current 1500 and properties +16 give 516. Before the first Reload there are no
-            ' properties, so only the data part counts.
-            Return (Me._dataSize - Me._originalDataSize) + (If(Me._properties Is Nothing, 0, Me._properties.SizeDiff))
+            ' This is the data size change plus the properties and object data size changes. For
+            ' example, original 1000, current 1500 and properties +16 give 516. Before the first
+            ' Reload there are no properties, so only the data part counts.
+            Return (Me._dataSize - Me._originalDataSize) + (If(Me._properties Is Nothing, 0, Me._properties.SizeDiff)) +
+                (If(Me._objectData Is Nothing, 0, Me._objectData.Sum(Function(x) x.SizeDiff)))
         End Get
     End Property
 

@@ -1,19 +1,11 @@
 Imports System.Windows.Controls
-Imports UPK.Explorer.UI.Common.Views
 
 Namespace Packages.Objects
   ''' <summary>
-  ''' Interaction logic for ObjectPropertyView.xaml
+  ''' Interaction logic for ObjectPropertyView.xaml; its base class and constructor are in
+  ''' ObjectPropertyView.xaml.vb, as in the other property views.
   ''' </summary>
   Partial Public Class ObjectPropertyView
-    Inherits PropertyViewBase
-
-    ''' <summary>
-    ''' InitializeComponent loads the XAML content; without it the view shows nothing.
-    ''' </summary>
-    Public Sub New()
-      InitializeComponent()
-    End Sub
 
   End Class
 End Namespace

@@ -100,6 +100,9 @@ Namespace Packages.Objects.ValueEditors.Structures
             End Get
             Set(value As String)
                 If value = _color Then Exit Property
+                ' Text other than "#AARRGGBB" throws here, before anything is stored, so the string
+                ' and the channels never disagree.
+                Int32.Parse(value.Substring(1, 8), NumberStyles.HexNumber)
                 _color = value
                 ' Writes the channel fields directly, not through their setters, so UpdateColor
                 ' does not rewrite the string just typed.
