@@ -1,6 +1,9 @@
 Imports System.Windows.Controls
 
 Namespace Packages.Objects
+''' <summary>
+''' Interaction logic for ObjectPropertyView.xaml
+''' </summary>
 Partial Public Class ObjectPropertyView
     Inherits UserControl
 
