@@ -7,7 +7,7 @@ Imports UPK.Utils
 Imports Xunit
 
 ''' <summary>
-''' Jobs 2 and 3: the shell opens a game component or one package into the content dialog.
+''' The shell opens a game component or one package into the content dialog.
 ''' </summary>
 <Collection("Busyness")>
 Public Class ContentViewModelTests

@@ -4,7 +4,7 @@ Imports UPK.Explorer.PackageLoadOrder
 Imports Xunit
 
 ''' <summary>
-''' Job 11: a load order row. MainViewModel works the order out in a method that reports errors in
+''' A load order row. MainViewModel works the order out in a method that reports errors in
 ''' a MessageBox, which cannot run here; what is left of the program's own is the row
 ''' (PackageViewModel) of a package, here one opened as the shell opens it and taken from the
 ''' Extract textures tab.

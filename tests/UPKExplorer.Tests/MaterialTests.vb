@@ -8,8 +8,8 @@ Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' The material and material instance constant tabs of the object detail, and their scans (job
-''' 12), on a package written by PackageBuilder: the texture Tex (export 1), materials M1 and M2,
+''' The material and material instance constant tabs of the object detail, and their package
+''' scans, on a package written by PackageBuilder: the texture Tex (export 1), materials M1 and M2,
 ''' instances MI1, MI2.
 ''' </summary>
 <Collection("Busyness")>

@@ -6,7 +6,7 @@ Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 10 (the Meshes tab of packages opened as the shell opens them) and job 12's mesh scans on
+''' The Meshes tab of packages opened as the shell opens them, and the package scans of meshes, on
 ''' packages written by PackageBuilder. The 3D preview and the UV maps build WPF geometry, which
 ''' cannot run here.
 ''' </summary>

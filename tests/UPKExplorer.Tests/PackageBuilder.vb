@@ -4,10 +4,10 @@ Imports System.Linq
 Imports System.Text
 
 ''' <summary>
-''' Writes test packages in the plain layout of DESIGN.md: a name table, imports for Core, the
-''' Texture2D class and other packages, and Texture2D exports with a Format property and two mips,
-''' filled with one byte value, stored in the package or in a separate file; then objects of other
-''' classes (one class import each) with the data a test gives.
+''' Writes test packages in the plain layout of the UPK.Utils stand-in (stubs/UPK.Utils/README.md): a
+''' name table, imports for Core, the Texture2D class and other packages, and Texture2D exports with a
+''' Format property and two mips, filled with one byte value, stored in the package or in a separate
+''' file; then objects of other classes (one class import each) with the data a test gives.
 ''' </summary>
 Friend Class PackageBuilder
 

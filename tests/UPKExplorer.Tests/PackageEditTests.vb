@@ -11,10 +11,10 @@ Imports Xunit
 Imports EditTab = UPK.Explorer.PackageCollections.MainViewModel
 
 ''' <summary>
-''' Jobs 7 and 8: a package written by PackageBuilder (imports Core, Texture2D, Thing, Engine;
-''' exports A and B of class Thing, each with an IntProperty N), opened as the shell opens it,
-''' edited through the Edit package tab and its dialogs, saved and opened again. The test is the
-''' dialog displayer: each dialog shown runs the next queued answer. The object detail's undo, data
+''' Package editing and the object detail: a package written by PackageBuilder (imports Core, Texture2D,
+''' Thing, Engine; exports A and B of class Thing, each with an IntProperty N), opened as the shell
+''' opens it, edited through the Edit package tab and its dialogs, saved and opened again. The test is
+''' the dialog displayer: each dialog shown runs the next queued answer. The object detail's undo, data
 ''' export and import commands show file dialogs and MessageBoxes, which cannot run here.
 ''' </summary>
 <Collection("Busyness")>

@@ -18,8 +18,8 @@ Imports Xunit
 Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewModel
 
 ''' <summary>
-''' Job 9: the properties of an object written by PackageBuilder, opened as the shell opens it,
-''' edited through the object detail's properties tab (Properties.MainViewModel, PropertyFactory and
+''' Property editing: the properties of an object written by PackageBuilder, opened as the shell opens
+''' it, edited through the object detail's properties tab (Properties.MainViewModel, PropertyFactory and
 ''' the value editors), then saved by the detail and read back from the object adapter that the save
 ''' gives. The test is the dialog displayer of the content dialog: a dialog picks _choice and is opened.
 ''' </summary>

@@ -7,7 +7,7 @@ Imports UPK.Utils.GameProfiles
 Imports Xunit
 
 ''' <summary>
-''' Job 12: DebugPackages.ScanPackage on packages written by PackageBuilder, and the shell's scan of
+''' DebugPackages.ScanPackage on packages written by PackageBuilder, and the shell's scan of
 ''' a folder.
 ''' </summary>
 <Collection("Busyness")>

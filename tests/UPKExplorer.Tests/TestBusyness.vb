@@ -2,7 +2,8 @@ Imports UPK.Explorer.Services
 Imports Xunit
 
 ''' <summary>
-''' Busyness service for tests that run jobs: ProgressViewModel's SetIdleness needs WPF.
+''' Busyness service for tests that open packages and run their tabs' work: ProgressViewModel's
+''' SetIdleness needs WPF.
 ''' Tests that register a busyness service share the collection "Busyness", so they do not run at
 ''' the same time.
 ''' </summary>

@@ -6,7 +6,7 @@ Imports UPK.Explorer.Utils
 Imports Xunit
 
 ''' <summary>
-''' Job 4: the Extract textures tab of a game component opened as the shell opens it, with a
+''' The Extract textures tab of a game component opened as the shell opens it, with a
 ''' package holding a DXT1, a DXT5 and a texture whose TFC is missing.
 ''' </summary>
 <Collection("Busyness")>

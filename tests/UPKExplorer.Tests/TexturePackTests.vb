@@ -11,10 +11,10 @@ Imports UPK.Utils.PackageProfiles
 Imports Xunit
 
 ''' <summary>
-''' Jobs 5 and 6 on a game component opened as the shell opens it, with a package holding an 8x8
-''' DXT1 and an 8x8 DXT5. The tab's refresh, export and injection show errors in a MessageBox and
-''' cannot run here: the tests match the workspace's DDS files to texture ids, and make the tab's
-''' row and detail of a DDS file and what the stand-in finds of it against a texture.
+''' Create texture pack and Inject textures on a game component opened as the shell opens it, with a
+''' package holding an 8x8 DXT1 and an 8x8 DXT5. The tab's refresh, export and injection show errors in
+''' a MessageBox and cannot run here: the tests match the workspace's DDS files to texture ids, and make
+''' the tab's row and detail of a DDS file and what the stand-in finds of it against a texture.
 ''' </summary>
 <Collection("Busyness")>
 Public Class TexturePackTests

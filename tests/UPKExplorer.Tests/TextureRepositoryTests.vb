@@ -3,7 +3,7 @@ Imports UPK.Explorer.Repositories
 Imports Xunit
 
 ''' <summary>
-''' Job 2: the texture repository that the shell loads with a game component's packages, as the
+''' The texture repository that the shell loads with a game component's packages, as the
 ''' Extract textures tab lists it: a row per definition, with its reference's package.
 ''' </summary>
 <Collection("Busyness")>
