@@ -2,7 +2,6 @@ Imports Microsoft.WindowsAPICodePack.Dialogs
 Imports Microsoft.Win32
 Imports System.Windows
 Imports System.Windows.Input
-Imports UPK.Explorer.Packages.Dialogs.SelectNames
 Imports UPK.Explorer.Packages.Objects.Properties
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils

@@ -3,7 +3,6 @@ Imports UPK.Explorer.Packages.Dialogs.SelectImportProperties
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Objects.Properties
-Imports UPK.Utils.Binary
 Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core
 
