@@ -257,7 +257,7 @@ Public Class MainViewModel
     Private _markedAsDeleted As Boolean
     Public Property MarkedAsDeleted As Boolean
         Get
-            Return CBool(Me._markedAsDeleted)
+            Return Me._markedAsDeleted
         End Get
         Set(value As Boolean)
             If value <> Me._markedAsDeleted Then
