@@ -624,8 +624,8 @@ Public Class MainViewModel
                 AddTab(New LazyTabItemViewModel("UV Maps", Function() New Explorer.Meshes.UVs.MainViewModel(skeletalMesh)), Function() materialCount > 0)
                 ' This is the skeleton bone names plus one when GetBoneName returns a value. For
                 ' example, 30 names plus 1 shows "31 Bones".
-                Dim bones = skeletalMesh.GetSkeletonBoneNames().Count() + If(skeletalMesh.GetBoneName() Is Nothing, 0, 1)
-                AddTab(New LazyTabItemViewModel($"{bones} Bones", Function() New Explorer.Meshes.BonesViewModel(skeletalMesh)), Function() bones > 0)
+                Dim boneCount = skeletalMesh.GetSkeletonBoneNames().Count() + If(skeletalMesh.GetBoneName() Is Nothing, 0, 1)
+                AddTab(New LazyTabItemViewModel($"{boneCount} Bones", Function() New Explorer.Meshes.BonesViewModel(skeletalMesh)), Function() boneCount > 0)
 
                 Dim meshDataVm = New Explorer.Packages.Objects.Meshes.SkeletalMeshDataViewModel(skeletalMesh)
                 AddObjectData(meshDataVm)
@@ -638,10 +638,10 @@ Public Class MainViewModel
                 Me._objectAdapter.Id <> UConstants.DefaultMaterialGroupPath Then
                 Dim material = CType(Me._objectAdapter, IMaterialAdapter)
                 AddPropertiesTab()
-                Dim expressions = material.GetObjectReferenceMap.Count()
-                AddTab(New LazyTabItemViewModel($"{expressions} Expressions", Function() New Explorer.Materials.ObjectReferencesViewModel(material)), Function() expressions > 0)
-                Dim textures = material.GetTextureReferences.Count()
-                AddTab(New LazyTabItemViewModel($"{textures} Textures", Function() New Explorer.Materials.TexturesViewModel(material)), Function() textures > 0)
+                Dim expressionCount = material.GetObjectReferenceMap.Count()
+                AddTab(New LazyTabItemViewModel($"{expressionCount} Expressions", Function() New Explorer.Materials.ObjectReferencesViewModel(material)), Function() expressionCount > 0)
+                Dim textureCount = material.GetTextureReferences.Count()
+                AddTab(New LazyTabItemViewModel($"{textureCount} Textures", Function() New Explorer.Materials.TexturesViewModel(material)), Function() textureCount > 0)
 
                 Me._canImport = True
 
@@ -650,10 +650,10 @@ Public Class MainViewModel
                 Me._objectAdapter.Id <> UConstants.DefaultMaterialInstanceConstantGroupPath Then
                 Dim mic = CType(Me._objectAdapter, IMaterialInstanceConstantAdapter)
                 AddPropertiesTab()
-                Dim textures = mic.GetTextureReferences.Count()
-                AddTab(New LazyTabItemViewModel($"{textures} Textures", Function() New Explorer.MaterialInstanceConstants.TexturesViewModel(mic)), Function() textures > 0)
-                Dim names = mic.GetNameAdapters().Count()
-                AddTab(New LazyTabItemViewModel($"{names} Names", Function() New Explorer.MaterialInstanceConstants.NamesViewModel(mic)), Function() names > 0)
+                Dim textureCount = mic.GetTextureReferences.Count()
+                AddTab(New LazyTabItemViewModel($"{textureCount} Textures", Function() New Explorer.MaterialInstanceConstants.TexturesViewModel(mic)), Function() textureCount > 0)
+                Dim nameCount = mic.GetNameAdapters().Count()
+                AddTab(New LazyTabItemViewModel($"{nameCount} Names", Function() New Explorer.MaterialInstanceConstants.NamesViewModel(mic)), Function() nameCount > 0)
 
                 Me._canImport = True
 
@@ -835,13 +835,13 @@ Public Class MainViewModel
 
                         'This variable is just used to undo import in case of exception
                         'We cannot rely on the return value of FinalizeImport of track of finalization
-                        Dim result2 = Await importer.LoadBinaryDataExport(Me._objectAdapter, data, objName, Me._dialogService)
+                        Dim loadResult = Await importer.LoadBinaryDataExport(Me._objectAdapter, data, objName, Me._dialogService)
                         ' This is set as soon as LoadBinaryDataExport returns, even when it
                         ' returns Nothing. From here on, any failure reverts the object through
                         ' Undo, which re-reads it from the package.
                         isImported = True
 
-                        If result2 Is Nothing Then
+                        If loadResult Is Nothing Then
                             isValid = False
                             importFailed = True
                         End If
@@ -861,7 +861,7 @@ Public Class MainViewModel
                         End If
 
                         If isValid Then
-                            If Not Await importer.FinalizeImport(Me._objectAdapter, data, result2, remappings, objName, Me._dialogService) Then
+                            If Not Await importer.FinalizeImport(Me._objectAdapter, data, loadResult, remappings, objName, Me._dialogService) Then
                                 importFailed = True
                             End If
 
@@ -924,10 +924,10 @@ Public Class MainViewModel
 
                     'This variable is just used to undo import in case of exception
                     'We cannot rely on the return value of FinalizeImport of track of finalization
-                    Dim result2 = Await importer.LoadBinaryDataExport(newObject, data, objName, Me._dialogService)
+                    Dim loadResult = Await importer.LoadBinaryDataExport(newObject, data, objName, Me._dialogService)
                     Dim remappings As ReferenceRemapper = Nothing
 
-                    If Not result2 Is Nothing Then
+                    If Not loadResult Is Nothing Then
                         remappings = Await importer.GetImportRemappings(newObject, data, objName, Me._dialogService)
 
                         If remappings Is Nothing Then isValid = False
@@ -935,8 +935,8 @@ Public Class MainViewModel
                         isValid = False
                     End If
 
-                    If Not result2 Is Nothing AndAlso Not remappings Is Nothing Then
-                        If Not Await importer.FinalizeImport(newObject, data, result2, remappings, objName, Me._dialogService) Then
+                    If Not loadResult Is Nothing AndAlso Not remappings Is Nothing Then
+                        If Not Await importer.FinalizeImport(newObject, data, loadResult, remappings, objName, Me._dialogService) Then
                             isValid = False
                         End If
                     End If
