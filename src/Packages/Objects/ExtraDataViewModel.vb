@@ -11,8 +11,8 @@ Public Class ExtraDataViewModel
     ''' <summary>
     ''' Scanned extra data is fetched once here. Items does not rescan the object.
     ''' </summary>
-    Public Sub New(obj As IObjectAdapter)
-        _Items = obj.GetScannedExtraData()
+    Public Sub New(adapter As IObjectAdapter)
+        _Items = adapter.GetScannedExtraData()
     End Sub
 
     Public ReadOnly Property Items As IEnumerable(Of IScannedExtraData)

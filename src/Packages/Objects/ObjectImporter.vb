@@ -21,7 +21,7 @@ Public Class ObjectImporter
     Public Async Function LoadBinaryDataExport(adapter As IObjectAdapter, [file] As ObjectBinaryDataExport, sourceObjectName As String, dialogService As IPackageDialogService) As Task(Of LoadBinaryDataExportResult)
 
         Dim loadImportResult = adapter.LoadBinaryDataExport([file])
-        Dim propertiesRemovedViaDefaultExclusions As String() = {}
+        Dim preservedPropertyNames As String() = {}
 
         If loadImportResult.OriginalProperties.Any() OrElse loadImportResult.ImportProperties.Any() Then
             Dim original = loadImportResult.OriginalProperties.Select(Function(x) x.Name).ToArray()
@@ -32,7 +32,7 @@ Public Class ObjectImporter
 
             ' Holds the names whose original box stays checked; FinalizeImport hands those
             ' original properties back to the adapter.
-            propertiesRemovedViaDefaultExclusions = vm.Properties.Where(Function(x) x.IsOriginalChecked).Select(Function(x) x.PropertyName).ToArray
+            preservedPropertyNames = vm.Properties.Where(Function(x) x.IsOriginalChecked).Select(Function(x) x.PropertyName).ToArray
 
 
             ' Properties with the import box unchecked are dropped from the adapter before
@@ -40,7 +40,7 @@ Public Class ObjectImporter
             adapter.RemoveProperties(vm.Properties.Where(Function(x) Not x.IsImportChecked).Select(Function(x) x.PropertyName).ToArray)
         End If
 
-        Return New LoadBinaryDataExportResult With {.LoadImportResult = loadImportResult, .PreservedPropertyNames = propertiesRemovedViaDefaultExclusions}
+        Return New LoadBinaryDataExportResult With {.LoadImportResult = loadImportResult, .PreservedPropertyNames = preservedPropertyNames}
     End Function
 
     Public Async Function GetImportRemappings(adapter As IObjectAdapter, [file] As ObjectBinaryDataExport, sourceObjectName As String, dialogService As IPackageDialogService) As Task(Of ReferenceRemapper)
