@@ -1,7 +1,6 @@
 Imports System.Windows.Input
 Imports UPK.Explorer.Packages.Dialogs
 Imports UPK.Presentation
-Imports UPK.Presentation.Internal
 Imports UPK.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Core

@@ -7,11 +7,9 @@ Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Updaters.Results
 Imports UPK.Utils.BinaryExports
-Imports UPK.Utils.ComponentModel
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GamePatches
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.Migrations
 
 Namespace Packages.ObjectCollection
     ''' <summary>

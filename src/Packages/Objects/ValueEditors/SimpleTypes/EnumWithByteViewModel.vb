@@ -2,7 +2,6 @@ Imports System.Windows.Input
 Imports UPK.Presentation
 Imports UPK.Utils.Core
 Imports UPK.Utils.Adapters
-Imports UPK.Explorer.Packages.Dialogs.SelectNames
 
 
 Namespace Packages.Objects.ValueEditors.SimpleTypes

@@ -1,6 +1,5 @@
 Imports System.Threading.Tasks
 Imports System.Windows.Input
-Imports UPK.Explorer.Packages.Dialogs.SelectNames
 Imports UPK.Explorer.Packages.Objects.ValueEditors.SimpleTypes
 Imports UPK.Presentation
 Imports UPK.Utils.Adapters

@@ -1,6 +1,5 @@
 Imports System.Threading.Tasks
 Imports System.Windows.Input
-Imports UPK.Explorer.Packages.Dialogs.SelectObjectReferences
 Imports UPK.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Core
