@@ -198,7 +198,7 @@ Namespace Packages.ObjectCollection
                 ' Progress is reported about 400 times per pass. For example, 10,000 exports give
                 ' every 25th index, and 300 exports give CInt(0.75) = 1, so every index is
                 ' reported. CInt rounds half to even, so 1,000 exports give 2.
-                Dim maxCounts = Math.Max(1, CInt(count / 400))
+                Dim progressInterval = Math.Max(1, CInt(count / 400))
                 Busyness.SetBusyness("Loading objects...", count)
                 OnPropertyChanged(NameOf(IsBusy))
                 Dim vms = New List(Of ObjectSummaryViewModel)
@@ -206,14 +206,14 @@ Namespace Packages.ObjectCollection
                 Dim isCollectionReset = _items Is Nothing
                 If isCollectionReset Then
                     For index As Integer = 0 To count - 1
-                        Dim rootExport = exports(index)
-                        Dim vm = New ObjectSummaryViewModel(_package, rootExport, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
+                        Dim objectExport = exports(index)
+                        Dim vm = New ObjectSummaryViewModel(_package, objectExport, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
                         AddHandler vm.PropertyChanged, AddressOf OnObjectPropertyChanged
                         AddToParentIndex(vm)
                         vms.Add(vm)
                         ' Reports index + 1 so the first update shows one item done rather than
                         ' zero.
-                        If index Mod maxCounts = 0 Then
+                        If index Mod progressInterval = 0 Then
                             Busyness.SetProgress(index + 1)
                         End If
                     Next
@@ -239,7 +239,7 @@ Namespace Packages.ObjectCollection
                         ' alphabetically.
                         vm.Initialize(_groupDico(index).OrderBy(Function(x) x.Name).ToArray())
                     End If
-                    If index Mod maxCounts = 0 Then
+                    If index Mod progressInterval = 0 Then
                         Busyness.SetProgress(index + 1)
                     End If
                 Next
@@ -296,12 +296,12 @@ Namespace Packages.ObjectCollection
             For Each objectUpdate As ObjectUpdate In (From x In objectUpdates Order By x.ObjectExportIndex).ToArray()
                 Dim wasAdded = objectUpdate.ObjectExportIndex > originalExportIndex
                 Dim objectExportAdapter = _package.ObjectExports(objectUpdate.ObjectExportIndex)
-                Dim objectVm As IObjectAdapter = Nothing
+                Dim objectAdapter As IObjectAdapter = Nothing
                 If wasAdded Then
-                    objectVm = _package.CreateObjectAdapter(objectExportAdapter)
-                    objectVm.IsNew = True
-                    objectVm.LoadObjectUpdate(objectUpdate, _package.Names.NameProvider, nullReferenceRemapper)
-                    addedObjects.Add(objectVm)
+                    objectAdapter = _package.CreateObjectAdapter(objectExportAdapter)
+                    objectAdapter.IsNew = True
+                    objectAdapter.LoadObjectUpdate(objectUpdate, _package.Names.NameProvider, nullReferenceRemapper)
+                    addedObjects.Add(objectAdapter)
                 Else
                     Dim summaryVm = _items.FirstOrDefault(Function(x) ReferenceEquals(x.ObjectExport, objectExportAdapter))
                     ' Requests the header item update from the object export

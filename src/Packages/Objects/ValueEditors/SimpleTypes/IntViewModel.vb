@@ -12,10 +12,10 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
         ''' <summary>
         ''' Initializes a new instance of the IntViewModel class.
         ''' </summary>
-        ''' <param name="floatValue">The floatValue parameter is an Integer value that represents the initial value of the integer.</param>
+        ''' <param name="intValue">The intValue parameter is an Integer value that represents the initial value of the integer.</param>
         ''' <param name="saveAction">The saveAction parameter is an Action delegate that is used to specify the method to be executed when saving.</param>
-        Public Sub New(floatValue As Integer, saveAction As Action(Of Integer))
-            _intValue = floatValue
+        Public Sub New(intValue As Integer, saveAction As Action(Of Integer))
+            _intValue = intValue
             _saveAction = saveAction
         End Sub
 

@@ -44,8 +44,8 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
             End Get
         End Property
 
-        Public ReadOnly Property EditCommand As ICommand = New AsyncRelayCommand(AddressOf SelectNameCommandExecuteAsync)
-        Private Async Function SelectNameCommandExecuteAsync() As Task
+        Public ReadOnly Property EditCommand As ICommand = New AsyncRelayCommand(AddressOf SelectObjectReferenceCommandExecuteAsync)
+        Private Async Function SelectObjectReferenceCommandExecuteAsync() As Task
             Dim selectObjectReference = _dialogService.CreateSelectObjectReferenceViewModel(_reference, _typeFilter)
             Await _dialogService.ShowDialogAsync(selectObjectReference)
             ' Only cancellation is checked. Any value the dialog returns is accepted, including 0.
