@@ -324,7 +324,7 @@ Public Class ObjectImportViewModel
     ''' </summary>
     Private Async Function EditCommandExecute() As Task
         Dim vm = _dialogService.CreateEditObjectImportViewModel(_value)
-        Dim isResultAccepted = Await _dialogService.ShowDialogAsync(vm)
+        Await _dialogService.ShowDialogAsync(vm)
         If vm.IsCancelled Then
             Return
         End If

@@ -137,8 +137,7 @@ Namespace Packages.ObjectCollection
 
         Public Sub AddObject(value As IObjectAdapter) Implements IObjectManager.AddObject
             _package.AddObject(value)
-            Dim vm As ObjectSummaryViewModel = Nothing
-            vm = New ObjectSummaryViewModel(_package, value, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
+            Dim vm As ObjectSummaryViewModel = New ObjectSummaryViewModel(_package, value, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
             vm.IsVisible = True
             AddHandler vm.PropertyChanged, AddressOf OnObjectPropertyChanged
             MyBase.AddItem(vm)
@@ -158,8 +157,7 @@ Namespace Packages.ObjectCollection
         Public Sub AddObjects(values As IEnumerable(Of IObjectAdapter))
             For Each value In values
                 _package.AddObject(value)
-                Dim vm As ObjectSummaryViewModel = Nothing
-                vm = New ObjectSummaryViewModel(_package, value, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
+                Dim vm As ObjectSummaryViewModel = New ObjectSummaryViewModel(_package, value, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
                 vm.IsVisible = True
                 AddHandler vm.PropertyChanged, AddressOf OnObjectPropertyChanged
                 ' Builds each object's detail straight away, which AddObject does not do.
