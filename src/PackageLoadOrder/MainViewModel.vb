@@ -121,7 +121,7 @@ Public Class MainViewModel : Inherits ViewModelBase
             For Each proxyTexture In proxyTextures
                 ' Only the first returned mipmap is used. Its on-disk bulk data offset picks the
                 ' source package.
-                Dim proxyTextureMipmap As IMipmapAdapter = proxyTexture.GetMipmaps(CType(1, MipLoadMode), CType(0, AccessMode), False).FirstOrDefault
+                Dim proxyTextureMipmap As IMipmapAdapter = proxyTexture.GetMipmaps(MipLoadMode.FromHighestQuality, AccessMode.Default, False).FirstOrDefault
                 If proxyTextureMipmap IsNot Nothing Then
                     Dim sourcePK As IExternalPackage = externalStorageResolver.GetTextureSourcePackage(proxyTexture.ObjectId, proxyTextureMipmap.BulkDataOnDisk.Offset)
                     Dim sourcePackage As PackageInfo = Nothing
