@@ -12,10 +12,8 @@ Namespace Packages.Dialogs
       End If
 
       Dim objVms = New List(Of ObjectExportViewModel)()
-      Dim totalObjects = package.ObjectExports.Count
-      For x As Integer = 0 To totalObjects - 1
-        Dim obj = package.ObjectExports(x)
-        objVms.Add(New ObjectExportViewModel(x, obj))
+      For x As Integer = 0 To package.ObjectExports.Count - 1
+        objVms.Add(New ObjectExportViewModel(x, package.ObjectExports(x)))
       Next
       LoadItems(objVms)
 

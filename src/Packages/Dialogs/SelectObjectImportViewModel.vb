@@ -15,10 +15,8 @@ Namespace Packages.Dialogs
       _package = package
 
       Dim objVms = New List(Of ObjectImportViewModel)()
-      Dim totalObjects = _package.ObjectImports.Count
-      For x As Integer = 0 To totalObjects - 1
-        Dim obj = _package.ObjectImports(x)
-        objVms.Add(New ObjectImportViewModel(x, obj))
+      For x As Integer = 0 To _package.ObjectImports.Count - 1
+        objVms.Add(New ObjectImportViewModel(x, _package.ObjectImports(x)))
       Next
       LoadItems(objVms)
 
