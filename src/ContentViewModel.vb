@@ -47,7 +47,7 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
                    dialogDisplayer As IDialogDisplayer)
         ' With a single package, the title is the package's full file path.
         _title = package.FileInfo.FullName
-        InitTextures({package}, externalStorageResolver, gameComponent, True, textureRepo, dialogDisplayer)
+        InitTabItems({package}, externalStorageResolver, gameComponent, True, textureRepo, dialogDisplayer)
     End Sub
 
     Public Sub New(packages As IEnumerable(Of IPackageAdapter),
@@ -63,10 +63,10 @@ Public Class ContentViewModel : Inherits DialogViewModelBase
         ElseIf gameComponent.Game.IsUnknownGame Then
             _title &= " (Unknown game)"
         End If
-        InitTextures(packages, externalStorageResolver, gameComponent, False, textureRepo, dialogDisplayer)
+        InitTabItems(packages, externalStorageResolver, gameComponent, False, textureRepo, dialogDisplayer)
     End Sub
 
-    Private Sub InitTextures(packages As IEnumerable(Of IPackageAdapter),
+    Private Sub InitTabItems(packages As IEnumerable(Of IPackageAdapter),
                              externalStorageResolver As IExternalStorageResolver,
                              gameComponent As IGameComponent,
                              isSinglePackage As Boolean,

@@ -417,12 +417,12 @@ Public Class DebugPackages
             ' GetTextures is queried again on every pass, and each texture is reached by
             ' index.
             For i = 0 To adapter.GetTextures().Count - 1
-                Dim x = adapter.GetTextures().ElementAtOrDefault(i)
+                Dim texture = adapter.GetTextures().ElementAtOrDefault(i)
 
                 ' The reader starts at the export's serialized data and is disposed after each
                 ' texture.
-                Using reader = package.CreateDataReader(x.ExportObject.SerializedData.Offset)
-                    x.Read(reader, package.Profile)
+                Using reader = package.CreateDataReader(texture.ExportObject.SerializedData.Offset)
+                    texture.Read(reader, package.Profile)
                 End Using
             Next
 

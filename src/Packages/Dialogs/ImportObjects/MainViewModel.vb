@@ -96,10 +96,10 @@ Namespace Packages.Dialogs.ImportObjects
         ''' <summary>
         ''' Cached value read by OpenCommandCanExecute. Only UpdateIsResolved refreshes it.
         ''' </summary>
-        Private IsResolved As Boolean
+        Private _isResolved As Boolean
 
         Protected Overrides Function OpenCommandCanExecute() As Boolean
-            Return IsResolved
+            Return _isResolved
         End Function
 
         ''' <summary>
@@ -124,7 +124,7 @@ Namespace Packages.Dialogs.ImportObjects
         ''' A collection that is Nothing counts as resolved.
         ''' </summary>
         Private Sub UpdateIsResolved()
-            IsResolved = (_names Is Nothing OrElse _names.IsResolved) AndAlso
+            _isResolved = (_names Is Nothing OrElse _names.IsResolved) AndAlso
                          (_objReferences Is Nothing OrElse _objReferences.IsResolved)
         End Sub
 
