@@ -1,5 +1,4 @@
 Imports System.Windows.Controls
-Imports UPK.Utils.TypeConverters
 
 Namespace Meshes
     Public Class LODUVIndexView

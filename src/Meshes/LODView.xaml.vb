@@ -2,7 +2,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Media.Media3D
 Imports System.Windows.Markup
 Imports System.Windows.Media
-Imports UnrealFormats.Formats
 Imports System.Windows.Input
 Imports System.Windows
 Imports System.Windows.Data
