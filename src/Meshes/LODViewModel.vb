@@ -37,9 +37,6 @@ Namespace Meshes
 #Region "Constructor(s)"
 
         Public Sub New(ByVal mesh As IMeshAdapter, ByVal value As IMeshLODAdapter, ByVal materials As IEnumerable(Of ResolvingResult), ByVal externalStorageResolver As IExternalStorageResolver, ByVal gameComponent As IGameComponent)
-            Dim count As Integer
-            Dim num As Integer
-
             If mesh Is Nothing Then
                 Throw New ArgumentNullException(NameOf(mesh))
             End If
@@ -101,10 +98,8 @@ Namespace Meshes
                     _MeshSectionsCount = _meshSections.Count()
                     _HasNullMaterials = _meshSections.Any(Function(x) x.IsNullMaterial)
                     Dim uvSetList As List(Of LODUVIndexViewModel) = New List(Of LODUVIndexViewModel)()
-                    num = value.UVSetCount - 1
-                    count = 0
-                    While count <= num
-                        uvSetList.Add(New LODUVIndexViewModel(count,
+                    For uvSetIndex As Integer = 0 To value.UVSetCount - 1
+                        uvSetList.Add(New LODUVIndexViewModel(uvSetIndex,
                                                             Function() _uvIndex,
                                                             Sub(index As Integer)
                                                                 _uvIndex = index
@@ -113,8 +108,7 @@ Namespace Meshes
                                                                 End If
                                                                 UVSets.ToList().ForEach(Sub(x) x.Refresh())
                                                             End Sub))
-                        count = count + 1
-                    End While
+                    Next
                     _UVSets = uvSetList
                     _HasBinormals = value.HasBinormals
                     _UVSetCount = value.UVSetCount
