@@ -91,7 +91,7 @@ Namespace Meshes
                     _VertexCount = vertices.Count()
                     ' Three indices per triangle, with integer division. For example, 300 indices
                     ' give 100 faces.
-                    _FaceCount = CInt(value.GetTriangleIndices().Count()) \ 3
+                    _FaceCount = value.GetTriangleIndices().Count() \ 3
                     _VertexType = value.VertexType
                     _UVType = value.UVType
                     _NormalType = value.NormalType
