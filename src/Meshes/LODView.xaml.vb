@@ -223,16 +223,16 @@ Partial Public Class LODView
         Dim group = New MaterialGroup
 
         Dim diffuseMat = New DiffuseMaterial
-        Dim b1_diffuseBrush = New SolidColorBrush
-        b1_diffuseBrush.Color = color
-        diffuseMat.Brush = b1_diffuseBrush
+        Dim diffuseBrush = New SolidColorBrush
+        diffuseBrush.Color = color
+        diffuseMat.Brush = diffuseBrush
         group.Children.Add(diffuseMat)
 
         ' An emissive layer in the same colour keeps the axis visible whatever the lighting.
         Dim emissive = New EmissiveMaterial
-        Dim b1_emissiveBrush = New SolidColorBrush
-        b1_emissiveBrush.Color = color
-        emissive.Brush = b1_emissiveBrush
+        Dim emissiveBrush = New SolidColorBrush
+        emissiveBrush.Color = color
+        emissive.Brush = emissiveBrush
         group.Children.Add(emissive)
 
         geomModel.Material = group

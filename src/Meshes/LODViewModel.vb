@@ -60,24 +60,24 @@ Namespace Meshes
             Try
                 Dim vertices As IEnumerable(Of FVector) = value.GetPositions()
                 If vertices.Any() Then
-                    Dim _uBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) x.X)
+                    Dim xBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) x.X)
                     ' Y is negated before taking bounds, so Center.Y is in negated-Y space.
                     ' Sections receive this Center and _scale and are expected to place their
                     ' vertices the same way.
-                    Dim _vBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) -1 * x.Y)
-                    Dim _wBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) x.Z)
+                    Dim yBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) -1 * x.Y)
+                    Dim zBounds As Boundaries = GetBoundaries(vertices, Function(x As FVector) x.Z)
                     ' The largest extent of the three axes is used so scaling is uniform and
                     ' proportions are kept. Example: X -50..50, Y -20..20, Z 0..200 gives maxSize
                     ' 200 and _scale 0.005.
-                    Dim maxSize As Single = GetMaxSize(_uBounds, _vBounds, _wBounds)
+                    Dim maxSize As Single = GetMaxSize(xBounds, yBounds, zBounds)
                     _scale = 1 / maxSize
-                    _uBounds.Rescale(_scale)
-                    _vBounds.Rescale(_scale)
-                    _wBounds.Rescale(_scale)
+                    xBounds.Rescale(_scale)
+                    yBounds.Rescale(_scale)
+                    zBounds.Rescale(_scale)
                     ' After rescaling, the largest extent is exactly 1, so the following values no
                     ' longer depend on model units.
                     maxSize = 1
-                    _Center = New Point3D(_uBounds.Center, _vBounds.Center, _wBounds.Center)
+                    _Center = New Point3D(xBounds.Center, yBounds.Center, zBounds.Center)
                     _meshSections = value.GetMeshSections().[Select](Of MeshSectionViewModel)(Function(x As IMeshSectionAdapter) New MeshSectionViewModel(x, externalStorageResolver, _Center, _scale) With {
                         .ShowTextures = _showTextures,
                         .ShowAlphaChannel = _showAlphaChannel,

@@ -184,15 +184,15 @@ Namespace Meshes.UVs
         Using ctx = boundGeometry.Open()
           ' Only interior lines are drawn. With one tile the geometry is empty, and above 256
           ' tiles BoundGeometry stays Nothing.
-          For x = 1 To data.TileCount - 1
-            ' This loop draws horizontal lines at height x times the tile size. The next loop
+          For i = 1 To data.TileCount - 1
+            ' This loop draws horizontal lines at height i times the tile size. The next loop
             ' draws vertical ones.
-            ctx.BeginFigure(New Windows.Point(0.0R, x * data.TileSize), False, True)
-            ctx.LineTo(New Windows.Point(data.TileCount * data.TileSize, x * data.TileSize), True, False)
+            ctx.BeginFigure(New Windows.Point(0.0R, i * data.TileSize), False, True)
+            ctx.LineTo(New Windows.Point(data.TileCount * data.TileSize, i * data.TileSize), True, False)
           Next
-          For y = 1 To data.TileCount - 1
-            ctx.BeginFigure(New Windows.Point(y * data.TileSize, 0.0R), False, True)
-            ctx.LineTo(New Windows.Point(y * data.TileSize, data.TileCount * data.TileSize), True, False)
+          For i = 1 To data.TileCount - 1
+            ctx.BeginFigure(New Windows.Point(i * data.TileSize, 0.0R), False, True)
+            ctx.LineTo(New Windows.Point(i * data.TileSize, data.TileCount * data.TileSize), True, False)
           Next
         End Using
         _BoundGeometry = boundGeometry
