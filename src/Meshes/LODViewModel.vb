@@ -471,7 +471,7 @@ Namespace Meshes
             End If
             ' rotationAngle arrives in radians and is converted to degrees for the Quaternion
             ' constructor.
-            rotation = New QuaternionRotation3D(New Quaternion(rotationAxis, rotationAngle * 180 / 3.141592653589793))
+            rotation = New QuaternionRotation3D(New Quaternion(rotationAxis, rotationAngle * 180 / System.Math.PI))
             ' Each call appends a rotation, so rotations accumulate until UpdateAxes replaces the
             ' transform group.
             Me._transformGroup.Children.Add(New RotateTransform3D(rotation))
