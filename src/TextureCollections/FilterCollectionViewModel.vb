@@ -118,30 +118,30 @@ Public Class FilterCollectionViewModel
 
     Public Shared Function CreateStorageFilter(ByVal gameComponent As IGameComponent, ByVal allTextures As IEnumerable(Of IFilteredTexture)) As FilterCollectionViewModel
         Dim vm = New FilterCollectionViewModel(allTextures)
-        Dim filter As Func(Of IFilteredTexture, Boolean) = Nothing
-        Dim filter2 As Func(Of IFilteredTexture, Boolean) = Nothing
+        Dim mainGameFilter As Func(Of IFilteredTexture, Boolean) = Nothing
+        Dim dlcFilter As Func(Of IFilteredTexture, Boolean) = Nothing
         ' For an add-on, main-game storage gets its own group that starts unchecked, because Not
         ' IsDLC is False here. The add-on's own storage starts checked.
         If gameComponent.IsDLC Then
-            filter = Function(x) Not x.IsMissingStorage AndAlso
+            mainGameFilter = Function(x) Not x.IsMissingStorage AndAlso
                     x.IsMainGame
 
-            filter2 = Function(x) Not x.IsMissingStorage AndAlso
+            dlcFilter = Function(x) Not x.IsMissingStorage AndAlso
                     Not x.IsMainGame
 
-            AddStorageFilters(vm, $"Storage: {gameComponent.Game.DisplayName}", allTextures, filter, Not gameComponent.IsDLC)
-            AddStorageFilters(vm, $"Storage: {gameComponent.DisplayName}", allTextures, filter2, gameComponent.IsDLC)
+            AddStorageFilters(vm, $"Storage: {gameComponent.Game.DisplayName}", allTextures, mainGameFilter, Not gameComponent.IsDLC)
+            AddStorageFilters(vm, $"Storage: {gameComponent.DisplayName}", allTextures, dlcFilter, gameComponent.IsDLC)
         Else
             ' Outside an add-on, only textures that are main game and not missing get a storage
             ' group.
-            filter = Function(x) Not x.IsMissingStorage AndAlso
+            mainGameFilter = Function(x) Not x.IsMissingStorage AndAlso
                 x.IsMainGame
-            AddStorageFilters(vm, "Storage", allTextures, filter, Not gameComponent.IsDLC)
+            AddStorageFilters(vm, "Storage", allTextures, mainGameFilter, Not gameComponent.IsDLC)
         End If
 
-        Dim filter3 As Func(Of IFilteredTexture, Boolean) = Function(x) x.IsMissingStorage
+        Dim missingStorageFilter As Func(Of IFilteredTexture, Boolean) = Function(x) x.IsMissingStorage
         ' Missing storage is always its own last group, starts unchecked and is marked as errors.
-        AddStorageFilters(vm, "Missing Storage", allTextures, filter3, False, filterType:=FilterType.Errors)
+        AddStorageFilters(vm, "Missing Storage", allTextures, missingStorageFilter, False, filterType:=FilterType.Errors)
 
         Return vm
     End Function
@@ -271,9 +271,9 @@ Public Class FilterCollectionViewModel
     End Sub
 
     Private Sub AddTitle(ByVal name As String, ByVal filters As IEnumerable(Of FilterViewModel))
-        ' Only the first title added to this collection is created with withoutTitles set to True.
-        Dim withoutTitles = _items.OfType(Of FilterTitleViewModel)().Count() = 0
-        _items.Add(New FilterTitleViewModel(name, filters, withoutTitles))
+        ' Only the first title added to this collection is created with isFirst set to True.
+        Dim isFirst = _items.OfType(Of FilterTitleViewModel)().Count() = 0
+        _items.Add(New FilterTitleViewModel(name, filters, isFirst))
     End Sub
 
     Private Function CreateFilter(ByVal name As String,

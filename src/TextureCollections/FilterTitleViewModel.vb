@@ -7,14 +7,14 @@ Namespace TextureCollections
     Public Class FilterTitleViewModel
         Inherits ViewModelBase
 
-        ''' <param name="withoutTitles">True for the first title of a panel, which no title precedes: the view leaves out the space above it.</param>
-        Public Sub New(name As String, filters As IEnumerable(Of FilterViewModel), withoutTitles As Boolean)
+        ''' <param name="isFirst">True for the first title of a panel, which no title precedes: the view leaves out the space above it.</param>
+        Public Sub New(name As String, filters As IEnumerable(Of FilterViewModel), isFirst As Boolean)
             If name Is Nothing Then Throw New ArgumentNullException(NameOf(name))
             If filters Is Nothing Then Throw New ArgumentNullException(NameOf(filters))
 
             Me.Name = name
             Count = filters.Sum(Function(x) x.Count)
-            IsFirst = withoutTitles
+            Me.IsFirst = isFirst
         End Sub
 
         Public ReadOnly Property Name As String
