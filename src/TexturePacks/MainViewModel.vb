@@ -98,8 +98,8 @@ Public Class MainViewModel
 		Return _canExport AndAlso Not Busyness.IsBusy
 	End Function
 
-	Private Sub ShowCreateCopyNotification(packagName As String)
-		_dialogDisplayer.ShowDialogAsync(New SaveCopyNotificationViewModel(packagName, _closeAction))
+	Private Sub ShowCreateCopyNotification(copyPath As String)
+		_dialogDisplayer.ShowDialogAsync(New SaveCopyNotificationViewModel(copyPath, _closeAction))
 	End Sub
 
 	Public ReadOnly Property InjectTexturesCommand As ICommand
@@ -170,7 +170,7 @@ Public Class MainViewModel
 			End If
 			Dim textureFiles As IDictionary(Of String, System.IO.FileInfo) = Workspace.GetImportTextures(_gameComponent, _repoProvider.TextureRepository)
 			Dim importInfos As New Dictionary(Of String, TextureImportInfo)
-			Dim packageImportInfos As New Dictionary(Of String, String)
+			Dim importErrors As New Dictionary(Of String, String)
 			' Progress is counted in packages, not textures.
 			Busyness.SetBusyness("Analyzing packages...", _allPackages.Count)
 			Dim textureExports As New Dictionary(Of String, System.IO.FileInfo)
@@ -196,8 +196,8 @@ Public Class MainViewModel
 							' Only the first failure per texture id is reported. The package and
 							' the export entry are still added below, so a failed texture is still
 							' attempted on export.
-							If (Not packageImportInfos.ContainsKey(textureId)) Then
-								packageImportInfos.Add(textureId, ex.Message)
+							If (Not importErrors.ContainsKey(textureId)) Then
+								importErrors.Add(textureId, ex.Message)
 							End If
 						End Try
 						If (Not added) Then
@@ -205,13 +205,13 @@ Public Class MainViewModel
 							added = True
 						End If
 						If (Not _textureExports.ContainsKey(textureId)) Then
-							Dim vm As New TextureExport With {
+							Dim exportEntry As New TextureExport With {
 								.Key = textureId,
 								.DDSFileInfo = textureFiles(textureId),
 								.PackageFolder = package.PackageFolder,
 								.Texture = package.GetTextures.FirstOrDefault(Function(x) x.Id = textureId)
 							}
-							_textureExports.Add(textureId, vm)
+							_textureExports.Add(textureId, exportEntry)
 						End If
 					End If
 				Next
@@ -221,9 +221,9 @@ Public Class MainViewModel
 				If Busyness.IsCancelling Then Exit For
 			Next
 			Busyness.SetIdleness()
-			If (packageImportInfos.Any) Then
+			If (importErrors.Any) Then
 				Busyness.SetIdleness()
-				Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel($"{packageImportInfos.Count} textures could not be imported", "Texture", "Error", packageImportInfos))
+				Await _dialogDisplayer.ShowDialogAsync(New ErrorReportViewModel($"{importErrors.Count} textures could not be imported", "Texture", "Error", importErrors))
 			End If
 			_packageNames = _packages.Select(Function(x) x.FileInfo.Name).ToArray
 			_canExport = _packages.Any
@@ -258,8 +258,8 @@ Public Class MainViewModel
 			GamePatchFactory.CreateGamePatchStub(_texturePackExportDirectory, _gameComponent)
 			Busyness.SetBusyness("Cleaning up texture pack folder...")
 			' Old mapping and TFC files are deleted so the folder holds only this run's output.
-			For Each tpfFiles In _texturePackExportDirectory.GetFiles().Where(Function(x) x.Extension = UConstants.TFCMappingExtension).ToArray
-				tpfFiles.Delete()
+			For Each tpfFile In _texturePackExportDirectory.GetFiles().Where(Function(x) x.Extension = UConstants.TFCMappingExtension).ToArray
+				tpfFile.Delete()
 			Next
 			For Each tfcFile In _texturePackExportDirectory.GetFiles.Where(Function(x) x.Extension = UConstants.TFCExtension).ToArray
 				tfcFile.Delete()
@@ -268,13 +268,13 @@ Public Class MainViewModel
 			Busyness.SetBusyness("Packing textures...", _textureExports.Count)
 			Dim collection = _textureExports.ToArray
 			Dim localFac As New LocalTFCFactory
-			Dim extenalFac As New ExternalTFCFactory
+			Dim externalFac As New ExternalTFCFactory
 			' A failing texture is recorded in textureErrors, and packing continues with the rest.
 			For i As Integer = 0 To collection.Count - 1
 				Dim item = collection(i)
 				Try
 					Dim texEx = item.Value
-					Dim mapInfo = texEx.Texture.GetExportTextureEntry(texEx.DDSFileInfo, _texturePackExportDirectory, texEx.PackageFolder, MappingFile.CurrentVersion, _gameComponent.Game.EnableCustomTFCs, localFac, extenalFac)
+					Dim mapInfo = texEx.Texture.GetExportTextureEntry(texEx.DDSFileInfo, _texturePackExportDirectory, texEx.PackageFolder, MappingFile.CurrentVersion, _gameComponent.Game.EnableCustomTFCs, localFac, externalFac)
 					textureEntries.Add(mapInfo)
 				Catch ex As Exception
 					textureErrors.Add(item.Key, ex.Message)
