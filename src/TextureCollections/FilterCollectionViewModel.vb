@@ -35,8 +35,7 @@ Public Class FilterCollectionViewModel
     Public Function IsFiltered(ByVal vm As IFilteredTexture) As Boolean
         ' A texture counts as filtered when any single filter in this collection reports it, so
         ' the filters combine with OR. With no filters, the result is always False.
-        Dim ok As Boolean = _filters.Any(Function(x) x.IsFiltered(vm))
-        Return ok
+        Return _filters.Any(Function(x) x.IsFiltered(vm))
     End Function
 
     Public Sub UpdateFilteredCount(ByVal filteredTextures As IEnumerable(Of IFilteredTexture))
@@ -280,8 +279,7 @@ Public Class FilterCollectionViewModel
                                   ByVal filter As Func(Of IFilteredTexture, Boolean),
                                   ByVal isDefaultChecked As Boolean,
                                   Optional ByVal filterType As FilterType = FilterType.Default) As FilterViewModel
-        Dim vm = New FilterViewModel(name, _textures, filter, isDefaultChecked, filterType)
-        Return vm
+        Return New FilterViewModel(name, _textures, filter, isDefaultChecked, filterType)
     End Function
 
     Private Sub AddFilters(ByVal filters As IEnumerable(Of FilterViewModel))

@@ -173,7 +173,6 @@ Public Class MainViewModel
 			Dim importErrors As New Dictionary(Of String, String)
 			' Progress is counted in packages, not textures.
 			Busyness.SetBusyness("Analyzing packages...", _allPackages.Count)
-			Dim textureExports As New Dictionary(Of String, System.IO.FileInfo)
 			For i = 0 To _allPackages.Count - 1
 				Dim package = _allPackages(i)
 				Dim added = False
