@@ -60,9 +60,9 @@ Namespace Adapters.Objects
         Public Function LoadBinaryDataExport(file As ObjectBinaryDataExport) As LoadObjectImportResult Implements IObjectAdapter.LoadBinaryDataExport
             If file?.Object Is Nothing Then Throw New InvalidOperationException("The export is not read.")
             _import = file.Object
-            Dim import = _import.Properties.Values.ToArray()
-            Return New LoadObjectImportResult(If(Properties?.Values, {}).ToArray(), import, {},
-                                              import.Select(Function(x) x.Name).Intersect(_import.DataPropertyNames, StringComparer.OrdinalIgnoreCase).ToArray(),
+            Dim importProperties = _import.Properties.Values.ToArray()
+            Return New LoadObjectImportResult(If(Properties?.Values, {}).ToArray(), importProperties, {},
+                                              importProperties.Select(Function(x) x.Name).Intersect(_import.DataPropertyNames, StringComparer.OrdinalIgnoreCase).ToArray(),
                                               FObjectPropertyAdapterBase.ToBytes(AddressOf _import.Properties.Write).Length)
         End Function
 

@@ -93,8 +93,8 @@ Namespace Adapters.Objects.Meshes
 
         Protected Overrides Sub WriteClassData(writer As BinaryWriter, classData As Byte())
             Dim data = CType(classData.Clone(), Byte())
-            For Each material In _materialOffsets
-                BitConverter.GetBytes(material.Material.Value.Index).CopyTo(data, material.Offset)
+            For Each materialOffset In _materialOffsets
+                BitConverter.GetBytes(materialOffset.Material.Value.Index).CopyTo(data, materialOffset.Offset)
             Next
             writer.Write(data)
         End Sub

@@ -29,12 +29,12 @@ Namespace Adapters.Objects.Meshes.DiffuseMaterialResolvers
             If materialReference.Value.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
 
             Dim material = package.GetObject(package.ObjectExports(materialReference.Value.Index - 1))
-            Dim textures = If(TryCast(material, IMaterialAdapter)?.GetTextureReferences(),
-                              TryCast(material, IMaterialInstanceConstantAdapter)?.GetTextureReferences())
-            Dim texture = textures?.FirstOrDefault(Function(x) Not x.IsNull)
-            If texture Is Nothing Then Return New ResolvingResult(materialReference, ReferenceType.NotDefine, Nothing)
-            If texture.Value.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
-            Dim diffuse = TryCast(package.GetObject(package.ObjectExports(texture.Value.Index - 1)), ITexture2DAdapter)
+            Dim textureReferences = If(TryCast(material, IMaterialAdapter)?.GetTextureReferences(),
+                                       TryCast(material, IMaterialInstanceConstantAdapter)?.GetTextureReferences())
+            Dim textureReference = textureReferences?.FirstOrDefault(Function(x) Not x.IsNull)
+            If textureReference Is Nothing Then Return New ResolvingResult(materialReference, ReferenceType.NotDefine, Nothing)
+            If textureReference.Value.Index < 0 Then Return New ResolvingResult(materialReference, ReferenceType.External, Nothing)
+            Dim diffuse = TryCast(package.GetObject(package.ObjectExports(textureReference.Value.Index - 1)), ITexture2DAdapter)
             Return New ResolvingResult(materialReference, If(diffuse Is Nothing, ReferenceType.NotDefine, ReferenceType.Local), diffuse)
         End Function
 
