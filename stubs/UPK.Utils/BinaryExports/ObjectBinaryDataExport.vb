@@ -12,7 +12,7 @@ Imports UPK.Utils.PackageProfiles
 Namespace BinaryExports
     ''' <summary>
     ''' An object's data exported to a file, to be imported into another package: a package in the
-    ''' layout of DESIGN.md holding the tables of the object's package and the data of that object
+    ''' plain layout holding the tables of the object's package and the data of that object
     ''' only (the other exports without data), then Int32 the object's export index and Int32 the
     ''' platform. The name and object indexes in the data are those of the tables in the file.
     ''' </summary>

@@ -61,7 +61,7 @@ Namespace Core
     End Class
 
     ''' <summary>
-    ''' An entry of a package's export table as it is stored (see DESIGN.md): class, super, outer,
+    ''' An entry of a package's export table as it is stored: class, super, outer,
     ''' object name, archetype, object flags, serial size and offset, export flags, net objects,
     ''' GUID, package flags.
     ''' </summary>

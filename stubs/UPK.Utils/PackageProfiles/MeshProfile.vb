@@ -1,8 +1,8 @@
 ' Stands in for the maker's UPK.Utils library.
 Namespace PackageProfiles
     ''' <summary>
-    ''' Which mesh classes can be read in a package. The stand-in reads both in its one layout
-    ''' (DESIGN.md), the same for every package version.
+    ''' Which mesh classes can be read in a package. The stand-in reads both in its one plain
+    ''' layout, the same for every package version.
     ''' </summary>
     Public NotInheritable Class MeshProfile
 
