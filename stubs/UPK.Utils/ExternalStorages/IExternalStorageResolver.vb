@@ -29,7 +29,7 @@ Namespace ExternalStorages
         ''' <summary>The first folder's file when no folder has it.</summary>
         Public Function GetTFCFile(tfcName As String) As FileInfo Implements IExternalStorageResolver.GetTFCFile
             If String.IsNullOrEmpty(tfcName) Then Throw New ArgumentNullException(NameOf(tfcName))
-            Dim files = _directories.Select(Function(x) New FileInfo(Path.Combine(x.FullName, tfcName & ".tfc"))).ToArray()
+            Dim files = _directories.Select(Function(x) New FileInfo(Path.Combine(x.FullName, tfcName & UConstants.TFCExtension))).ToArray()
             Return If(files.FirstOrDefault(Function(x) x.Exists), files(0))
         End Function
     End Class
